@@ -1,0 +1,7 @@
+namespace GaldaTix.MapMarket
+{
+    /// <summary>
+    /// Parameterless callback raised before a value changes.
+    /// </summary>
+    public delegate void RaiseChanging();
+}
