@@ -89,10 +89,9 @@ namespace GaldaTix.Controls.MapView
 					this.toWgs84 = new HelmertTransformation(this.Ellipsoid, Ellipsoid.Wgs84, this.DX, this.DY, this.DZ, this.WX, this.WY, this.WZ, this.MS);
 				}
 
-				// This check runs after the Helmert one and overwrites it, so any nonzero shift
-				// yields Molodensky even when rotation or scale are set. With all nine parameters
-				// zero, as for WGS 84, the result is null and is rebuilt on every access.
-				if (this.DX != 0 || this.DY != 0 || this.DZ != 0)
+				// A shift alone gives Molodensky. With all nine parameters zero, as for WGS 84, the
+				// result is null and is rebuilt on every access.
+				else if (this.DX != 0 || this.DY != 0 || this.DZ != 0)
 				{
 					this.toWgs84 = new MolodenskyTransformation(this.Ellipsoid, Ellipsoid.Wgs84, this.DX, this.DY, this.DZ);
 				}

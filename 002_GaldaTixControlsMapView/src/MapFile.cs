@@ -610,14 +610,11 @@ namespace GaldaTix.Controls.MapView
         }
 
         /// <summary>
-        /// Always reads exactly 30 records. The coordinates are converted from Pulkovo 1942 to
-        /// WGS84 on load, whatever datum is stored.
+        /// Always reads exactly 30 records, with the coordinates as WriteControlPoint stored them.
         /// </summary>
         private void ReadControlPoint(long pos, BinaryReader br)
         {
             fileStream.Seek(pos, SeekOrigin.Begin);
-
-            var wgs84 = Datum.Pulkovo1942.ToWgs84;
 
             for (var i = 0; i < 30; i++)
             {
@@ -627,7 +624,7 @@ namespace GaldaTix.Controls.MapView
                 var Lat = br.ReadDecimal();
                 var Active = br.ReadBoolean();
 
-                controlPoints[i] = new ControlPoint(new Point(X, Y), wgs84.Transform(new GeoPoint(Long, Lat)), Active);
+                controlPoints[i] = new ControlPoint(new Point(X, Y), new GeoPoint(Long, Lat), Active);
             }
 
             InitializeTransform();
@@ -650,9 +647,7 @@ namespace GaldaTix.Controls.MapView
                 }
             }
 
-            // When exactly two points are active, Solve is skipped and IsValideControlPoints keeps
-            // its previous value.
-            if (forwardTransform.Points != 2)
+            // One point gives a shift and two a similarity, so every count but zero is solved.
             {
                 if (forwardTransform.Points == 0)
                 {

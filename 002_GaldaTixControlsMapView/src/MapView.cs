@@ -330,6 +330,8 @@ namespace GaldaTix.Controls.MapView
 
             _selectionMode = MapViewSelectionMode.Rectangle;
             _selectionTool = new RectangleSelectTool(this);
+
+            _bindingCP = new ControlPointCollection();
         }
 
         /// <summary>
@@ -583,7 +585,7 @@ namespace GaldaTix.Controls.MapView
                     case MapViewSelectionMode.Rectangle:
                         _selectionTool = new RectangleSelectTool(this);
                         break;
-                    case MapViewSelectionMode.Circle:
+                    case MapViewSelectionMode.Ellipse:
                         _selectionTool = new EllipseSelectTool(this);
                         break;
                     case MapViewSelectionMode.Lasso:
@@ -1992,7 +1994,7 @@ namespace GaldaTix.Controls.MapView
                     _cacheDc,
                     clip.X,
                     clip.Y,
-                    DcHandle.RopMode.SourceCopy);
+                    DcHandle.RopMode.SrcCopy);
             }
         }
 
@@ -2477,7 +2479,7 @@ namespace GaldaTix.Controls.MapView
         {
             switch (e.Action)
             {
-                case ListWithEventsChangeAction.Add:
+                case ListWithEventsChangeAction.Added:
                     AddItem(e.Items);
                     break;
                 case ListWithEventsChangeAction.Remove:

@@ -798,7 +798,7 @@ namespace GaldaTix.Controls.MapView
                 {
                     startOffset = i;
                     startTruncated = true;
-                    GeoPoint delLoong = GetDivisionPoint(points[i], points[i + 1], intersectInterval.Minimum);
+                    GeoPoint delLoong = GetDivisionPoint(points[i - 1], points[i], intersectInterval.Minimum);
                     listViewablePoints.Insert(0, mapView.Map.GeoPointToPoint(delLoong));
                     extraSubSplitIntervalIndex.Add(0);
                     lastTime = intersectInterval.Minimum;
@@ -966,7 +966,7 @@ namespace GaldaTix.Controls.MapView
 
 
     public class MapViewTrackPropertyChanging :
-        PropertyChangingEventArgs
+        System.ComponentModel.PropertyChangingEventArgs
     {
         #region Constructors (1)
 

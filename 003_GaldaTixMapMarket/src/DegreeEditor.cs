@@ -232,7 +232,7 @@ namespace GaldaTix.MapMarket {
             }
 
             this.cbxDirection.Items.Clear();
-            if (this.currentEditorType == DegreeEditorType.LonEditor) {
+            if (this.currentEditorType == DegreeEditorType.Longitude) {
                 this.cbxDirection.Items.Add(@"E");
                 this.cbxDirection.Items.Add(@"W");
             } else {
@@ -516,7 +516,7 @@ namespace GaldaTix.MapMarket {
             int value;
             // Degrees must be a whole number from 0 to 180 for longitude and from 0 to 90 for
             // latitude; the direction gives the sign.
-            return int.TryParse(text, out value) && (value >= 0) && (value <= (this.currentEditorType == DegreeEditorType.LonEditor ? 180 : 90));
+            return int.TryParse(text, out value) && (value >= 0) && (value <= (this.currentEditorType == DegreeEditorType.Longitude ? 180 : 90));
         }
 
         /// <summary>
@@ -604,7 +604,7 @@ namespace GaldaTix.MapMarket {
                 return;
             }
 
-            var toolTipStr = string.Format(ToolTipString, this.currentEditorType == DegreeEditorType.LonEditor ? 180 : 90);
+            var toolTipStr = string.Format(ToolTipString, this.currentEditorType == DegreeEditorType.Longitude ? 180 : 90);
             this.toolTip.Show(toolTipStr, this.txtDegrees);
         }
 

@@ -12,17 +12,9 @@ using GaldaTix.Controls;
 using GaldaTix.Controls.MapView;
 using GaldaTix.Internal;
 using GaldaTix.MapMarket.Market;
-using GaldaTix.MapMarket.Internal;
 
 namespace GaldaTix.MapMarket {
   public partial class MainForm : Form {
-    private AgenByUserTable _agentByUserTable;
-    private VisitTimeEditor visitTimeEditor;
-    private IContainer components;
-    private Controls.MapView.MapView mapView;
-    private C1SuperTooltip sttMapItem;
-    private C1FlexGrid grdScheduleWeekdays;
-    private C1FlexGrid grdScheduleAgentClients;
 
     private void ScheduleAgentsShowContextMenuForWeekday(Row hitRow, Node hitNode, MouseEventArgs e) {
       // A weekday with no visits gets no menu.

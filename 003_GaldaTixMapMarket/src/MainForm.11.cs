@@ -1,13 +1,11 @@
 using System.Windows.Forms;
 
 using C1.Win.C1FlexGrid;
-using C1.Win.C1Command.Docking;
 using C1.Win.C1Command;
 using C1.Win.C1SuperTooltip;
 
 using GaldaTix.Controls.MapView;
 using GaldaTix.Internal;
-using GaldaTix.Market.BE;
 using GaldaTix.MapMarket.Market;
 
 using PaintDotNet;

@@ -8,14 +8,9 @@ using System.Linq;
 using System.Windows.Forms;
 using C1.Win.C1Command;
 using C1.Win.C1FlexGrid;
-using GaldaTix.Component;
-using GaldaTix.Controls.ClassificatorSingleSelect;
-using GaldaTix.Controls.Common;
 using GaldaTix.Controls.MapView;
 using GaldaTix.Internal;
 using GaldaTix.MapMarket.Properties;
-using StringSet = GaldaTix.Internal.StringSet;
-using Zoom = GaldaTix.Controls.Zoom;
 
 namespace GaldaTix.MapMarket
 {
@@ -617,7 +612,7 @@ namespace GaldaTix.MapMarket
                 // The key is id plus type, because a transport code and a route sheet document
                 // code can have the same value.
                 _workTransCollapse.Add(new CollapseInfoItem((int)node.Row[10],
-                    (node.Level == 0) ? CollapseItemType.Transport : CollapseItemType.Ml, node.Collapsed));
+                    (node.Level == 0) ? CollapseItemType.Transport : CollapseItemType.Mlist, node.Collapsed));
             }
         }
 
@@ -643,7 +638,7 @@ namespace GaldaTix.MapMarket
             // A node with no saved state keeps its current collapse state, because the caller only
             // applies a found value.
             collapsed = false;
-            CollapseItemType type = (node.Level == 0) ? CollapseItemType.Transport : CollapseItemType.Ml;
+            CollapseItemType type = (node.Level == 0) ? CollapseItemType.Transport : CollapseItemType.Mlist;
             int id = (int)node.Row[10];
 
             foreach (CollapseInfoItem item in _workTransCollapse)

@@ -7,7 +7,6 @@ using System.Data.SqlClient;
 using GaldaTix;
 using GaldaTix.Internal;
 using GaldaTix.Controls.MapView;
-using GaldaTix.Controls.MapView.Filters;
 using GaldaTix.MapMarket.Market;
 
 using C1.Win.C1FlexGrid;

@@ -201,8 +201,8 @@ namespace GaldaTix.MapMarket {
             // shown.
             if (HaveBinding) {
                 GeoPoint geoPt = mapView.Map.PointToGeoPoint(mapPt);
-                lblMapLong.Text = Utils.DegreesToString(DegreesType.Long, (float)geoPt.Long);
-                lblMapLat.Text = Utils.DegreesToString(DegreesType.Lat, (float)geoPt.Lat);
+                lblMapLong.Text = Utils.DegreesToString(DegreesType.Longitude, (float)geoPt.Long);
+                lblMapLat.Text = Utils.DegreesToString(DegreesType.Latitude, (float)geoPt.Lat);
             }
         }
 

@@ -11,15 +11,8 @@ using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using C1.Win.C1SuperTooltip;
 using GaldaTix.Controls.MapView;
-using GaldaTix.Controls.MapView.ItemPropertyControl;
 using GaldaTix.Internal;
 
-using SplashScreen = GaldaTix.Internal.SplashScreen;
-using Ribbon = GaldaTix.Controls.GaldaTixRibbon.Ribbon;
-using RibbonButton = GaldaTix.Controls.GaldaTixRibbon.RibbonButton;
-using RibbonButtonStyle = GaldaTix.Controls.GaldaTixRibbon.RibbonButtonStyle;
-using RibbonGroup = GaldaTix.Controls.GaldaTixRibbon.RibbonGroup;
-using RibbonControlItem = GaldaTix.Controls.GaldaTixRibbon.RibbonControlItem;
 
 
 namespace GaldaTix.MapMarket

@@ -112,7 +112,7 @@ namespace GaldaTix.MapMarket {
         private void ShowTabPageGpsObserveTrackToolTop(MapViewClientItem item) {
             // When GPS data failed to load, no tooltip is shown; the same happens when the client
             // has no route sheets.
-            if (_gpsSourceTable.FillType == FillType.Failed) {
+            if (_gpsSourceTable.FillFailed) {
                 return;
             }
             List<GpsSourceTable.DocMList> mlists = _gpsSourceTable.GetClientMLists(item.Id);
@@ -149,10 +149,10 @@ namespace GaldaTix.MapMarket {
 
         private void ShowTabPageGpsObserveLiveToolTop(MapViewGpsItem gpsItem) {
             GpsSource gpsSource = gpsItem.GpsSource;
-            var sourceTitle = gpsSource.SourceType == GpsSourceType.Agent ? "Торговый агент" : "Транспорт";
+            var sourceTitle = gpsSource.SourceType == GpsSourceType.Агент ? "Торговый агент" : "Транспорт";
             // The source is cast according to `SourceType`: an agent for `Agent`, and a transport
             // for every other type.
-            var sourceName = gpsSource.SourceType == GpsSourceType.Agent ? ((Agent)gpsSource.Source).Фио_агента : ((Transport)gpsSource.Source).Номер_транспорта;
+            var sourceName = gpsSource.SourceType == GpsSourceType.Агент ? ((Agent)gpsSource.Source).Фио_агента : ((Transport)gpsSource.Source).Номер_транспорта;
             var sb = new StringBuilder();
             sb.Append("<b>").Append(sourceTitle).Append("</b>")
                 .Append("<hr color=black size=1 noshade>");
@@ -528,9 +528,9 @@ namespace GaldaTix.MapMarket {
         /// 4 give 5.
         /// </summary>
         private static double GetLength(GeoRectangle rect) {
-            return Math.Sqrt(
+            return Math.Sqrt((double)(
                 rect.SizeLong * rect.SizeLong +
-                rect.SizeLat * rect.SizeLat);
+                rect.SizeLat * rect.SizeLat));
         }
 
         private void UpdateAgentColor(int agentId, int color, bool updateDataSetTable) {

@@ -8,12 +8,10 @@ using System.Text;
 using System.Linq;
 
 using GaldaTix.Internal;
-using GaldaTix.Controls.ToolPanel;
 
 using C1.Win.C1FlexGrid;
 using C1.Win.C1SuperTooltip;
 using C1.Win.C1Command;
-using C1.Win.C1FlexGrid.Util;
 
 using GaldaTix.Controls.MapView;
 
@@ -44,7 +42,7 @@ namespace GaldaTix.MapMarket {
 		private string BuildTrackFileNameForExport(GaldaTix.MapMarket.Market.GpsSource src) {
 			StringBuilder stb = new StringBuilder();
 			stb
-				.Append((src.SourceType == GaldaTix.MapMarket.Market.GpsSource.GpsSourceType.Agent) ? "Агент" : "Транспорт")
+				.Append((src.SourceType == GpsSourceType.Агент) ? "Агент" : "Транспорт")
 				.Append('_');
 			stb
 				.Append(src.Источник)
@@ -66,7 +64,7 @@ namespace GaldaTix.MapMarket {
 		private void GpsTrackDeleteToolStripMenuItem_Click(object sender, EventArgs e) {
 			int код = (int)gridGpsDataSources[gridGpsDataSources.Selection.r1, "Код"];
 			GaldaTix.MapMarket.Market.GpsSource src = _gpsSourceTable.GetById(код);
-			if (AskBox.ShowYesNo("Удалить трек {0} '{1}'?", src.SourceType == GaldaTix.MapMarket.Market.GpsSource.GpsSourceType.Agent ? "торгового агента" : "транспорта", src.Источник) == DialogResult.No) {
+			if (AskBox.ShowYesNo("Удалить трек {0} '{1}'?", src.SourceType == GpsSourceType.Агент ? "торгового агента" : "транспорта", src.Источник) == DialogResult.No) {
 				return;
 			}
 			try {
@@ -76,7 +74,7 @@ namespace GaldaTix.MapMarket {
 					sqlCommand.Parameters.AddWithValue("@Начальная_дата", Utils.DateTimeToString(Utils.StartOfDay(_gpsSourceTable.StartDate)));
 					sqlCommand.Parameters.AddWithValue("@Конечная_дата", Utils.DateTimeToString(Utils.EndOfDay(_gpsSourceTable.EndDate)));
 					// The procedure takes 0 for an agent track and 1 for a transport track.
-					sqlCommand.Parameters.AddWithValue("@Источник", src.SourceType == GaldaTix.MapMarket.Market.GpsSource.GpsSourceType.Agent ? 0 : 1);
+					sqlCommand.Parameters.AddWithValue("@Источник", src.SourceType == GpsSourceType.Агент ? 0 : 1);
 					sqlCommand.Parameters.AddWithValue("@Код", src.Код);
 					sqlCommand.ExecuteNonQuery();
 				}

@@ -1,6 +1,5 @@
 using System;
 using System.Drawing;
-using System.Data.OleDb;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using GaldaTix.Internal;
@@ -81,7 +80,7 @@ namespace GaldaTix.MapMarket
 			agentsTable.BeginGroupOperation();
 			// Begin/EndGroupOperation bracket the bulk Checked changes on the table.
 			for(int i=0; i < agentsTable.Count; i++)
-				agentsTable[i].Checked = e.ClickType == SelectDeselectButtonClickType.Select ? true : false;
+				agentsTable[i].Checked = e.ClickType == SelectDeselectButtonClickType.SelectAll ? true : false;
 			agentsTable.EndGroupOperation();
 			UpdateGridAgentsOrdersSelection();
 		}
@@ -142,7 +141,7 @@ namespace GaldaTix.MapMarket
 			int colorArgb = ((Color)gridGpsDataSources[e.Row, "Цвет"]).ToArgb();
 			// The icon bitmaps are looked up by the row colour's ARGB value, so every colour in
 			// use needs an entry in both image maps.
-			Bitmap bitmap = type == Market.GpsSourceType.Agent ? _mapAgentImages[colorArgb] : _mapAutoImages[colorArgb];
+			Bitmap bitmap = type == Market.GpsSourceType.Агент ? _mapAgentImages[colorArgb] : _mapAutoImages[colorArgb];
 			Rectangle rect = e.Bounds;
 			// The icon is drawn centred in the cell.
 			Point point = new Point(rect.Left + (rect.Width - bitmap.Width) / 2, rect.Top + (rect.Height - bitmap.Height) / 2);
@@ -155,7 +154,7 @@ namespace GaldaTix.MapMarket
 		{
 			_gpsSourceTable.BeginGroupOperation();
 			for(int i=0; i < _gpsSourceTable.Count; i++)
-				_gpsSourceTable[i].Checked = e.ClickType == SelectDeselectButtonClickType.Select ? true : false;
+				_gpsSourceTable[i].Checked = e.ClickType == SelectDeselectButtonClickType.SelectAll ? true : false;
 			_gpsSourceTable.EndGroupOperation();
 		}
 
@@ -165,7 +164,7 @@ namespace GaldaTix.MapMarket
 			rangeDatesGpsSources.Enabled = cbxObserveType.SelectedIndex == 0;
 			if(!_tabPageObserveFirstOpen)
 			{
-				_gpsSourceTable.DataType = cbxObserveType.SelectedIndex == 0 ? Market.GpsSourceDataType.Tracks : Market.GpsSourceDataType.ActualData;
+				_gpsSourceTable.DataType = cbxObserveType.SelectedIndex == 0 ? Market.GpsSourceDataType.Tracks : Market.GpsSourceDataType.Observe;
 				gridGpsDataSources.Cols["Длина трека"].Visible = _gpsSourceTable.DataType == Market.GpsSourceDataType.Tracks;
 				gridGpsDataSources.Cols["Начальное время"].Visible = _gpsSourceTable.DataType == Market.GpsSourceDataType.Tracks;
 				gridGpsDataSources.Cols["Конечное время"].Visible = _gpsSourceTable.DataType == Market.GpsSourceDataType.Tracks;

@@ -6,7 +6,6 @@ using System.IO;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using C1.Win.C1SuperTooltip;
-using C1.Win.C1FlexGrid.Util;
 using C1.Win.C1Command;
 
 using GaldaTix.Controls.MapView;
@@ -110,7 +109,7 @@ namespace GaldaTix.MapMarket
             grdWorkTransport.Cols[8].DataType = typeof(decimal);
             grdWorkTransport.Cols[8].Visible = false;
             grdWorkTransport[0, 9] = "Longitude";
-            grdWorkTransport.Cols[8].DataType = typeof(decimal);
+            grdWorkTransport.Cols[9].DataType = typeof(decimal);
             grdWorkTransport.Cols[9].Visible = false;
             grdWorkTransport[0, 10] = "Код";
             grdWorkTransport.Cols[10].DataType = typeof(int);

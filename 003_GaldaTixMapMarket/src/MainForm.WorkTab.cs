@@ -3,14 +3,12 @@ using System.Data;
 using System.Drawing;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
-using C1.Win.C1FlexGrid.Util;
 using C1.Win.C1Command;
 using C1.Win.C1SuperTooltip;
 using GaldaTix.Internal;
 using GaldaTix.Controls;
 using GaldaTix.Controls.MapView;
 using GaldaTix.MapMarket.Market;
-using GaldaTix.MapMarket.Map;
 
 
 namespace GaldaTix.MapMarket
@@ -352,8 +350,8 @@ namespace GaldaTix.MapMarket
 			}
 			int length = sel.BottomRow - sel.TopRow + 1;
 			// The whole contiguous selection is dragged, so three selected rows give TopRow with
-			// length 3 and the MultiNakl cursor.
-			_dragType = length > 1 ? DragTypeEnum.MultiNakl : DragTypeEnum.Nakl;
+			// length 3 and the NaklNewMany cursor.
+			_dragType = length > 1 ? DragTypeEnum.NaklNewMany : DragTypeEnum.NaklNewOne;
 			DragDropInfo ddi = new DragDropInfo(grdWorkDocuments, new DragDropRows(sel.TopRow, length));
 			_dragging = true;
 			this.grdWorkDocuments.DoDragDrop(ddi, DragDropEffects.Move);

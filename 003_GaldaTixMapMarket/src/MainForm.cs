@@ -12,7 +12,6 @@ using C1.Win.C1SuperTooltip;
 using GaldaTix.Controls;
 using GaldaTix.Controls.MapView;
 using GaldaTix.Internal;
-using GaldaTix.Internal.Input;
 using GaldaTix.MapMarket.Market;
 using GaldaTix.MapMarket.Properties;
 using Point = System.Drawing.Point;

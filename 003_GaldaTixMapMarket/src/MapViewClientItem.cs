@@ -61,7 +61,7 @@ namespace GaldaTix.MapMarket
     {
       bool baseDraw = false;
 
-      if ( DrawMode == MapViewItemDrawMode.DrawNoMarker )
+      if ( DrawMode == MapViewClientItemDrawMode.DrawNoMarker )
         baseDraw = true;
       else
       {

@@ -15,5 +15,9 @@ namespace GaldaTix.MapMarket
         /// As a Pie diagram
         /// </summary>
         Pie = 1,
+        /// <summary>
+        /// Only the base marker
+        /// </summary>
+        DrawNoMarker = 2,
     }
 }

@@ -92,7 +92,7 @@ namespace GaldaTix.MapMarket
 
     protected override int GetHashCodeImpl()
     {
-      return base.GetHashCode();
+      return System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode( this );
     }
 
     private Size selectedSize, drawSize;

@@ -1,7 +1,6 @@
 using System;
 
 using GaldaTix.Controls.MapView;
-using GaldaTix.Market.BE;
 
 namespace GaldaTix.MapMarket
 {

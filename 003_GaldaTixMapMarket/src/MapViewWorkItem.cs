@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Windows.Forms;
 
 using GaldaTix.Controls.MapView;
-using GaldaTix.Market.BE;
 
 namespace GaldaTix.MapMarket
 {
@@ -232,8 +231,8 @@ namespace GaldaTix.MapMarket
         /// <param name="brush">Выделенная кисть.</param>
         protected virtual void DrawCore(Graphics g, Point point, Pen pen, Brush brush)
         {
-            // Every mode except OnlyCross draws the transport circle without text and returns.
-            if(viewMode!=MapViewClientItemDrawMode.OnlyCross)
+            // Every mode except CrossAndText draws the transport circle without text and returns.
+            if(viewMode!=MapViewClientItemDrawMode.CrossAndText)
             {
                 DrawTransportData(g, point, pen);
                 return;
@@ -296,8 +295,8 @@ namespace GaldaTix.MapMarket
         {
             get
             {
-                // Only OnlyCross mode takes the space of the text too.
-                return viewMode != MapViewClientItemDrawMode.OnlyCross ? SelectSize : drawSize;
+                // Only CrossAndText mode takes the space of the text too.
+                return viewMode != MapViewClientItemDrawMode.CrossAndText ? SelectSize : drawSize;
             }
         }
 

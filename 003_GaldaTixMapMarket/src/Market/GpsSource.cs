@@ -81,7 +81,7 @@ namespace GaldaTix.MapMarket.Market
             // constructor checks.
             get 
             {
-                if (SourceType == GpsSourceType.Агенты)
+                if (SourceType == GpsSourceType.Агент)
                     return (Source as Agent).Цвет;
                 
                 return (Source as Transport).Цветовой_код;
@@ -94,7 +94,7 @@ namespace GaldaTix.MapMarket.Market
         {
             get
             {
-                if (SourceType == GpsSourceType.Агенты)
+                if (SourceType == GpsSourceType.Агент)
                     return (Source as Agent).Фио_агента;
 
                 return (Source as Transport).Номер_транспорта;
@@ -154,7 +154,7 @@ namespace GaldaTix.MapMarket.Market
         internal GpsSource(DateTime time, TableItem source, GpsSourceType sourceType, GeoPoint position)
             : this(time, source, sourceType)
         {
-            GpsItem = new MapViewGpsItem(position, this, CarState.Off);
+            GpsItem = new MapViewGpsItem(position, this, MapViewItemFilter.GpsItem);
         }
 
         /// <summary>
@@ -171,7 +171,7 @@ namespace GaldaTix.MapMarket.Market
 
             var agent = source as Agent;
             var transport = source as Transport;
-            if ((sourceType == GpsSourceType.Агенты && agent == null) ||
+            if ((sourceType == GpsSourceType.Агент && agent == null) ||
                 (sourceType == GpsSourceType.Транспорт && transport == null))
                 throw new ArgumentException("'sourceType' not correspond to 'source'");
 
@@ -179,7 +179,7 @@ namespace GaldaTix.MapMarket.Market
             SourceType = sourceType;
 
             // подпишемся на изменения, чтобы менять цвет
-            if (SourceType == GpsSourceType.Агенты)
+            if (SourceType == GpsSourceType.Агент)
                 (Source as Agent).PropertyChanged += Source_PropertyChanged;
             else
                 (Source as Transport).PropertyChanged += Source_PropertyChanged;

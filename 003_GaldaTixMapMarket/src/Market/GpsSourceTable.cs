@@ -7,6 +7,7 @@ namespace GaldaTix.MapMarket.Market {
     using System.ComponentModel;
     using System.Collections.Generic;
     using GaldaTix.Controls.MapView;
+    using GaldaTix.Internal;
 
 	
 	#region GpsSourceTable class
@@ -56,6 +57,9 @@ namespace GaldaTix.MapMarket.Market {
         #region Parameters
 
         private GpsSourceFillType fillType;
+
+        /// <summary> The last Fill failed (its error was shown). </summary>
+        public bool FillFailed { get; private set; }
         private readonly AgentTable baseAgent;
         private readonly TransportTable baseTransport;
         private readonly Dictionary<int, MapViewClientItem> clientIdToClientItem;
@@ -150,6 +154,7 @@ namespace GaldaTix.MapMarket.Market {
         protected override void Fill() {
             mapView.BeginUpdate();
 
+            FillFailed = false;
             try {
                 switch(dataType) {
                     case GpsSourceDataType.Tracks:
@@ -167,6 +172,7 @@ namespace GaldaTix.MapMarket.Market {
                 }
             }
             catch(Exception exception) {
+                FillFailed = true;
                 ErrorBox.Show(exception, "Не могу загрузить треки");
             }
 

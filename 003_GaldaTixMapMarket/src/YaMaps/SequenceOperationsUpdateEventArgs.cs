@@ -1,4 +1,4 @@
-namespace GaldaTix.MapMarket.YaMaps
+namespace GaldaTix.MapMarket
 {
   using System;
   using System.Collections.Generic;

@@ -42,7 +42,7 @@ namespace GaldaTix.Internal
 		{
 			// WM_INITDIALOG arrives once, after the dialog window exists and before it is shown,
 			// so the caption is set before the user sees it.
-			if(msg == GaldaTix.Win32.Constants.WM_INITDIALOG)
+			if(msg == GaldaTix.Win32.User32.WM_INITDIALOG)
 				if(!String.IsNullOrEmpty(Title))
 					User32.SetWindowText(hWnd, Title);
 

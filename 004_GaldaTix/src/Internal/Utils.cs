@@ -95,7 +95,7 @@ namespace GaldaTix.Internal
         /// Gets the center coordinates of the rectangle.
         /// </summary>
         /// <param name="rectangle">A rectangle.</param>
-        public static Point CenterRectangle(Rectangle rectangle)
+        public static Point CenterRectangle(this Rectangle rectangle)
         {
             // Integer division rounds a width of 5 down to 2.
             return new Point(rectangle.Left + (rectangle.Width / 2), rectangle.Top + (rectangle.Height / 2));
@@ -105,21 +105,19 @@ namespace GaldaTix.Internal
         /// Gets the center coordinates of the rectangle.
         /// </summary>
         /// <param name="rectangle">A rectangle.</param>
-        public static PointF CenterRectangle(RectangleF rectangle)
+        public static PointF CenterRectangle(this RectangleF rectangle)
         {
             return new PointF(rectangle.Left + (rectangle.Width / 2), rectangle.Top + (rectangle.Height / 2));
         }
 
         public static Color Darker(Color color, float percent)
         {
-            HLSColor newColor = new HLSColor(color);
-            return newColor.Darker(percent);
+            return System.Windows.Forms.ControlPaint.Dark(color, percent);
         }
 
         public static Color Lighter(Color color, float percent)
         {
-            HLSColor newColor = new HLSColor(color);
-            return newColor.Lighter(percent);
+            return System.Windows.Forms.ControlPaint.Light(color, percent);
         }
 
         public static Color Invert(Color color)
@@ -159,7 +157,7 @@ namespace GaldaTix.Internal
         /// Makes a DateTime value representing the start time of the specified day.
         /// </summary>
         /// <param name="dateTime">The DateTime value to be used to determine the day.</param>
-        public static DateTime StartOfDay(DateTime dateTime)
+        public static DateTime StartOfDay(this DateTime dateTime)
         {
             return dateTime.Date;
         }
@@ -168,14 +166,14 @@ namespace GaldaTix.Internal
         /// Makes a DateTime value representing the end time of the specified day.
         /// </summary>
         /// <param name="dateTime">The DateTime value to be used to determine the day.</param>
-        public static DateTime EndOfDay(DateTime dateTime)
+        public static DateTime EndOfDay(this DateTime dateTime)
         {
             // The last millisecond of the day with the same Kind; ticks below the millisecond are
             // not included.
             return new DateTime(dateTime.Year, dateTime.Month, dateTime.Day, 23, 59, 59, 999, dateTime.Kind);
         }
 
-        public static string TrackLengthToString(double trackLength)
+        public static string TrackLengthToString(this double trackLength)
         {
             // Values up to and including 1000 stay in metres; 1500 gives "1.50 км" in a culture
             // that uses '.'.
@@ -187,7 +185,7 @@ namespace GaldaTix.Internal
 
         }
 
-        public static string SpeedToString(double speed)
+        public static string SpeedToString(this double speed)
         {
             return speed.ToString("F02");
         }
@@ -195,7 +193,7 @@ namespace GaldaTix.Internal
         /// <summary>
         /// COLORREF order (0x00BBGGRR) as GDI expects; alpha is dropped.
         /// </summary>
-        public static int ToBgr(Color color)
+        public static int ToBgr(this Color color)
         {
             return (int)(((color.B << 16) | (color.G << 8) | color.R) & 0xFFFFFFFF);
         }

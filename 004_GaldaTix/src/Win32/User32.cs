@@ -7,6 +7,7 @@ namespace GaldaTix.Win32
   {
   	public const int WM_NCLBUTTONDOWN = 0x00A1;
   	public const int HTCLOSE = 0x14;
+  	public const int SW_RESTORE = 9;
   
   	[DllImport("user32.dll", CharSet=CharSet.Auto)]
   	public static extern IntPtr SendMessage(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam);

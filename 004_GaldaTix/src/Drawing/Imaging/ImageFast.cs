@@ -150,6 +150,9 @@ namespace GaldaTix.Drawing.Imaging
     {
         private static readonly Type BmpType = typeof(Bitmap);
         private static readonly Type EmfType = typeof(Metafile);
+        // Mono's System.Drawing has no Bitmap.FromGDIplus and libgdiplus no COM IStream, so there
+        // the Bitmap constructors decode the image.
+        private static readonly bool OnMono = Type.GetType("Mono.Runtime") != null;
 
         internal class ImageFastCancelException : Exception
         {
@@ -761,6 +764,8 @@ namespace GaldaTix.Drawing.Imaging
             // A relative name is resolved against the process's current directory before it is
             // passed to GDI+.
             fileName = System.IO.Path.GetFullPath(fileName);
+            if (OnMono)
+                return new Bitmap(fileName);
             int status;
             IntPtr img;
             if ((status = GdiPlusApi.GdipLoadImageFromFile(fileName, out img)) != 0)
@@ -803,6 +808,8 @@ namespace GaldaTix.Drawing.Imaging
             {
                 throw new ArgumentException("buffer length equal zero.");
             }
+            if (OnMono)
+                return new Bitmap(new MemoryStream(buffer, 0, length));
 
             IntPtr nativeImage;
 
@@ -838,6 +845,8 @@ namespace GaldaTix.Drawing.Imaging
             {
                 throw new ArgumentNullException("stream");
             }
+            if (OnMono)
+                return new Bitmap(stream);
 
             IntPtr nativeImage;
 

@@ -1,0 +1,8 @@
+namespace GaldaTix.Controls.MapView
+{
+    public enum MapFileStatus
+    {
+        Ok,
+        BadHeader
+    }
+}
