@@ -184,7 +184,8 @@ namespace GaldaTix.Controls.MapView
 
 		public override ITransformation Invert
 		{
-			get { throw new System.Exception("The method or operation is not implemented."); }
+			// The same shift back, from the destination ellipsoid to the source one.
+			get { return new MolodenskyTransformation(_dstEllipsoid, _srcEllipsoid, -_dx, -_dy, -_dz, _elevation); }
 		}
 	}
 }
