@@ -107,6 +107,40 @@ Partial Module Главный
     End Function
 
     ''' <summary>
+    ''' The first column of the first row as Integer; 0 when there is no row, the value is NULL or the
+    ''' query fails (any error is swallowed, as in Cmd_ExecuteNonQuery). The timeout is 300 s.
+    ''' </summary>
+    Public Function Запрос_Integer(ByVal strSQL As String) As Integer
+        Dim cmd As New System.Data.SqlClient.SqlCommand(strSQL, cnn)
+        Dim result As Object = Nothing
+
+        With cmd
+            .CommandTimeout = 300
+            Try
+                result = .ExecuteScalar
+            Catch
+            End Try
+            .Dispose()
+        End With
+        If result Is Nothing OrElse Convert.IsDBNull(result) Then Return 0
+        Запрос_Integer = CInt(result)
+    End Function
+
+    ''' <summary>
+    ''' Runs strSQL and hands its first result set back in DataSource as a new DataTable. DataSource is
+    ''' ByRef, so a control's DataSource property passed here is bound when the call returns. The
+    ''' timeout is 3000 s.
+    ''' </summary>
+    Public Sub Заполнить_DataSource(ByRef DataSource As Object, ByVal strSQL As String)
+        Dim table As New DataTable
+        Using adapter As New SqlDataAdapter(strSQL, cnn)
+            adapter.SelectCommand.CommandTimeout = 3000
+            adapter.Fill(table)
+        End Using
+        DataSource = table
+    End Sub
+
+    ''' <summary>
     ''' DBNull becomes defaultValue; any other value must be convertible by CStr.
     ''' </summary>
     Public Function SafeCastString(ByVal value As Object, Optional ByVal defaultValue As String = Nothing) As String

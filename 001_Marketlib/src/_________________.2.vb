@@ -184,6 +184,169 @@ Public Class Работа_с_фильтром
         AddHandler Me.Load, AddressOf Работа_с_фильтром_Load
     End Sub
 
+    ''' <summary>
+    ''' Takes the session code from myfilter and gives the nested filter ("По партиям товара") its own
+    ''' code made from this window's handle. Then fills the saved-filter list (showing the filter the
+    ''' caller names, else the one of CodFilter, else "последний", which leaves the session's
+    ''' conditions as they are), the sign list and the tree: one root per kind of analytic with the
+    ''' analytics this form offers under it, collapsed, and the current-filter branch above them.
+    ''' </summary>
+    Private Sub Работа_с_фильтром_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+        spid = myfilter.spid
+        spid_for_2_filter = Главный.Form_spid(Me.Handle.ToInt32)
+        ФильтрСоздатьЕслиНеСуществует()
+        Не_обновлять = True
+        ' The column layout of the list was kept in the designer's resources; the name column is shown.
+        Сохраненные_фильтры.DisplayMember = "Наименование"
+        Init_Сохраненные_фильтры()
+        Dim filterName As String = myfilter.Сохраненный_фильтр
+        If String.IsNullOrEmpty(filterName) AndAlso CodFilter > 0 Then filterName = FindSavedFilterName(CodFilter)
+        Установить_Сохраненные_фильтры(If(String.IsNullOrEmpty(filterName), LastFilter, filterName))
+        Init_Знак()
+        Init_Дерево()
+        Спрятать_все_поля()
+        Обновить_Положение_Контролов()
+
+        Аналитика = "Первая прорисовка дерева"
+        Dim roots As New Collections.Generic.List(Of C1.Win.C1FlexGrid.Node)
+        Using cmd = Главный.cnn.CreateCommand
+            cmd.CommandText = "SELECT a.[Вид аналитики], a.Аналитика, a.[Вид поля], a.[Код аналитики] FROM Аналитики a INNER JOIN [Аналитики в формах] f ON f.[Код аналитики] = a.[Код аналитики] WHERE f.[Наименование формы] = @Наименование_формы ORDER BY a.[Код аналитики]"
+            cmd.Parameters.AddWithValue("@Наименование_формы", If(myfilter.Наименование_формы, String.Empty))
+            With Дерево
+                .Redraw = False
+                Using dr = cmd.ExecuteReader
+                    While dr.Read
+                        Dim idx As Integer = .FindRow(CStr(dr("Вид аналитики")), 0, 0, False, True, False)
+                        If idx < 0 OrElse .Item(idx, Дерево_Тип) <> "root" Then
+                            idx = Add_to_Дерево("root", String.Empty, dr("Вид аналитики"))
+                            .Item(idx, Дерево_Тип) = "root"
+                            .Item(idx, Дерево_Вид_аналитики) = String.Empty
+                            .Item(idx, Дерево_Аналитика) = String.Empty
+                            .Item(idx, Дерево_Вид_поля) = String.Empty
+                            .Item(idx, Дерево_Код_аналитики) = 0
+                            roots.Add(.Rows(idx).Node)
+                        End If
+                        idx = Add_to_Дерево("anlt", dr("Вид аналитики"), dr("Аналитика"))
+                        If idx < 0 Then Continue While
+                        .Item(idx, Дерево_Тип) = "anlt"
+                        .Item(idx, Дерево_Вид_аналитики) = dr("Вид аналитики")
+                        .Item(idx, Дерево_Аналитика) = dr("Аналитика")
+                        .Item(idx, Дерево_Вид_поля) = dr("Вид поля")
+                        .Item(idx, Дерево_Код_аналитики) = dr("Код аналитики")
+                    End While
+                End Using
+                For Each node As C1.Win.C1FlexGrid.Node In roots
+                    node.Collapsed = True
+                Next
+                .Redraw = True
+            End With
+        End Using
+        Requery_Дерево()
+        Аналитика = String.Empty
+        Не_обновлять = False
+    End Sub
+
+    ''' <summary>
+    ''' The nested filter's conditions are kept under a code made from this window's handle, so they
+    ''' go with the window. The session's own conditions (spid) stay: the caller reads them.
+    ''' </summary>
+    Private Sub Работа_с_фильтром_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
+        If spid_for_2_filter = 0 OrElse Главный.cnn Is Nothing OrElse Главный.cnn.State <> ConnectionState.Open Then Exit Sub
+        Try
+            Главный.ФильтрУдаление(spid_for_2_filter)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Loads the chosen saved filter into the session (spid): "по умолчанию" the user's default filter
+    ''' of this form (without one, no conditions), "последний" keeps the conditions as they are, any
+    ''' other name the filter stored under its code. The tree is rebuilt and the right-hand panel
+    ''' cleared.
+    ''' </summary>
+    Public Sub Сохраненные_фильтры_Requery()
+        With Сохраненные_фильтры
+            If .SelectedIndex < 0 Then Exit Sub
+            Using cmd = Главный.cnn.CreateCommand
+                cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@spid", spid)
+                Select Case .Text
+                    Case LastFilter
+                    Case DefaultFilter
+                        cmd.CommandText = "Фильтр_по_умолчанию"
+                        cmd.Parameters.AddWithValue("@Наименование_формы", myfilter.Наименование_формы)
+                    Case Else
+                        cmd.CommandText = "Фильтр_восстановление_по_коду_фильтра"
+                        cmd.Parameters.AddWithValue("@Код_фильтра_в_форме", CInt(CType(.DataSource, DataTable).Rows(.SelectedIndex)("Код фильтра в форме")))
+                End Select
+                If Not String.IsNullOrEmpty(cmd.CommandText) Then cmd.ExecuteNonQuery()
+            End Using
+        End With
+        Спрятать_все_поля()
+        Аналитика = String.Empty
+        Requery_Дерево()
+    End Sub
+
+    ''' <summary>
+    ''' Writes what the right-hand panel shows as the conditions of the current analytic (the tree's
+    ''' current row) for spid, replacing the ones stored, and rebuilds the tree. A yes/no field stores
+    ''' Да, Нет or Частично (Не важно stores nothing); text its sign and text (empty text only with
+    ''' пусто/не пусто); a number its sign and value(s); dates and times the interval; a list or text
+    ''' field one row per selected list row, with the sign.
+    ''' </summary>
+    Public Sub Запись_Аналитики()
+        If Не_обновлять OrElse String.IsNullOrEmpty(Аналитика) Then Exit Sub
+        Dim p As Integer = Дерево.Row
+        If p < 0 Then Exit Sub
+        Dim code_анал As Integer = CInt(Дерево.Item(p, Дерево_Код_аналитики))
+        If code_анал = 0 Then Exit Sub
+        Dim sign As String = If(Знак.SelectedIndex >= 0, CStr(Знак.Columns(0).Value), "=")
+
+        Select Case Дерево.Item(p, Дерево_Вид_поля)
+            Case "Бит"
+                Главный.ФильтрУдаление(spid, code_анал)
+                If Да.Checked Then
+                    Главный.ФильтрДобавление(spid, code_анал, "Да")
+                ElseIf Нет.Checked Then
+                    Главный.ФильтрДобавление(spid, code_анал, "Нет")
+                ElseIf Не_важно.Checked AndAlso Не_важно.Text = "Частично" Then
+                    Главный.ФильтрДобавление(spid, code_анал, "Частично")
+                End If
+            Case "Контекст"
+                Главный.ФильтрУдаление(spid, code_анал)
+                Dim s As String = Значение.Text.Trim
+                If s <> String.Empty OrElse isEmptyOrNoEmptyChoosed Then Главный.ФильтрДобавление(spid, code_анал, s, sign)
+                isEmptyOrNoEmptyChoosed = False
+            Case "Дата"
+                If Not (IsDate(НачальнаяДата.Text) AndAlso IsDate(КонечнаяДата.Text)) Then Exit Sub
+                Главный.ФильтрУдаление(spid, code_анал)
+                Главный.ФильтрДобавление(spid, code_анал, "[]", Format(CDate(НачальнаяДата.Text), "dd.MM.yyyy"), Format(CDate(КонечнаяДата.Text), "dd.MM.yyyy"))
+            Case "Время"
+                If Not (IsDate(Время1.Text) AndAlso IsDate(Время2.Text)) Then Exit Sub
+                Главный.ФильтрУдаление(spid, code_анал)
+                Главный.ФильтрДобавление(spid, code_анал, "[]", Format(CDate(Время1.Text), "HH:mm:ss"), Format(CDate(Время2.Text), "HH:mm:ss"))
+            Case "Число"
+                If Not IsNumeric(Значение1.Text) OrElse (sign = "[]" AndAlso Not IsNumeric(Значение2.Text)) Then Exit Sub
+                Главный.ФильтрУдаление(spid, code_анал)
+                Главный.ФильтрДобавление(spid, code_анал, sign, Значение1.Text, If(sign = "[]", Значение2.Text, Nothing))
+            Case "Список", "Текст"
+                Главный.ФильтрУдаление(spid, code_анал)
+                With Список
+                    For i As Integer = .Rows.Fixed To .Rows.Count - 1
+                        If Not .Rows(i).Selected Then Continue For
+                        If Дерево.Item(p, Дерево_Вид_поля) = "Список" Then
+                            Главный.ФильтрДобавление(spid, code_анал, CInt(.Item(i, 0)), sign)
+                        Else
+                            Главный.ФильтрДобавление(spid, code_анал, CStr(.Item(i, 0)), sign)
+                        End If
+                    Next
+                End With
+            Case Else
+                Exit Sub
+        End Select
+        Requery_Дерево()
+    End Sub
+
 #Region "Дерево"
     Public Sub Init_Дерево()
         With Дерево

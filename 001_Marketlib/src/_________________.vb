@@ -294,6 +294,22 @@ Public Class Работа_с_таблицей
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Deletes the selected saved filter after a confirmation and reloads the list, which then stands
+    ''' on its first row.
+    ''' </summary>
+    Private Sub Удалить_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim id = GetCurrentRecordId()
+        If id = 0 Then Return
+        If MsgBox("Удалить " & Надпись_Наименование.Text & " '" & Наименование.Text & "'?", MsgBoxStyle.Exclamation + MsgBoxStyle.YesNo, "Внимание !") = MsgBoxResult.No Then Return
+        Using cmd = cnn.CreateCommand()
+            cmd.CommandText = String.Format("DELETE FROM [{0}] WHERE [{1}]=@Код", Таблица, Наименование_поля_Код)
+            cmd.Parameters.AddWithValue("@Код", id)
+            cmd.ExecuteNonQuery()
+        End Using
+        Init_Список(False, 0)
+    End Sub
+
     Private Sub duplicateButton_Click(sender As Object, e As EventArgs) Handles duplicateButton.Click
         ' No selected row means the list is empty.
         If Список.Row < 1 Then

@@ -6,7 +6,7 @@ namespace SetupNgen
 {
 	class Program
 	{
-		static readonly string ourPath = Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName);
+		static readonly string ourPath = Path.GetDirectoryName(typeof(Program).Assembly.Location); // the exe's folder (under Mono MainModule is mono itself)
 
 		static void Main(string[] args)
 		{

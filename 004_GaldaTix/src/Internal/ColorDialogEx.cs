@@ -49,5 +49,16 @@ namespace GaldaTix.Internal
 			// The base hook still runs, which keeps the dialog's default handling.
 			return base.HookProc(hWnd, msg, wparam, lparam);
 		}
+
+		/// <summary>
+		/// Mono runs no hook: its dialog is a managed form, whose handle it passes here before
+		/// showing it, so the caption is set on that form.
+		/// </summary>
+		protected override bool RunDialog(IntPtr hwndOwner)
+		{
+			if(Type.GetType("Mono.Runtime") != null && !String.IsNullOrEmpty(Title) && Control.FromHandle(hwndOwner) is Form)
+				Control.FromHandle(hwndOwner).Text = Title;
+			return base.RunDialog(hwndOwner);
+		}
 	}
 }

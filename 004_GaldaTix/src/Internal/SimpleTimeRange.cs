@@ -205,8 +205,10 @@ namespace GaldaTix.Internal
 				return false;
 			}
 
-			// If the parsed first is later than last, the constructor throws ArgumentException
-			// instead of this method returning false.
+			// A first later than last is a wrong format too.
+			if(first > last)
+				return false;
+
 			result = new SimpleTimeRange(first, last);
 
 			return true;

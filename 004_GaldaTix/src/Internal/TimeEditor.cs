@@ -46,7 +46,7 @@ namespace GaldaTix.Internal
 			{
 				get
 				{
-					return value;
+					return timePicker.Value;
 				}
 			}
 

@@ -178,6 +178,12 @@ namespace GaldaTix.Internal
 
 		private void SetGridColumnsColumnsSize()
 		{
+			// A resize before the first load (the form scaling itself) finds no named columns yet.
+			if (gridColumns.Cols["Выбор"] == null)
+			{
+				return;
+			}
+
 			gridColumns.Redraw = false;
 			gridColumns.Cols[0].Width = 40;
 			gridColumns.Cols["Выбор"].Width = 40;
