@@ -108,7 +108,7 @@ namespace C1.Win.C1FlexGrid
 		public ShowThemedHeadersEnum ShowThemedHeaders { get; set; }
 		public bool UseCompatibleTextRendering { get; set; }
 
-		public new Util.BaseControls.BorderStyleEnum BorderStyle
+		public Util.BaseControls.BorderStyleEnum BorderStyle
 		{
 			get { return borderStyle; }
 			set { borderStyle = value; InvalidateLayout(); }
@@ -268,6 +268,25 @@ namespace C1.Win.C1FlexGrid
 			{
 				case ListChangedType.ItemChanged:
 					Invalidate();
+					break;
+				case ListChangedType.ItemAdded:
+				case ListChangedType.ItemDeleted:
+					if (e.NewIndex < 0) goto default;
+					// keep the grid's other rows (subtotals, fixed) and shift the list positions
+					bool added = e.ListChangedType == ListChangedType.ItemAdded;
+					int at = -1;
+					for (int i = rows.Fixed; i < rows.List.Count; i++)
+					{
+						Row r = rows.List[i];
+						if (r.DataIndex < 0) continue;
+						if (at < 0 && r.DataIndex >= e.NewIndex) at = i;
+						if (r.DataIndex > e.NewIndex || (added && r.DataIndex == e.NewIndex)) r.DataIndex += added ? 1 : -1;
+					}
+					if (added)
+						rows.List.Insert(at < 0 ? rows.List.Count : at, new Row(this) { DataIndex = e.NewIndex });
+					else if (at >= 0 && rows.List[at].DataIndex == e.NewIndex)
+						rows.List.RemoveAt(at);
+					RowsChanged();
 					break;
 				case ListChangedType.PropertyDescriptorAdded:
 				case ListChangedType.PropertyDescriptorChanged:
@@ -769,6 +788,8 @@ namespace C1.Win.C1FlexGrid
 		{
 			EnsureLayout();
 			int x = scrollX, y = scrollY;
+			if (row >= 0 && row < scrollRowStart) y = 0;       // a fixed cell: back to the top
+			if (col >= 0 && col < cols.Fixed) x = 0;
 			if (row >= scrollRowStart && row < rows.Count)
 			{
 				int top = rowTop[row] - fixedH, bottom = rowTop[row] + rowH[row] - viewH;
@@ -1418,7 +1439,13 @@ namespace C1.Win.C1FlexGrid
 			if (r < 0 || c < 0) return;
 			downRow = r;
 			downCol = c;
-			if (r < rows.Fixed) return;                       // header: sorting happens on mouse up
+			if (r < rows.Fixed)
+			{
+				// header: sorting happens on mouse up; in column mode the click selects the column
+				if (selectionMode == SelectionModeEnum.Column && c >= cols.Fixed && rows.Count > rows.Fixed)
+					SetSelection(rows.Fixed, c, rows.Count - 1, c, false, false);
+				return;
+			}
 			if (c < cols.Fixed)
 			{
 				if (AllowDragging == AllowDraggingEnum.Rows || AllowDragging == AllowDraggingEnum.Both)
@@ -1650,6 +1677,16 @@ namespace C1.Win.C1FlexGrid
 		}
 
 		#endregion
+
+		protected override void Dispose(bool disposing)
+		{
+			if (disposing && bindingList != null)
+			{
+				bindingList.ListChanged -= OnListChanged;
+				bindingList = null;
+			}
+			base.Dispose(disposing);
+		}
 
 		#region ISupportInitialize
 

@@ -8,12 +8,6 @@ using System.Drawing;
 using System.Globalization;
 using System.Windows.Forms;
 
-namespace C1.Win.C1FlexGrid.Util
-{
-	/// <summary>Placeholder so that `using C1.Win.C1FlexGrid.Util;` compiles.</summary>
-	internal static class UtilNamespace { }
-}
-
 namespace C1.Win.C1FlexGrid.Util.BaseControls
 {
 	/// <summary>Border of the grid control as a whole.</summary>
