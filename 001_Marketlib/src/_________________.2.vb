@@ -259,6 +259,14 @@ Public Class Работа_с_фильтром
     End Sub
 
     ''' <summary>
+    ''' Closing checks only the fields on show: Mono validates every child of a closing form, also the
+    ''' hidden editors of the other kinds of field, whose Validating handlers refuse their empty text.
+    ''' </summary>
+    Public Overrides Function ValidateChildren() As Boolean
+        Return ValidateChildren(ValidationConstraints.Visible Or ValidationConstraints.Selectable)
+    End Function
+
+    ''' <summary>
     ''' Loads the chosen saved filter into the session (spid): "по умолчанию" the user's default filter
     ''' of this form (without one, no conditions), "последний" keeps the conditions as they are, any
     ''' other name the filter stored under its code. The tree is rebuilt and the right-hand panel

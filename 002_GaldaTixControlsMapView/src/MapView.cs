@@ -1254,6 +1254,7 @@ namespace GaldaTix.Controls.MapView
         /// <param name="e">Информация об событий</param>
         protected override void OnMouseUp(MouseEventArgs e)
         {
+            bool scrolled = _isMoving;
             _isMoving = false;
             if (!_isMousePressDown)
                 return;
@@ -1273,6 +1274,10 @@ namespace GaldaTix.Controls.MapView
             }
             _validCacheBitmap = false;
             Redraw();
+            // A finished pan is reported as a scroll at the same zoom, so the host may switch to a
+            // sharper map under the new view.
+            if (scrolled && _zoomChanging != null)
+                _zoomChanging(this, new MapViewZoomChangingEventArgs(ZoomFactor, ZoomFactor, MapViewZoomType.MapScroll));
         }
 
         /// <summary>

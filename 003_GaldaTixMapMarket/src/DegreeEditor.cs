@@ -456,8 +456,6 @@ namespace GaldaTix.MapMarket {
         /// </summary>
         /// <param name="e">Event arguments.</param>
         protected override void OnLeave(EventArgs e) {
-            base.OnLeave(e);
-
             // After Escape nothing is written back, and only the pending key is reset.
             if (!this.canceled) {
                 // Ошибка валидации градусной части координат 
@@ -496,6 +494,8 @@ namespace GaldaTix.MapMarket {
             // a stale keystroke.
             this.currentPendingKey = (char)0;
             this.Visible = false;
+            // Leave is raised after the value is written, so its handler reads the new value.
+            base.OnLeave(e);
         }
 
         /// <summary>

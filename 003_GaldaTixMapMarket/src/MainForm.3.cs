@@ -204,8 +204,7 @@ namespace GaldaTix.MapMarket
 		{
 			bool ret = true;
 			// MAX over the route sheet's documents plus one, so added documents go after every
-			// existing stop. ExecuteScalar returns null when the sheet has no linked documents,
-			// and the cast then throws.
+			// existing stop; a sheet with no linked or no sequenced documents counts as 0.
 			int seq = MListMaxSequenceValue(codMList) + 1;
 
 			using (var cmd = MarketDB.CreateSqlCommand())
@@ -337,7 +336,7 @@ namespace GaldaTix.MapMarket
 				// comes back.
 				cmd.CommandText = "SELECT     MAX(Очередность) AS max FROM         Документы WITH (nolock) GROUP BY [Код связи с маршрутным листом] HAVING      ([Код связи с маршрутным листом] = @кодСвязиСМаршрутнымЛистом)";
 				cmd.Parameters.AddWithValue("@кодСвязиСМаршрутнымЛистом", idMList);
-				return (int)cmd.ExecuteScalar();
+				return cmd.ExecuteScalar() as int? ?? 0;
 			}
 		}
 

@@ -341,7 +341,7 @@ namespace GaldaTix.MapMarket
                     }
 
                     // Within the same sheet, only a drop onto a document reorders. A drop onto the
-                    // sheet row itself changes nothing, but the source cleanup below still runs.
+                    // sheet row itself changes nothing, and the document stays in its sheet.
                     if (dstNode.Row.Equals(srcMlist.Row))
                     {
                         // внутри одного МЛ
@@ -363,7 +363,7 @@ namespace GaldaTix.MapMarket
             };
 
             // Учитывая все выше сказанное и отработанное, если в srcMList осталась одна, но в таблице нужно подменить MListDelete/MListSumm
-            if (srcMlist.Children == 1)
+            if (srcMlist.Children == 1 && !dstNode.Row.Equals(srcMlist.Row))
                 MListDelete(srcCodMlist);
             else
                 MListSumm(srcCodMlist, (int)srcMlist.GetNode(NodeTypeEnum.Parent).Row[10]);

@@ -134,7 +134,8 @@ namespace MarketServer
 				"FROM [" + t + "] x LEFT JOIN Документы d ON d.[Код документа] = x.[Код документа]").Rows)
 			{
 				if (r[1] == null) { error = "Документ " + r[0] + " не найден"; return ids; }
-				if (r[3] != null && ToInt(r[3]) != sheet) { error = "Документ № " + r[2] + " уже включен в маршрутный лист"; return ids; }
+				// A document of another sheet moves to this one (the program deletes or re-sums the old sheet); a sheet itself can't
+				if (r[3] != null && ToInt(r[3]) == ToInt(r[0])) { error = "Документ № " + r[2] + " является маршрутным листом"; return ids; }
 				ids.Add(ToInt(r[0]));
 			}
 			if (ids.Count == 0) error = "Не выбраны документы";

@@ -86,7 +86,7 @@ CREATE TABLE [Аналитики в формах] ([Наименование ф�
 CREATE TABLE Фильтр ([Код записи] integer PRIMARY KEY, spid int NOT NULL, [Код аналитики] int NOT NULL, Код int NOT NULL DEFAULT 0,
 	Наименование nvarchar(255), Знак nvarchar(2) NOT NULL DEFAULT '=', Значение1 nvarchar(255), Значение2 nvarchar(255),
 	[Код стадии выполнения заказа] int NOT NULL DEFAULT 0, Ограничения bit NOT NULL DEFAULT 0);
-CREATE TABLE Фильтр_в_формах ([Код фильтра в форме] integer PRIMARY KEY, [Наименование формы] nvarchar(100) NOT NULL,
+CREATE TABLE Фильтр_в_формах ([Код фильтра в форме] integer PRIMARY KEY AUTOINCREMENT, [Наименование формы] nvarchar(100) NOT NULL,
 	[Наименование фильтра] nvarchar(100) NOT NULL, [Имя пользователя] nvarchar(128) NOT NULL,
 	[По умолчанию] bit NOT NULL DEFAULT 0, Общедоступный bit NOT NULL DEFAULT 0);
 CREATE TABLE Фильтр_в_формах_строки ([Код фильтра в форме] int NOT NULL, [Код аналитики] int NOT NULL, Код int NOT NULL DEFAULT 0,

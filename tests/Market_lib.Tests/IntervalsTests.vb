@@ -22,7 +22,7 @@ Public Class IntervalsTests
             Case "неделя" : expected = {Monday(today), Monday(today).AddDays(6)}
             Case "декада" : expected = {decadeStart, If(decadeStart.Day = 21, New Date(today.Year, today.Month, Date.DaysInMonth(today.Year, today.Month)), decadeStart.AddDays(9))}
             Case "месяц" : expected = {New Date(today.Year, today.Month, 1), today}
-            Case "квартал" : expected = {New Date(today.Year, (today.Month - 1) \ 3 * 3 + 1, 1), today}
+            Case "квартал" : expected = {New Date(today.Year, ((today.Month - 1) \ 3) * 3 + 1, 1), today}
             Case "год" : expected = {New Date(today.Year, 1, 1), today}
         End Select
 
