@@ -308,6 +308,8 @@ Public Class Работа_с_таблицей
             cmd.ExecuteNonQuery()
         End Using
         Init_Список(False, 0)
+        ' The first row may stand where the deleted one stood, raising no AfterSelChange: its editors are loaded here.
+        Переход_на_запись()
     End Sub
 
     Private Sub duplicateButton_Click(sender As Object, e As EventArgs) Handles duplicateButton.Click

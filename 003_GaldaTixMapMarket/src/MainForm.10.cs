@@ -36,10 +36,10 @@ namespace GaldaTix.MapMarket {
       if (!isDelete) return;
       string dayName = (string)hitRow["День недели"];
       if (AskBox.ShowYesNo(false, "Удалить все посещения из '{0}'?", dayName) == DialogResult.No) return;
-      // Each job is deleted one by one, and the list is refreshed once after the loop.
+      // The day is taken off each job one by one, and the list is refreshed once after the loop.
       foreach (Row row in GetSWNodeRows(hitNode)) {
         AgentScheduleJob job = (AgentScheduleJob)row.UserData;
-        ScheduleJobDelete(job.КодЗадания);
+        RemoveWeekDaysFromScheduleJob(job, new[] { dayName });
       }
       RefreshAgentsScheduleJobs(true);
     }
@@ -120,6 +120,8 @@ namespace GaldaTix.MapMarket {
 
     private void btnRefreshScheduleAgents_Click(object sender, EventArgs e) {
       _agentByUserTable.Refresh();
+      // Mono's combo box does not follow its list's position after the reload.
+      cbxScheduleAgents.SelectedIndex = cbxScheduleAgents.BindingContext[_agentByUserTable].Position;
       RefreshAgentsScheduleJobs(false);
     }
 

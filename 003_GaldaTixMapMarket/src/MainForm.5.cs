@@ -244,7 +244,7 @@ namespace GaldaTix.MapMarket
 		{
 			foreach (MapViewItem item in mapView.Items)
 			{
-				if (посещенияSequenceOperations.ContainItem((MapViewWorkItem)item) == false)
+				if (!(item is MapViewWorkItem) || посещенияSequenceOperations.ContainItem((MapViewWorkItem)item) == false)
 					item.Visible = false;
 			}
 		}

@@ -576,6 +576,7 @@ namespace GaldaTix.MapMarket
             SetMapViewWarehousesProps(true, MapViewClientItemDrawMode.CrossAndText, ChangeItemsPropsFlags.All);
             EnableDisableGlobal();
             grdWarehouses_SelChange(grdWarehouses, new EventArgs());
+            UpdateTabWarehouseVisibility();
         }
 
         private void TabPageWarehouse_Leave(object sender, DockingTabLeaveEventArgs e)

@@ -411,6 +411,35 @@ namespace GaldaTix.MapMarket
 			UpdateTabClientVisibility();
 		}
 
+		private void button1_Click(object sender, EventArgs e)
+		{
+			using (var filterDialog = new Market_lib.Работа_с_фильтром(this, MarketDB.Connection, WarehouseSpid))
+			{
+				filterDialog.myfilter.Наименование_формы = FormName_WarehouseList;
+				filterDialog.myfilter.spid = WarehouseSpid;
+				filterDialog.myfilter.Сохраненный_фильтр = string.Empty;
+				filterDialog.ShowDialog();
+			}
+
+			rS_Список_складов_для_картыTableAdapter.Fill(marketDataSet.RS_Список_складов_для_карты, WarehouseSpid);
+			UpdateTabWarehouseVisibility();
+		}
+
+		private void UpdateTabWarehouseVisibility()
+		{
+			mapView.BeginUpdate();
+			SetMapViewWarehousesProps(warehouse => warehouse.Visible = false);
+			for (var i = grdWarehouses.Rows.Fixed; i < grdWarehouses.Rows.Count; i++)
+			{
+				var warehouse = GetWarehouseItemById((int)grdWarehouses[i, "Код склада"]);
+				if (warehouse != null)
+				{
+					warehouse.Visible = true;
+				}
+			}
+			mapView.EndUpdate();
+		}
+
 		private void UpdateTabClientVisibility()
 		{
 			mapView.BeginUpdate();
@@ -554,7 +583,7 @@ namespace GaldaTix.MapMarket
 
 			foreach (Row row in grdClients.Rows)
 			{
-				if (((DataRowView)row.DataSource).Row == _tabPageClientCurrentDataRow)
+				if (row.DataSource != null && ((DataRowView)row.DataSource).Row == _tabPageClientCurrentDataRow)
 				{
 					row.Selected = true;
 				}
@@ -605,7 +634,7 @@ namespace GaldaTix.MapMarket
 
 			foreach (Row row in grdWarehouses.Rows)
 			{
-				if (((DataRowView)row.DataSource).Row == _tabPageWarehouseCurrentDataRow)
+				if (row.DataSource != null && ((DataRowView)row.DataSource).Row == _tabPageWarehouseCurrentDataRow)
 				{
 					row.Selected = true;
 				}

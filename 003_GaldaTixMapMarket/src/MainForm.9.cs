@@ -660,7 +660,7 @@ namespace GaldaTix.MapMarket {
 				ActiveAgentCOTable.EndDate = rangeDatesAgentsOrders.EndDate;
 
 				ActiveAgentCOTable.Refresh();
-				FillGridAgentOrders();
+				RefreshAgentOrders();
 			}
 		}
 		#endregion
@@ -729,7 +729,7 @@ namespace GaldaTix.MapMarket {
 			if (dr == System.Windows.Forms.DialogResult.No) {
 				return;
 			}
-			ScheduleJobDelete(((AgentScheduleJob)hitRow.UserData).КодЗадания);
+			RemoveWeekDaysFromScheduleJob((AgentScheduleJob)hitRow.UserData, new[] { weekday });
 			RefreshAgentsScheduleJobs(true);
 		}
 		#endregion

@@ -873,6 +873,7 @@ namespace GaldaTix.MapMarket
             this.button1.Size = new System.Drawing.Size(34, 31);
             this.button1.TabIndex = 2;
             this.button1.UseVisualStyleBackColor = true;
+            this.button1.Click += new System.EventHandler(this.button1_Click);
             // 
             // tabPageSettings
             // 

@@ -112,7 +112,7 @@ namespace MapMarket.Tests
 				f.boxWatch.Tick += f.AnswerBoxes;
 				f.boxWatch.Start();
 				Application.ThreadException += f.OnThreadException;
-				f.Form = new MainForm(new SingleInstance(), f.Db) { StartPosition = FormStartPosition.Manual, Location = Point.Empty, Size = new Size(1200, 900) };
+				f.Form = new MainForm(new SingleInstance(), f.Db);
 				f.Form.Show();
 				Pump();
 				return f;

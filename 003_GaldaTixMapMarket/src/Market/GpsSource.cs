@@ -154,7 +154,7 @@ namespace GaldaTix.MapMarket.Market
         internal GpsSource(DateTime time, TableItem source, GpsSourceType sourceType, GeoPoint position)
             : this(time, source, sourceType)
         {
-            GpsItem = new MapViewGpsItem(position, this, MapViewItemFilter.GpsItem);
+            GpsItem = new MapViewGpsItem(position, this, MapViewItemFilter.GpsItem) { Visible = false };
         }
 
         /// <summary>

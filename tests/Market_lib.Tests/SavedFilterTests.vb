@@ -1,0 +1,142 @@
+Imports System.Data.SqlClient
+Imports System.Linq
+Imports C1.Win.C1FlexGrid
+
+''' <summary>
+''' Saved filters of Работа_с_фильтром opened as MapMarket opens it for its partner list, on the
+''' database server stand-in: saving the session's conditions under a name and loading them back by
+''' choosing it, and the saved-filters editor (Работа_с_таблицей) the dialog opens. Its modal windows
+''' and message boxes are answered from a timer.
+''' </summary>
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class SavedFilterTests
+    Const ClientForm As String = "MapMarket.Список партнеров"
+    Private server As MapMarket.Tests.ServerFixture
+    Private db As GaldaTix.Internal.MarketDB
+
+    <OneTimeSetUp>
+    Public Sub Start()
+        server = MapMarket.Tests.ServerFixture.Start(
+            "INSERT INTO Партнеры ([Код партнера], [Наименование партнера], longitude, latitude) VALUES (1, N'Альфа', 30.1, 59.9), (2, N'Бета', 30.2, 59.8);")
+        db = server.OpenMarketDB()
+    End Sub
+
+    <OneTimeTearDown>
+    Public Sub [Stop]()
+        If db IsNot Nothing Then db.Dispose()
+        If server IsNot Nothing Then server.Dispose()
+    End Sub
+
+    Private Function Scalar(ByVal sql As String) As Object
+        Using cmd As New SqlCommand(sql, db.Connection)
+            cmd.Parameters.AddWithValue("@form", ClientForm)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Private Function Partners(ByVal spid As Integer) As String
+        Dim result As New Collections.Generic.List(Of String)
+        Using cmd As New SqlCommand("RS_Список_партнеров_для_карты", db.Connection)
+            cmd.CommandType = Data.CommandType.StoredProcedure
+            cmd.Parameters.AddWithValue("@spid", spid)
+            Using rdr = cmd.ExecuteReader()
+                While rdr.Read()
+                    result.Add(CStr(rdr("Код партнера")))
+                End While
+            End Using
+        End Using
+        Return String.Join(" ", result)
+    End Function
+
+    Private Shared Function Find(Of T As Control)(ByVal f As Control, ByVal name As String) As T
+        Return CType(f.Controls.Find(name, True)(0), T)
+    End Function
+
+    ''' <summary>The filter dialog for the partner list, shown on the session's spid.</summary>
+    Private Function OpenDialog(ByVal owner As Form) As Market_lib.Работа_с_фильтром
+        Dim dlg As New Market_lib.Работа_с_фильтром(owner, db.Connection, db.Spid)
+        dlg.myfilter.Наименование_формы = ClientForm
+        dlg.myfilter.spid = db.Spid
+        dlg.myfilter.Сохраненный_фильтр = String.Empty
+        dlg.Show()
+        Return dlg
+    End Function
+
+    ''' <summary>
+    ''' Gives the window of type T to act once it is open, and answers message boxes with Yes (from a
+    ''' second timer: a timer does not tick again while its handler waits in a modal box).
+    ''' </summary>
+    Private Shared Function Answer(Of T As Form)(ByVal act As Action(Of T)) As ComponentModel.Container
+        Dim boxType = GetType(MessageBox).GetNestedType("MessageBoxForm", Reflection.BindingFlags.NonPublic)
+        Dim timers As New ComponentModel.Container
+        Dim forms As New Windows.Forms.Timer With {.Interval = 100}, boxes As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler forms.Tick,
+            Sub()
+                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.Visible)
+                If f Is Nothing Then Return
+                forms.Stop()
+                act(f)
+            End Sub
+        AddHandler boxes.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.GetType() Is boxType).ToList()
+                    f.DialogResult = DialogResult.Yes
+                Next
+            End Sub
+        timers.Add(forms)
+        timers.Add(boxes)
+        forms.Start()
+        boxes.Start()
+        Return timers
+    End Function
+
+    <Test, Timeout(60000)>
+    Public Sub SavedFilterIsRestoredByItsCode()
+        Using owner As New Form, dlg = OpenDialog(owner)
+            Dim saved = Find(Of C1.Win.C1List.C1Combo)(dlg, "Сохраненные_фильтры")
+            saved.Text = "по умолчанию"
+            Dim tree = Find(Of C1FlexGrid)(dlg, "Дерево")
+            tree.Row = tree.FindRow("По партнерам", 0, 0, False, True, False)
+            Dim list = Find(Of C1FlexGrid)(dlg, "Список")
+            list.Rows(list.FindRow("Бета", 1, 1, False, True, False)).Selected = True
+            ' "Запись фильтра" on "по умолчанию" asks Новая_запись for the new filter's name.
+            Using Answer(Of Market_lib.Новая_запись)(
+                    Sub(f)
+                        Find(Of TextBox)(f, "Наименование").Text = "Только Бета"
+                        Find(Of Button)(f, "Запись_фильтра").PerformClick()
+                    End Sub)
+                Find(Of Button)(dlg, "Запись_фильтра").PerformClick()
+            End Using
+            Assert.AreEqual("Только Бета", saved.Text)
+            saved.Text = "по умолчанию"
+            Assert.AreEqual("1 2", Partners(db.Spid))
+            saved.Text = "Только Бета"
+            Assert.AreEqual("2", Partners(db.Spid))
+            dlg.Close()
+            Assert.AreEqual(Scalar("SELECT [Код фильтра в форме] FROM Фильтр_в_формах WHERE [Наименование фильтра] = N'Только Бета'"), dlg.CodFilter)
+        End Using
+    End Sub
+
+    <Test, Timeout(60000)>
+    Public Sub SavedFiltersAreRenamedAndDeletedInTheEditor()
+        Scalar("INSERT INTO Фильтр_в_формах ([Наименование формы], [Наименование фильтра], [Имя пользователя]) VALUES (@form, N'Старый', dbo.Пользователь()), (@form, N'Лишний', dbo.Пользователь())")
+        Using owner As New Form, dlg = OpenDialog(owner)
+            Using Answer(Of Market_lib.Работа_с_таблицей)(
+                    Sub(f)
+                        ' Rename one (committed when the name box is validated), then delete the other.
+                        Dim grid = Find(Of C1FlexGrid)(f, "Список")
+                        grid.Row = grid.FindRow("Старый", 1, 1, False, True, False)
+                        Find(Of TextBox)(f, "Наименование").Text = "Новый"
+                        f.ValidateChildren()
+                        grid.Row = grid.FindRow("Лишний", 1, 1, False, True, False)
+                        Find(Of Button)(f, "Удалить").PerformClick()
+                        Find(Of Button)(f, "Выход").PerformClick()
+                    End Sub)
+                Find(Of Button)(dlg, "Работа_с_сохраненными_фильтрами").PerformClick()
+            End Using
+            Dim names = CType(Find(Of C1.Win.C1List.C1Combo)(dlg, "Сохраненные_фильтры").DataSource, Data.DataTable).Rows.Cast(Of Data.DataRow)().Select(Function(r) CStr(r("Наименование")))
+            Assert.That(names, Has.Member("Новый").And.No.Member("Старый").And.No.Member("Лишний"))
+        End Using
+    End Sub
+
+End Class
