@@ -1,0 +1,401 @@
+// Jobs of the «Транспорт» tab (W0-W14) and the main-menu selection items, run through MainForm's own
+// handlers against the server stand-in: documents grid, route-sheet tree, drags, pop-ups, sequence mode.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using C1.Win.C1FlexGrid;
+using GaldaTix.Controls.MapView;
+using GaldaTix.MapMarket;
+using NUnit.Framework;
+
+namespace MapMarket.Tests
+{
+	[TestFixture, Timeout(30000)]
+	public class WorkTabTests
+	{
+		const BindingFlags Any = BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance | BindingFlags.Static;
+		AppFixture app;
+
+		[TearDown]
+		public void Close() { if (app != null) app.Dispose(); app = null; }
+
+		/// <summary>Opens the program on the «Транспорт» tab; extraSql runs after the common data.</summary>
+		C1FlexGrid Open(params string[] extraSql)
+		{
+			app = AppFixture.Open(extraSql);
+			Assert.IsTrue(app.Select("tabPageWork"));
+			return Tree;
+		}
+
+		C1FlexGrid Tree { get { return app.Get<C1FlexGrid>("grdWorkTransport"); } }
+		C1FlexGrid Docs { get { return app.Get<C1FlexGrid>("grdWorkDocuments"); } }
+
+		/// <summary>Expands every vehicle and sheet of the tree, as numpad + on each would.</summary>
+		void ExpandAll()
+		{
+			var g = Tree;
+			for (int r = g.Rows.Fixed; r < g.Rows.Count; r++)
+				if (g.Rows[r].Node.Level < 2)
+					g.Rows[r].Node.Expanded = true;
+		}
+
+		object Call(string method, params object[] args)
+		{
+			try { return typeof(MainForm).GetMethod(method, Any).Invoke(app.Form, args); }
+			catch (TargetInvocationException e) { throw e.InnerException; }
+		}
+
+		object Scalar(string sql)
+		{
+			using (var cmd = app.Db.CreateSqlCommand(sql))
+				return cmd.ExecuteScalar();
+		}
+
+		/// <summary>Tree rows as "level:text" (column 1), from the first data row.</summary>
+		string TreeText()
+		{
+			var g = Tree;
+			return string.Join(" ", Enumerable.Range(g.Rows.Fixed, g.Rows.Count - g.Rows.Fixed).Select(r => g.Rows[r].Node.Level + ":" + g[r, 1]));
+		}
+
+		string DocNumbers()
+		{
+			var g = Docs;
+			return string.Join(" ", Enumerable.Range(2, Math.Max(0, g.Rows.Count - 2)).Select(r => g[r, "№ док"]));
+		}
+
+		int TreeRow(string text) { var g = Tree; return Enumerable.Range(g.Rows.Fixed, g.Rows.Count - g.Rows.Fixed).First(r => Convert.ToString(g[r, 1]) == text); }
+		int DocRow(string number) { var g = Docs; return Enumerable.Range(2, g.Rows.Count - 2).First(r => Convert.ToString(g[r, "№ док"]) == number); }
+
+		/// <summary>Drops rows of a grid (source) on a cell of the target grid through the target's DragDrop handler.</summary>
+		void Drop(C1FlexGrid source, int firstRow, int count, C1FlexGrid target, int targetRow)
+		{
+			Type info = typeof(MainForm).GetNestedType("DragDropInfo", BindingFlags.NonPublic);
+			object ddi = Activator.CreateInstance(info, source, new DragDropRows(firstRow, count));
+			Rectangle cell = target.GetCellRect(targetRow, 1);
+			Point screen = target.PointToScreen(new Point(cell.X + cell.Width / 2, cell.Y + cell.Height / 2));
+			var e = new DragEventArgs(new DataObject(ddi), 0, screen.X, screen.Y, DragDropEffects.Move, DragDropEffects.Move);
+			Call(target.Name + "_DragDrop", target, e);
+			AppFixture.Pump();
+			ExpandAll();
+		}
+
+		/// <summary>Clicks the item with this text in the next pop-up menu shown (and closes it).</summary>
+		static void Choose(string text)
+		{
+			var t = new Timer { Interval = 50 };
+			t.Tick += delegate
+			{
+				var list = (List<WeakReference>)typeof(ToolStripManager).GetField("toolstrips", Any).GetValue(null);
+				foreach (var cms in list.ToArray().Select(w => w.Target).OfType<ContextMenuStrip>().Where(m => m.Visible))
+				{
+					t.Dispose();
+					ToolStripItem item = cms.Items.Cast<ToolStripItem>().FirstOrDefault(i => i.Text == text);
+					Assert.IsNotNull(item, "pop-up item " + text);
+					item.PerformClick();
+					cms.Close();
+					return;
+				}
+			};
+			t.Start();
+		}
+
+		void Key(Keys key)
+		{
+			Call("grdWorkTransport_KeyDown", Tree, new KeyEventArgs(key));
+			AppFixture.Pump();
+		}
+
+		const string Vehicle2 = "UPDATE Транспорт SET AT = 1 WHERE [Код транспорта] = 2";
+
+		MapView Map { get { return app.Get<MapView>("mapView"); } }
+
+		Point ItemPoint(MapViewItem item) { return Map.MapToClient(Map.Map.GeoPointToPoint(item.LongLat)); }
+
+		MapViewWorkItem Item(string text) { return Map.Items.Cast<MapViewItem>().OfType<MapViewWorkItem>().First(i => i.Text == text); }
+
+		void Mouse(string what, MouseButtons button, Point p)
+		{
+			typeof(MapView).GetMethod("OnMouse" + what, Any).Invoke(Map, new object[] { new MouseEventArgs(button, 1, p.X, p.Y, 0) });
+			AppFixture.Pump();
+		}
+
+		/// <summary>Saves the next file dialog shown under its proposed file name in this folder.</summary>
+		static void SaveIn(string folder)
+		{
+			var t = new Timer { Interval = 100 };
+			t.Tick += delegate
+			{
+				Form f = Application.OpenForms.Cast<Form>().FirstOrDefault(d => d.Visible && d.GetType().Name == "DialogForm");
+				if (f == null)
+					return;
+				t.Dispose();
+				var dlg = (FileDialog)f.GetType().GetField("owner", Any).GetValue(f);
+				typeof(FileDialog).GetMethod("SetFileAndDirectory", Any).Invoke(dlg, new object[] { Path.Combine(folder, dlg.FileName) });
+				f.Controls.OfType<Button>().First(b => b.Text == "Save").PerformClick();
+			};
+			t.Start();
+		}
+
+		void RightClick(int row)
+		{
+			Rectangle cell = Tree.GetCellRect(row, 1);
+			Call("grdWorkTransport_MouseClick", Tree, new MouseEventArgs(MouseButtons.Right, 1, cell.X + 5, cell.Y + 5, 0));
+			AppFixture.Pump();
+		}
+
+		TransportInfoForm Info { get { return (TransportInfoForm)typeof(MainForm).GetProperty("TransportInfo", Any).GetValue(app.Form); } }
+
+		[Test]
+		public void W0_OpenShowsDocumentsTreeAndColouredMap()
+		{
+			Open();
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6", TreeText());
+			Assert.AreEqual("Свободно", Tree[1, 0]);
+			Assert.AreEqual(1500f - 120f, Convert.ToSingle(Tree[1, 3]));
+			Assert.AreEqual("Всего", Docs[1, 1]);
+			Assert.AreEqual("М-4 Р-1 П-2 В-3", DocNumbers());
+			Assert.AreEqual(650.0, Convert.ToDouble(Docs[1, "Вес"]));
+			Assert.AreEqual(1, Item("Дельта").TransportData.TransportCount, "the sheet's client is coloured by its vehicle");
+			Assert.AreEqual(1, Item("Альфа").TransportData.NaklCount);
+			Assert.IsFalse(Item("Склад Северный").Visible, "a warehouse without documents is hidden");
+		}
+
+		[Test]
+		public void W1_RefreshReadsTheDateRange()
+		{
+			Open();
+			var range = app.Get<GaldaTix.Controls.RangeDatesInput>("rangeDatesDocuments");
+			range.StartDate = range.EndDate = AppFixture.Today.AddDays(-1);
+			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
+			Assert.AreEqual("0:А123ВС", TreeText());
+			Assert.AreEqual(1, Docs.Rows.Count);
+		}
+
+		[Test]
+		public void W2_FilterDialogRestrictsTheDocuments()
+		{
+			Open();
+			// The user picks the partner analytic, marks Бета and closes the dialog.
+			var t = new Timer { Interval = 100 };
+			t.Tick += delegate
+			{
+				var dlg = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.GetType().Name == "Работа_с_фильтром");
+				if (dlg == null)
+					return;
+				if (dlg.Tag == null)
+				{
+					dlg.Tag = 1;
+					var analytics = (C1FlexGrid)dlg.Controls.Find("Дерево", true)[0];
+					analytics.Row = analytics.FindRow("По партнерам", 0, 0, false, true, false);
+					var list = (C1FlexGrid)dlg.Controls.Find("Список", true)[0];
+					list.Rows[list.FindRow("Бета", 1, 1, false, true, false)].Selected = true;
+				}
+				((Button)dlg.Controls.Find("Выход", true)[0]).PerformClick();
+			};
+			t.Start();
+			Call("btnWorkDocumentFilter_Click", null, EventArgs.Empty);
+			t.Dispose();
+			Assert.AreEqual("П-2", DocNumbers());
+		}
+
+		[Test]
+		public void W3_InvoicesDroppedOnVehicleGoToTheChosenSheet()
+		{
+			var tree = Open();
+			ExpandAll();
+			Choose("МЛ-5");
+			Drop(Docs, DocRow("Р-1"), 2, tree, TreeRow("А123ВС"));
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:П-2 2:Р-6", TreeText());
+			Assert.AreEqual("М-4 В-3", DocNumbers());
+			Assert.AreEqual(1, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 2"));
+			Assert.AreEqual(420.0, Convert.ToDouble(Scalar("SELECT Вес FROM Документы WHERE [Код документа] = 5")));
+		}
+
+		[Test]
+		public void W3_NewSheetOnEmptyVehicle_InsertBeforeDocument_EmptySheet_Cancel()
+		{
+			// Sheet 7 of vehicle 2 has no linked documents at all (MAX(Очередность) is NULL).
+			var tree = Open(Vehicle2, "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Главный склад], [Код транспорта]) " +
+				"VALUES (7, N'МЛ-7', '" + AppFixture.Today.ToString("yyyy-MM-dd") + "', 5, 1, 2)");
+			ExpandAll();
+			Drop(Docs, DocRow("В-3"), 1, tree, TreeRow("МЛ-7"));
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:МЛ-7 2:В-3", TreeText());
+			// Dropped on document Р-6 (sequence 1), Р-1 takes its place before it.
+			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("Р-6"));
+			Assert.AreEqual(1, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
+			Assert.AreEqual(2, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 6"));
+			// A vehicle with sheets asks; cancelling the pop-up leaves everything as it was.
+			Choose("Отмена");
+			Drop(Docs, DocRow("П-2"), 1, tree, TreeRow("В456ЕК"));
+			Assert.AreEqual("М-4 П-2", DocNumbers());
+			Scalar("DELETE FROM Документы WHERE [Код документа] = 5");
+			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
+			// Vehicle 1 has no sheet now: the drop makes a new one without asking.
+			Drop(Docs, DocRow("П-2"), 1, tree, TreeRow("А123ВС"));
+			StringAssert.StartsWith("0:А123ВС 1:", TreeText());
+			StringAssert.Contains("2:П-2", TreeText());
+			CollectionAssert.IsEmpty(app.Messages);
+		}
+
+		[Test]
+		public void W4_MapSelectionFillsTheCurrentSheetWithPreview()
+		{
+			var tree = Open();
+			ExpandAll();
+			app.Get<ToolStripMenuItem>("mniSelectionModeRectangle").PerformClick();
+			Assert.AreEqual(MapViewSelectionMode.Rectangle, Map.SelectionMode);
+			tree.Select(TreeRow("МЛ-5"), 1);
+			Point a = ItemPoint(Item("Альфа"));
+			Mouse("Down", MouseButtons.Left, a - new Size(20, 20));
+			Mouse("Move", MouseButtons.Left, a + new Size(20, 20));
+			var wcv = Info.weightCapacityViewer;
+			Assert.IsTrue(wcv.Active);
+			Assert.AreEqual("Выделено: 1 ", wcv.BeforeText);
+			Assert.AreEqual(220f, wcv.Weight, "the sheet's 120 and Альфа's 100");
+			Assert.IsFalse(wcv.OverloadWeight);
+			Mouse("Up", MouseButtons.Left, a + new Size(20, 20));
+			ExpandAll();
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Assert.AreEqual(0, Map.SelectedItems.Count);
+		}
+
+		[Test]
+		public void W5_W6_SheetsMoveToAnotherVehicleAndMerge()
+		{
+			var tree = Open(Vehicle2);
+			ExpandAll();
+			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("В456ЕК"));
+			string sheet = Convert.ToString(tree[TreeRow("В456ЕК") + 1, 1]);
+			Drop(tree, TreeRow("А123ВС"), 1, tree, TreeRow("В456ЕК"));
+			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-6 1:" + sheet + " 2:Р-1", TreeText());
+			Drop(tree, TreeRow(sheet), 1, tree, TreeRow("МЛ-5"));
+			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 5"));
+		}
+
+		[Test]
+		public void W7_DocumentMovesReordersAndStaysOnItsOwnSheet()
+		{
+			var tree = Open(Vehicle2);
+			ExpandAll();
+			Choose("МЛ-5");
+			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
+			Drop(tree, TreeRow("Р-6"), 1, tree, TreeRow("Р-1"));
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1 0:В456ЕК", TreeText());
+			Drop(tree, TreeRow("Р-1"), 1, tree, TreeRow("В456ЕК"));
+			string sheet = Convert.ToString(tree[TreeRow("В456ЕК") + 1, 1]);
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:" + sheet + " 2:Р-1", TreeText());
+			// The only document dropped on its own sheet row leaves the sheet as it is.
+			Drop(tree, TreeRow("Р-6"), 1, tree, TreeRow("МЛ-5"));
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:" + sheet + " 2:Р-1", TreeText());
+		}
+
+		[Test]
+		public void W8_W9_DeleteKeyNumpadAndDragBack()
+		{
+			var tree = Open();
+			ExpandAll();
+			Choose("МЛ-5");
+			Drop(Docs, DocRow("Р-1"), 2, tree, TreeRow("А123ВС"));
+			tree.Select(TreeRow("А123ВС"), 1);
+			Key(Keys.Subtract);
+			Assert.IsTrue(tree.Rows[TreeRow("А123ВС")].Node.Collapsed);
+			Key(Keys.Add);
+			Assert.IsTrue(tree.Rows[TreeRow("А123ВС")].Node.Expanded);
+			tree.Select(TreeRow("П-2"), 1);
+			Key(Keys.Delete);
+			Assert.AreEqual("Исключить накладную из маршрутного листа", app.Messages.Last());
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Drop(tree, TreeRow("Р-1"), 1, Docs, 2);
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6", TreeText());
+			Assert.AreEqual("М-4 Р-1 П-2 В-3", DocNumbers());
+			app.Reply = DialogResult.No;
+			Drop(tree, TreeRow("МЛ-5"), 1, Docs, 2);
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6", TreeText());
+			app.Reply = DialogResult.Yes;
+			tree.Select(TreeRow("МЛ-5"), 1);
+			Key(Keys.Delete);
+			Assert.AreEqual("Расформировать маршрутный лист?", app.Messages.Last());
+			Assert.AreEqual("0:А123ВС", TreeText());
+			Assert.IsNull(Scalar("SELECT 1 FROM Документы WHERE [Код документа] = 5"));
+		}
+
+		[Test]
+		public void W10_ClientItemDraggedOntoAllocatedClientJoinsItsSheet()
+		{
+			Open();
+			ExpandAll();
+			Point to = Map.PointToScreen(ItemPoint(Item("Дельта")));
+			Call("mapView_DragDrop", Map, new DragEventArgs(new DataObject(Item("Альфа")), 0, to.X, to.Y, DragDropEffects.Move, DragDropEffects.Move));
+			AppFixture.Pump();
+			ExpandAll();
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Assert.AreEqual("М-4 П-2 В-3", DocNumbers());
+		}
+
+		[Test]
+		public void W11_W12_DeliveryOrderAndOziRoute()
+		{
+			var tree = Open();
+			ExpandAll();
+			Choose("МЛ-5");
+			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
+			Choose("Задать очередность развоза");
+			RightClick(TreeRow("МЛ-5"));
+			var form = (SequenceModeForm)typeof(MainForm).GetField("sequenceModeForm", Any).GetValue(app.Form);
+			Assert.IsFalse(Item("Бета").Visible, "items off the sheet are hidden");
+			Point p = ItemPoint(Item("Альфа"));
+			Call("mapView_MouseClick", Map, new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
+			Assert.AreEqual(2, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
+			((Button)form.Controls.Find("endButton", true)[0]).PerformClick();
+			AppFixture.Pump();
+			Assert.IsFalse((bool)typeof(MainForm).GetField("_sequenceMode", Any).GetValue(app.Form));
+			ExpandAll();
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1", TreeText());
+			string desktop = Path.Combine(Path.GetTempPath(), "wt-" + Guid.NewGuid().ToString("N"));
+			Directory.CreateDirectory(desktop);
+			SaveIn(desktop);
+			Choose("Экспорт точек развоза в Ozi .rt2...");
+			RightClick(TreeRow("МЛ-5"));
+			string path = Path.Combine(desktop, "Маршрутный лист МЛ-5 " + AppFixture.Today.ToString("ddMMyyy") + ".rt2");
+			try
+			{
+				string[] lines = File.ReadAllLines(path, System.Text.Encoding.GetEncoding(1251));
+				Assert.AreEqual("H1,OziExplorer CE Route2 File Version 1.0", lines[0]);
+				Assert.AreEqual("H3,Маршрут МЛ-5,,0", lines[2]);
+				StringAssert.StartsWith("W,Склад Северный,59.9", lines[3]);
+				StringAssert.StartsWith("W,1. Дельта,59.55", lines[4]);
+				StringAssert.StartsWith("W,2. Альфа,", lines[5]);
+				StringAssert.StartsWith("W,Склад Северный,", lines[6]);
+			}
+			finally { Directory.Delete(desktop, true); }
+		}
+
+		[Test]
+		public void W13_W14_Menu_InspectTooltipsInfoWindowSelectAllocated()
+		{
+			var tree = Open();
+			ExpandAll();
+			tree.Select(TreeRow("МЛ-5"), 1);
+			AppFixture.Pump();
+			Assert.AreEqual("<b>Пунктов разгрузки: </b>1   <b>Упаковок: </b>2", Info.lblPackAndUnloadCount.Text);
+			Call("mapView_ItemMouseEnter", Map, new MapViewItemMouseEnterEventArgs(Item("Дельта")));
+			var stt = app.Get<C1.Win.C1SuperTooltip.C1SuperTooltip>("sttMapItem");
+			var tip = (Form)typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", Any).GetValue(stt);
+			Assert.IsTrue(tip.Visible);
+			Call("mapView_ItemMouseLeave", Map, new MapViewItemMouseLeaveEventArgs(Item("Дельта")));
+			Assert.IsFalse(tip.Visible);
+			app.Get<ToolStripMenuItem>("mniInfoAboutSelected").PerformClick();
+			Assert.IsTrue(Info.Visible);
+			bool allocated = Item("Дельта").CanSelect;
+			app.Get<ToolStripMenuItem>("mniSelectAllocated").PerformClick();
+			Assert.AreEqual(!allocated, Item("Дельта").CanSelect);
+			Assert.AreEqual(!allocated, app.Get<ToolStripMenuItem>("mniSelectAllocated").Checked);
+		}
+	}
+}
