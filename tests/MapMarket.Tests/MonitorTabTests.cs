@@ -1,0 +1,462 @@
+// Jobs of the «Мониторинг», «Клиенты» and «Склады» tabs run from MainForm as the program wires them
+// (AppFixture): GPS tracks and live positions, Ozi track export/import/delete, partners' and
+// warehouses' list, search, Market filter and map positions.
+using System;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using C1.Win.C1FlexGrid;
+using GaldaTix.Controls.MapView;
+using GaldaTix.MapMarket;
+using GaldaTix.MapMarket.Market;
+using GaldaTix.MapMarket.Track;
+using NUnit.Framework;
+
+namespace MapMarket.Tests
+{
+	[TestFixture]
+	public class MonitorTabTests
+	{
+		AppFixture app;
+
+		[OneTimeSetUp]
+		public void Open() { app = AppFixture.Open(); }
+
+		[OneTimeTearDown]
+		public void Close() { if (app != null) app.Dispose(); }
+
+		[SetUp]
+		public void Clear() { app.Messages.Clear(); app.Reply = DialogResult.Yes; }
+
+		T Get<T>(string field) { return app.Get<T>(field); }
+		C1FlexGrid Gps { get { return Get<C1FlexGrid>("gridGpsDataSources"); } }
+		GpsSourceTable Sources { get { return Get<GpsSourceTable>("_gpsSourceTable"); } }
+
+		/// <summary>Calls a MainForm handler as its control's event would.</summary>
+		void Handler(string name, params object[] args)
+		{
+			typeof(MainForm).GetMethod(name, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(app.Form, args);
+			AppFixture.Pump();
+		}
+
+		/// <summary>A mouse gesture on a control through its own On... method.</summary>
+		static void Mouse(Control c, string on, MouseButtons button, Point p, int clicks = 1)
+		{
+			c.GetType().GetMethod(on, BindingFlags.NonPublic | BindingFlags.Instance, null, new[] { typeof(MouseEventArgs) }, null)
+				.Invoke(c, new object[] { new MouseEventArgs(button, clicks, p.X, p.Y, 0) });
+			AppFixture.Pump();
+		}
+
+		int Exec(string sql, params object[] args)
+		{
+			using (var cmd = app.Db.Connection.CreateCommand())
+			{
+				cmd.CommandText = sql;
+				for (int i = 0; i < args.Length; i++) cmd.Parameters.AddWithValue("@p" + i, args[i]);
+				return Convert.ToInt32(cmd.ExecuteScalar());
+			}
+		}
+
+		/// <summary>Runs action (which opens modal windows) while a timer does the steps in turn; each is retried until it returns true.</summary>
+		static int Modal(Action action, params Func<bool>[] steps)
+		{
+			int i = 0;
+			using (var t = new Timer { Interval = 150 })
+			{
+				t.Tick += delegate { if (i < steps.Length && steps[i]()) i++; };
+				t.Start();
+				action();
+			}
+			AppFixture.Pump();
+			return i;
+		}
+
+		/// <summary>A step answering a shown file dialog with path: the user goes to its folder, types its name and presses «Save/Open».</summary>
+		static Func<bool> FileDialog(FileDialog dialog, string path)
+		{
+			const BindingFlags any = BindingFlags.NonPublic | BindingFlags.Instance;
+			return () =>
+			{
+				var form = (Form)typeof(CommonDialog).GetField("form", any).GetValue(dialog);
+				if (form == null || !form.Visible) return false;
+				object view = typeof(FileDialog).GetField("mwfFileView", any).GetValue(dialog);
+				view.GetType().GetMethod("ChangeDirectory", any | BindingFlags.Public, null, new[] { typeof(object), typeof(string) }, null)
+					.Invoke(view, new object[] { null, Path.GetDirectoryName(path) });
+				((ComboBox)typeof(FileDialog).GetField("fileNameComboBox", any).GetValue(dialog)).Text = Path.GetFileName(path);
+				form.BeginInvoke((Action)(() => typeof(FileDialog).GetMethod("OnClickOpenSaveButton", any).Invoke(dialog, new object[] { null, EventArgs.Empty })));
+				return true;
+			};
+		}
+
+		/// <summary>Opens «Мониторинг» and picks the view (0 tracks, 1 last positions) and the sources (0 agents, 1 vehicles).</summary>
+		void OpenGps(int observeType, int source)
+		{
+			Assert.That(app.Select("tabPageGpsObserve"));
+			Get<ComboBox>("cbxObserveType").SelectedIndex = observeType;
+			Get<ComboBox>("cbxGpsDataSource").SelectedIndex = source;
+			AppFixture.Pump();
+		}
+
+		void SelectGpsRow(int row)
+		{
+			Gps.Select(row, 2, true);
+			AppFixture.Pump();
+		}
+
+		Point ItemPoint(MapViewItem item) { return app.MapView.MapToClient(app.MapView.Map.GeoPointToPoint(item.LongLat)); }
+
+		/// <summary>The text of the map's item tooltip, its runs joined by "|"; null when hidden.</summary>
+		string Tip()
+		{
+			const BindingFlags any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance;
+			object window = typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", any).GetValue(Get<object>("sttMapItem"));
+			if (window == null || !((Form)window).Visible) return null;
+			object layout = window.GetType().GetField("layout", any).GetValue(window);
+			var runs = new System.Collections.Generic.List<string>();
+			foreach (object block in (System.Collections.IEnumerable)layout.GetType().GetField("blocks", any).GetValue(layout))
+				foreach (object run in (System.Collections.IEnumerable)block.GetType().GetField("Runs").GetValue(block))
+					runs.Add((string)run.GetType().GetField("Text").GetValue(run));
+			return string.Join("|", runs);
+		}
+
+		[Test]
+		public void G0_G4_G5_TodaysAgentTrackIsListedShownWhenTickedAndDoubleClickShowsIt()
+		{
+			OpenGps(0, 0);
+			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
+			MapViewTrack track = Sources[0].Track;
+			Assert.That(app.MapView.Tracks.Contains(track) && !track.Visible && track.Count == 2);
+
+			Gps[1, "Активный"] = true; // the row's check box
+			AppFixture.Pump();
+			Assert.That(track.Visible);
+			Handler("selectDeselectGpsSources_ButtonClick", null, new GaldaTix.Controls.SelectDeselectButtonClickEventAgrs(GaldaTix.Controls.SelectDeselectButtonClickType.DeselectAll));
+			Assert.That(track.Visible, Is.False);
+
+			app.MapView.SetCenterMap(590, 510);
+			SelectGpsRow(1);
+			Cursor.Position = Gps.PointToScreen(new Point(Gps.Cols["Источник"].Left + 5, Gps.Rows[1].Top + 5));
+			Handler("gridGpsDataSources_DoubleClick", Gps, EventArgs.Empty);
+			Assert.That(app.MapView.VisibleGeoMapRectangle.Contains(track.GeoRectangle));
+		}
+
+		[Test]
+		public void G1_G9_LastPositionsFollowNewPointsEverySecondWithTooltip()
+		{
+			OpenGps(1, 0);
+			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
+			Assert.That(Gps.Cols["Время"].Visible && !Gps.Cols["Длина трека"].Visible && !Get<Control>("rangeDatesGpsSources").Enabled);
+			var items = app.MapView.Items.OfType<MapViewGpsItem>().ToList();
+			Assert.That(items.Select(i => i.GpsSource.Источник), Is.EqualTo(new[] { "Иванов И.И.", "А123ВС" }));
+			Assert.That(items[0].LongLat == AppFixture.Geo(200, 150));
+			Assert.That(items[0].Visible);
+			Assert.That(items[1].Visible, Is.False);
+			// Vehicles' positions show after switching the sources, without a reload.
+			Get<ComboBox>("cbxGpsDataSource").SelectedIndex = 1;
+			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "А123ВС" }));
+
+			Exec("INSERT INTO [Координаты коммуникаторов] ([Время записи], Latitude, Longitude, Смещение, [Код торгового агента], [Код транспорта]) " +
+				"VALUES (@p0, 59.7, 30.3, 10, 0, 1)", AppFixture.Today.AddHours(23));
+			try
+			{
+				var until = DateTime.Now.AddSeconds(3);
+				while (DateTime.Now < until && !app.MapView.Items.OfType<MapViewGpsItem>().Any(i => i.LongLat == AppFixture.Geo(300, 300)))
+					AppFixture.Pump();
+				MapViewGpsItem car = app.MapView.Items.OfType<MapViewGpsItem>().Single(i => i.GpsSource.SourceType == GpsSourceType.Транспорт);
+				Assert.That(car.LongLat, Is.EqualTo(AppFixture.Geo(300, 300)));
+				Assert.That(car.Visible);
+				Mouse(app.MapView, "OnMouseMove", MouseButtons.None, ItemPoint(car) + new Size(5, 5));
+				Assert.That(Tip(), Is.EqualTo("Транспорт|А123ВС|" + GaldaTix.Internal.Utils.DateTimeToString(AppFixture.Today.AddHours(23))));
+			}
+			finally
+			{
+				Exec("DELETE FROM [Координаты коммуникаторов] WHERE [Время записи] = @p0", AppFixture.Today.AddHours(23));
+				OpenGps(0, 0);
+			}
+		}
+
+		[Test]
+		public void G2_G3_G9_VehicleTracksAfterRefreshWithTheirRouteSheetClients()
+		{
+			OpenGps(0, 1);
+			Get<Button>("btnObserveRefresh").PerformClick();
+			AppFixture.Pump();
+			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "А123ВС" }));
+			Assert.That(app.Column("gridGpsDataSources", "Длина трека"), Is.EqualTo(new[] { string.Format("{0:0.00} км", 40) }));
+			Gps[1, "Активный"] = true;
+			AppFixture.Pump();
+			MapViewClientItem client = Sources[0].LiveClientItems.Single();
+			Assert.That(client.Id == 4 && client.Visible && client.DrawMode == MapViewClientItemDrawMode.Pie);
+			Mouse(app.MapView, "OnMouseMove", MouseButtons.None, ItemPoint(client));
+			Assert.That(Tip(), Is.EqualTo("Партнер|Дельта|Документов: |1|Номер(а):|Р-6"));
+			// The icon column draws the vehicle picture in its colour.
+			using (var bmp = new Bitmap(Gps.Width, Gps.Height))
+			{
+				Gps.DrawToBitmap(bmp, new Rectangle(Point.Empty, bmp.Size));
+				Rectangle cell = Gps.GetCellRect(1, 0);
+				Assert.That(Enumerable.Range(cell.Left, cell.Width).Any(x => bmp.GetPixel(x, cell.Top + cell.Height / 2).ToArgb() == Color.FromArgb(-16744448).ToArgb()));
+			}
+			Sources[0].Checked = false;
+			OpenGps(0, 0);
+			Get<Button>("btnObserveRefresh").PerformClick();
+		}
+
+		[Test, Timeout(60000)]
+		public void G6_G7_G8_TrackExportedImportedForAnotherAgentRefusedOverItselfAndDeleted()
+		{
+			OpenGps(0, 0);
+			// Files straight in the temporary folder: Mono's file dialogs remember the last folder for later runs.
+			string file = Path.Combine(Path.GetTempPath(), "mapmarket-" + Guid.NewGuid().ToString("N") + ".plt");
+			try
+			{
+				// Export: right-click the row, «Выгрузить...», save.
+				Rectangle cell = Gps.GetCellRect(1, 2);
+				Cursor.Position = Gps.PointToScreen(cell.Location + new Size(3, 3));
+				Mouse(Gps, "OnMouseDown", MouseButtons.Right, cell.Location + new Size(3, 3));
+				var menu = Get<ContextMenuStrip>("ctxGridGpsSource");
+				Assert.That(menu.Visible);
+				Assert.That(Get<ToolStripMenuItem>("GpsTrackUnloadToolStripMenuItem").Enabled);
+				menu.Close();
+				var sfd = Get<SaveFileDialog>("sfdExportOziTrack");
+				Assert.That(Modal(Get<ToolStripMenuItem>("GpsTrackUnloadToolStripMenuItem").PerformClick, FileDialog(sfd, file)), Is.EqualTo(1));
+				Assert.That(sfd.FileName, Is.EqualTo(file));
+				Assert.That(File.Exists(file));
+				string[] lines = File.ReadAllLines(file);
+				Assert.That(lines.Length, Is.EqualTo(8));
+				Assert.That(lines[5], Is.EqualTo("2"));
+				Assert.That(lines[6], Does.StartWith("59.8400000,30.2100000,1,0,"));
+
+				Assert.That(ImportTrack(file, 0), Is.EqualTo(5));
+				Assert.That(app.Messages.Single(), Does.StartWith("Обнаружено пересечение треков"));
+				app.Messages.Clear();
+				Assert.That(ImportTrack(file, 1), Is.EqualTo(3)); // the form closes itself
+				Assert.That(app.Messages, Is.EqualTo(new[] { "Трек загружен." }));
+				Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И.", "Петров П.П." }));
+				Assert.That(Exec("SELECT SUM(Смещение) FROM [Координаты коммуникаторов] WHERE [Код торгового агента] = 2"), Is.InRange(1200, 1300));
+
+				// Delete the imported track: right-click, «Удалить...», Yes.
+				cell = Gps.GetCellRect(2, 2);
+				Cursor.Position = Gps.PointToScreen(cell.Location + new Size(3, 3));
+				Mouse(Gps, "OnMouseDown", MouseButtons.Right, cell.Location + new Size(3, 3));
+				menu.Close();
+				app.Messages.Clear();
+				Get<ToolStripMenuItem>("GpsTrackDeleteToolStripMenuItem").PerformClick();
+				AppFixture.Pump();
+				Assert.That(app.Messages, Is.EqualTo(new[] { "Удалить трек торгового агента 'Петров П.П.'?" }));
+				Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
+				Assert.That(Exec("SELECT COUNT(*) FROM [Координаты коммуникаторов] WHERE [Код торгового агента] = 2"), Is.EqualTo(0));
+			}
+			finally
+			{
+				File.Delete(file);
+			}
+		}
+
+		/// <summary>«Загрузить...»: picks the file and agent index in OziLoadTrackForm and presses «Загрузить»; the steps done.</summary>
+		int ImportTrack(string file, int agent)
+		{
+			OziLoadTrackForm form = null;
+			Func<string, object> field = name => typeof(OziLoadTrackForm).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
+			return Modal(Get<ToolStripMenuItem>("GpsTrackLoadToolStripMenuItem").PerformClick,
+				() =>
+				{
+					form = Application.OpenForms.OfType<OziLoadTrackForm>().FirstOrDefault(f => f.Visible);
+					if (form == null) return false;
+					((ComboBox)field("cbxSourceType")).SelectedIndex = 0;
+					((ComboBox)field("cbxSource")).SelectedIndex = agent;
+					var browse = (Button)field("btnTrackFileNameBrowse");
+					form.BeginInvoke((Action)browse.PerformClick);
+					return true;
+				},
+				() => FileDialog((FileDialog)field("ofdOziTrackChoose"), file)(),
+				() =>
+				{
+					if (!form.TrackLoaded) return false;
+					var load = (Button)field("btnLoad");
+					form.BeginInvoke((Action)load.PerformClick);
+					return true;
+				},
+				() => app.Messages.Count > 0,
+				() =>
+				{
+					if (form.Visible) ((Button)field("btnCancel")).PerformClick();
+					return true;
+				});
+		}
+
+		// ---- «Клиенты», «Склады» ----
+
+		int Spid(string property) { return (int)typeof(MainForm).GetProperty(property, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(app.Form); }
+
+		/// <summary>Presses a filter button; the Market filter dialog gets the condition (analytic, code) under the list's spid and is closed.</summary>
+		void Filter(string button, string spid, int analytic, int code)
+		{
+			Assert.That(Modal(Get<Button>(button).PerformClick, () =>
+			{
+				Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "Работа_с_фильтром" && f.Visible);
+				if (dialog == null) return false;
+				Exec("DELETE FROM Фильтр WHERE spid = @p0", Spid(spid));
+				if (analytic != 0)
+					Exec("INSERT INTO Фильтр (spid, [Код аналитики], Код) VALUES (@p0, @p1, @p2)", Spid(spid), analytic, code);
+				dialog.Close();
+				return true;
+			}), Is.EqualTo(1));
+		}
+
+		/// <summary>Chooses the row of the grid whose code column holds id.</summary>
+		void Choose(string grid, string code, int id)
+		{
+			var g = Get<C1FlexGrid>(grid);
+			g.Select(Enumerable.Range(1, g.Rows.Count - 1).Single(r => (int)g[r, code] == id), 1);
+			AppFixture.Pump();
+		}
+
+		/// <summary>Centre of the map view in geo terms.</summary>
+		GeoPoint Centre { get { var r = app.MapView.VisibleGeoMapRectangle; return new GeoPoint((r.Left + r.Right) / 2, (r.Top + r.Bottom) / 2); } }
+
+		static void Near(GeoPoint a, GeoPoint b) { Assert.That(Math.Abs(a.Long - b.Long) + Math.Abs(a.Lat - b.Lat), Is.LessThan(0.005m), a + " vs " + b); }
+
+		/// <summary>The item is in view and, as far as the map can scroll (it is wider than the view), in its middle.</summary>
+		void Centred(MapViewItem item)
+		{
+			Assert.That(app.MapView.VisibleGeoMapRectangle.Contains(item.LongLat));
+			Assert.That(Math.Abs(Centre.Long - item.LongLat.Long), Is.LessThan(0.005m));
+		}
+
+		[Test]
+		public void C0_C1_C2_PartnerSearchedAndChosenInTheListIsCentredOnTheMap()
+		{
+			Assert.That(app.Select("tabPageClients"));
+			Get<TextBox>("txtClientsFilter").Text = "ЛЬ";
+			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Дельта" }));
+			Get<TextBox>("txtClientsFilter").Text = "*";
+			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.Empty);
+			Get<TextBox>("txtClientsFilter").Text = "";
+			Choose("grdClients", "Код партнера", 4);
+			var item = app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == 4);
+			Assert.That(item.Selected && item.Visible);
+			Centred(item);
+		}
+
+		[Test]
+		public void C3_C4_MarketFilterAndWorkListRestrictThePartnerListAndTheMap()
+		{
+			Assert.That(app.Select("tabPageWork"));
+			Assert.That(app.Select("tabPageClients"));
+			Filter("btnClientFilter", "ClientSpid", 1, 2);
+			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Бета" }));
+			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 2 }));
+			Filter("btnClientFilter", "ClientSpid", 0, 0);
+			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2, 3, 4 }));
+
+			// Partners of today's client documents (Р-1, П-2, В-3).
+			Get<CheckBox>("cbxWorkListRange").Checked = true;
+			AppFixture.Pump();
+			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Бета", "Гамма" }));
+			Get<CheckBox>("cbxWorkListRange").Checked = false;
+			AppFixture.Pump();
+			Assert.That(app.Column("grdClients", "Код партнера").Length, Is.EqualTo(4));
+		}
+
+		[Test]
+		public void C5_K2_ClickOnTheMapPlacesTheChosenPartnerAndWarehouseAfterAsking()
+		{
+			Assert.That(app.Select("tabPageClients"));
+			Choose("grdClients", "Код партнера", 2);
+			Point p = app.MapView.MapToClient(new Point(320, 230));
+			app.Reply = DialogResult.No;
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
+			Assert.That(Exec("SELECT COUNT(*) FROM Партнеры WHERE [Код партнера] = 2 AND longitude = 30.3"), Is.EqualTo(1));
+			app.Reply = DialogResult.Yes;
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
+			Assert.That(app.Messages, Is.EqualTo(new[] { "Переместить клиента?", "Переместить клиента?" }));
+			var item = app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == 2);
+			Near(item.LongLat, AppFixture.Geo(320, 230));
+			Assert.That(Get<C1FlexGrid>("grdClients")[Get<C1FlexGrid>("grdClients").RowSel, "Long"], Is.EqualTo(item.LongLat.Long));
+			Assert.That(Exec("SELECT COUNT(*) FROM Партнеры WHERE [Код партнера] = 2 AND abs(longitude - 30.32) < 0.002 AND abs(latitude - 59.77) < 0.002"), Is.EqualTo(1));
+
+			Assert.That(app.Select("tabPageWarehouse"));
+			Choose("grdWarehouses", "Код склада", 2);
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(new Point(320, 230)));
+			Assert.That(app.MapView.Items.OfType<MapViewWarehouseItem>().Single(i => i.Id == 2).LongLat, Is.EqualTo(item.LongLat));
+			Assert.That(Exec("SELECT COUNT(*) FROM Склады WHERE [Код склада] = 2 AND abs(longitude - 30.32) < 0.002"), Is.EqualTo(1));
+		}
+
+		[Test]
+		public void K0_K1_K3_WarehouseChosenIsCentredAndTheFilterButtonFiltersListAndMap()
+		{
+			Assert.That(app.Select("tabPageWarehouse"));
+			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
+			app.MapView.ZoomIn();
+			Choose("grdWarehouses", "Код склада", 1);
+			var item = app.MapView.Items.OfType<MapViewWarehouseItem>().Single(i => i.Id == 1);
+			Assert.That(item.Selected);
+			Centred(item);
+
+			Filter("button1", "WarehouseSpid", 7, 2);
+			Assert.That(app.Column("grdWarehouses", "Наименование склада"), Is.EqualTo(new[] { "Склад Южный" }));
+			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 2 }));
+			Assert.That(app.Select("tabPageClients") && app.Select("tabPageWarehouse"));
+			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 2 }));
+			Filter("button1", "WarehouseSpid", 0, 0);
+			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
+		}
+
+		[Test]
+		public void HeaderClickSortsPartnersAndWarehousesKeepingTheChosenRow()
+		{
+			foreach (var tab in new[] { "Clients", "Warehouses" })
+			{
+				Assert.That(app.Select(tab == "Clients" ? "tabPageClients" : "tabPageWarehouse"));
+				var grid = Get<C1FlexGrid>("grd" + tab);
+				string name = tab == "Clients" ? "Наименование партнера" : "Наименование склада";
+				grid.Select(1, 1);
+				object chosen = grid[1, name];
+				Rectangle header = grid.GetCellRect(0, grid.Cols[name].Index);
+				Point p = header.Location + new Size(5, 5);
+				Mouse(grid, "OnMouseDown", MouseButtons.Left, p);
+				Mouse(grid, "OnMouseUp", MouseButtons.Left, p);
+				Mouse(grid, "OnMouseDown", MouseButtons.Left, p);
+				Mouse(grid, "OnMouseUp", MouseButtons.Left, p);
+				Assert.That(grid[1, name], Is.Not.EqualTo(chosen));
+				Assert.That(grid[grid.Rows.Selected[0].Index, name], Is.EqualTo(chosen));
+			}
+		}
+
+		[Test, Timeout(120000)]
+		public void ProgressFormCancelStopsCreatingAMap()
+		{
+			string name = Path.Combine(Path.GetTempPath(), "mapmarket-" + Guid.NewGuid().ToString("N")), image = name + ".bmp", map = name + ".map";
+			try
+			{
+				using (var bmp = new Bitmap(3000, 3000))
+					bmp.Save(image, System.Drawing.Imaging.ImageFormat.Bmp);
+				Assert.That(app.Select("tabPageSettingsMap"));
+				MapSource before = app.MapView.Map;
+				bool shown = false;
+				Func<FileDialog> dialog = () => Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.GetType().Name == "DialogForm")
+					.Select(f => (FileDialog)f.GetType().GetField("owner", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f)).FirstOrDefault();
+				Assert.That(Modal(Get<Button>("btnCreateMap").PerformClick,
+					() => dialog() != null && FileDialog(dialog(), image)(),
+					() => dialog() is SaveFileDialog && FileDialog(dialog(), map)(),
+					() =>
+					{
+						ProgressForm progress = Application.OpenForms.OfType<ProgressForm>().FirstOrDefault(f => f.Visible);
+						if (progress == null) return false;
+						shown = true;
+						((Button)typeof(ProgressForm).GetField("btnCancel", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(progress)).PerformClick();
+						return true;
+					}), Is.EqualTo(3));
+				Assert.That(shown && !File.Exists(map));
+				Assert.That(app.MapView.Map, Is.SameAs(before));
+				Assert.That(Application.OpenForms.OfType<ProgressForm>(), Is.Empty);
+			}
+			finally
+			{
+				File.Delete(image);
+			}
+		}
+	}
+}
