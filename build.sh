@@ -8,11 +8,14 @@ dotnet build MapMarket.sln -nologo -v q -clp:ErrorsOnly
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/nunit.consolerunner/3.22.0/tools/nunit3-console.exe"
 tests=$(ls "$bin"/*.Tests.dll)
 rc=0
-xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" $tests --inprocess --noheader \
+# A fresh home for the run: Mono keeps file-dialog history and settings there.
+home=$(mktemp -d)
+HOME="$home" xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" $tests --inprocess --noheader \
     --result="$bin/TestResult.xml" || rc=$?
 python3 - "$bin/TestResult.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET
 r = ET.parse(sys.argv[1]).getroot()
 print(f"{r.get('passed')} passed, {r.get('failed')} failed")
 PY
+rm -rf "$home"
 exit $rc

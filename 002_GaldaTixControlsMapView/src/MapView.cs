@@ -1114,6 +1114,16 @@ namespace GaldaTix.Controls.MapView
         }
 
         /// <summary>
+        /// A finished move of a scroll bar is reported like a pan, as a scroll at the same zoom.
+        /// </summary>
+        protected override void OnScroll(ScrollEventArgs se)
+        {
+            base.OnScroll(se);
+            if (se.Type == ScrollEventType.EndScroll && _zoomChanging != null)
+                _zoomChanging(this, new MapViewZoomChangingEventArgs(ZoomFactor, ZoomFactor, MapViewZoomType.MapScroll));
+        }
+
+        /// <summary>
         /// Вызывает изменение размера <see cref="MapView"/>
         /// </summary>
         /// <param name="e">Информация об событий</param>

@@ -747,6 +747,12 @@ namespace GaldaTix.MapMarket
 
         private void TabPageSettings_Leave(object sender, DockingTabLeaveEventArgs e)
         {
+            // Changed binding points are asked about first, as when leaving the map sub-page.
+            if (IsControlPointChanged && _dockingSubTabSettingsSwitcher.DoLeaveOnCurrent())
+            {
+                e.CanLeave = false;
+                return;
+            }
             // Before leaving, the current map must be active. If it is not, the first active map
             // is loaded. If no map is active, leaving is blocked.
             if (mapView.Map != null && _mapInfo != null)

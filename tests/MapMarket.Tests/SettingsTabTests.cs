@@ -1,0 +1,403 @@
+// Jobs of the «Настройка» tab run through MainForm's own handlers against the server stand-in:
+// «Общие» (the settings grid), «Карта» (M1-M8: map files, binding, map list and switching),
+// «Транспорт» (T1-T3) and «Агенты» (R1-R2); file and colour dialogs are answered from a timer.
+using System;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using C1.Win.C1Command;
+using C1.Win.C1FlexGrid;
+using GaldaTix.Controls.MapView;
+using GaldaTix.Internal;
+using GaldaTix.MapMarket;
+using GaldaTix.MapMarket.Properties;
+using NUnit.Framework;
+
+namespace MapMarket.Tests
+{
+	[TestFixture, Timeout(30000)]
+	public class SettingsTabTests
+	{
+		const BindingFlags Any = BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance | BindingFlags.Static;
+		AppFixture app;
+
+		[TearDown]
+		public void Close() { if (app != null) app.Dispose(); app = null; }
+
+		void Open(string page)
+		{
+			app = AppFixture.Open();
+			Assert.IsTrue(app.Select(page));
+		}
+
+		object Call(string method, params object[] args)
+		{
+			try { return typeof(MainForm).GetMethod(method, Any).Invoke(app.Form, args); }
+			catch (TargetInvocationException e) { throw e.InnerException; }
+		}
+
+		T Field<T>(string name) { return (T)typeof(MainForm).GetField(name, Any).GetValue(app.Form); }
+
+		object Scalar(string sql)
+		{
+			using (var cmd = app.Db.CreateSqlCommand(sql))
+				return cmd.ExecuteScalar();
+		}
+
+		MapView Map { get { return app.MapView; } }
+		string MapName { get { return Path.GetFileName(((MapFile)Map.Map).FileName); } }
+		C1FlexGrid Points { get { return app.Get<C1FlexGrid>("grdControlPoints"); } }
+
+		static void On(Control c, string what, object args)
+		{
+			c.GetType().GetMethod("On" + what, Any, null, new[] { args.GetType() }, null).Invoke(c, new[] { args });
+		}
+
+		static void Mouse(Control c, string what, MouseButtons button, int x, int y)
+		{
+			On(c, "Mouse" + what, new MouseEventArgs(button, 1, x, y, 0));
+		}
+
+		/// <summary>Clicks (or double-clicks) a grid cell where the user would: the pointer over it, then the grid's handler.</summary>
+		void ClickCell(string grid, int row, string col, bool twice = false)
+		{
+			var g = app.Get<C1FlexGrid>(grid);
+			var r = g.GetCellRect(row, g.Cols[col].Index, true);
+			Cursor.Position = g.PointToScreen(new Point(r.X + r.Width / 2, r.Y + r.Height / 2));
+			Call(grid + (twice ? "_DoubleClick" : "_Click"), g, EventArgs.Empty);
+		}
+
+		/// <summary>Answers the next common dialogs (file, colour) in turn from a timer while act runs.</summary>
+		static void WithDialogs(Action act, params Action<CommonDialog>[] answers)
+		{
+			int next = 0;
+			CommonDialog last = null;
+			var t = new Timer { Interval = 100 };
+			t.Tick += delegate
+			{
+				Form f = Application.OpenForms.Cast<Form>().FirstOrDefault(x => x.Visible && x.GetType().Name == "DialogForm");
+				var d = f == null ? null : (CommonDialog)f.GetType().GetField("owner", Any).GetValue(f);
+				if (d != null && d != last && next < answers.Length)
+					answers[next++](last = d);
+			};
+			t.Start();
+			try { act(); }
+			finally { t.Dispose(); }
+			Assert.That(next, Is.EqualTo(answers.Length), "dialogs answered");
+		}
+
+		static Action<CommonDialog> FileName(string path)
+		{
+			return d =>
+			{
+				// The dialog starts in the folder last used, which an earlier test may have deleted.
+				object view = typeof(FileDialog).GetField("mwfFileView", Any).GetValue(d);
+				view.GetType().GetMethod("ChangeDirectory", new[] { typeof(object), typeof(string) }).Invoke(view, new object[] { null, Path.GetDirectoryName(path) });
+				((ComboBox)typeof(FileDialog).GetField("fileNameComboBox", Any).GetValue(d)).Text = path;
+				typeof(FileDialog).GetMethod("OnClickOpenSaveButton", Any).Invoke(d, new object[] { null, EventArgs.Empty });
+			};
+		}
+
+		static readonly Action<CommonDialog> Cancel = d => typeof(FileDialog).GetMethod("OnClickCancelButton", Any).Invoke(d, new object[] { null, EventArgs.Empty });
+
+		static Action<CommonDialog> PickColor(Color c)
+		{
+			return d =>
+			{
+				((ColorDialog)d).Color = c;
+				((Button)typeof(ColorDialog).GetField("okButton", Any).GetValue(d)).PerformClick();
+			};
+		}
+
+		/// <summary>An image of w x h in one colour saved as a file.</summary>
+		static string Image(string path, int w, int h)
+		{
+			using (var bmp = new Bitmap(w, h))
+			{
+				using (var g = Graphics.FromImage(bmp))
+					g.Clear(Color.FromArgb(120, 200, 90));
+				bmp.Save(path, path.EndsWith(".bmp") ? ImageFormat.Bmp : ImageFormat.Png);
+			}
+			return path;
+		}
+
+		/// <summary>
+		/// A second bound map beside the fixture's one: 600 x 520 over long 30.1-30.4, lat 59.9-59.64,
+		/// twice as sharp (long = 30.1 + x / 2000, lat = 59.9 - y / 2000).
+		/// </summary>
+		string SharperMap()
+		{
+			string dir = Path.GetDirectoryName(app.MapPath), path = Path.Combine(dir, "sharp.map");
+			MapFile.FromFile(Image(Path.Combine(dir, "sharp.png"), 600, 520), path, null, null).Dispose();
+			var cps = new ControlPointCollection();
+			Point[] xy = { new Point(0, 0), new Point(600, 0), new Point(0, 520), new Point(600, 520) };
+			for (int i = 0; i < xy.Length; i++)
+				cps[i] = new ControlPoint(xy[i], new GeoPoint(30.1m + xy[i].X / 2000m, 59.9m - xy[i].Y / 2000m), true);
+			using (var map = new MapFile(path))
+			using (var view = new MapView { Map = map })
+			{
+				view.ControlPoints = cps;
+				view.Map = null;
+			}
+			return path;
+		}
+
+		[Test]
+		public void General_GridEditIsSavedAndTakesEffect()
+		{
+			Open("tabPageSettingsApplication");
+			var grid = app.Get<PropertyGrid>("propertyGridSettings");
+			GridItem item = grid.SelectedGridItem;
+			while (item.Parent != null) item = item.Parent;
+			Func<string, GridItem> find = label => item.GridItems.Cast<GridItem>().SelectMany(c => c.GridItems.Cast<GridItem>()).First(g => g.Label == label);
+			GridItem quality = find("Качественное отображение карты"), select = find("Цвет текста выделеного");
+			Assert.That(Map.BestQualityDraw);
+
+			// The grid writes through the property's descriptor, as on an edit.
+			quality.PropertyDescriptor.SetValue(grid.SelectedObject, false);
+			select.PropertyDescriptor.SetValue(grid.SelectedObject, Color.Green);
+			Assert.That(Map.BestQualityDraw, Is.False);
+			Assert.That(Field<MapViewClientItemCommonPropertiesProxy>("_clientsPropertiesProxy").Properties.SelectedBrush.Color, Is.EqualTo(Color.Green));
+			Settings.Default.Reload();
+			Assert.That(Settings.Default.MapViewBesqQualityDraw, Is.False);
+			Assert.That(Settings.Default.ClientItemSelectColor, Is.EqualTo(Color.Green));
+		}
+
+		[Test]
+		public void M1_CreateMapFromImage_LoadsItUnbound()
+		{
+			Open("tabPageSettingsMap");
+			string dir = Path.GetDirectoryName(app.MapPath), image = Image(Path.Combine(dir, "city.bmp"), 300, 200);
+			var create = app.Get<Button>("btnCreateMap");
+			// A cancel at the save dialog does nothing.
+			WithDialogs(create.PerformClick, FileName(image), Cancel);
+			Assert.That(MapName, Is.EqualTo("test.map"));
+
+			WithDialogs(create.PerformClick, FileName(image), FileName(Path.Combine(dir, "city2.map")));
+			Assert.That(MapName, Is.EqualTo("city2.map"));
+			Assert.That(Map.Map.CanTransform, Is.False);
+			Assert.That(app.Get<Label>("lblMapSize").Text, Is.EqualTo("300 X 200"));
+			Assert.That(MapMarketSettings.Instance.LastMap, Is.EqualTo(Path.Combine(dir, "city2.map")));
+			Assert.That(Points[5, 1], Is.EqualTo(false));
+			Assert.That(Field<bool>("_disableMapSwitch"));
+			Assert.That(app.Messages, Is.Empty);
+
+			// Not an image: the error is shown and the map stays.
+			File.WriteAllText(image = Path.Combine(dir, "junk.bmp"), "no image");
+			WithDialogs(create.PerformClick, FileName(image), FileName(Path.Combine(dir, "junk.map")));
+			Assert.That(app.Messages.Single(), Does.StartWith("Не могу создать карту."));
+			Assert.That(MapName, Is.EqualTo("city2.map"));
+		}
+
+		[Test]
+		public void M2_M3_CloseAndOpenMapFile()
+		{
+			Open("tabPageSettingsMap");
+			app.Get<Button>("btnCloseMap").PerformClick();
+			Assert.That(Map.Map, Is.Null);
+			Assert.That(MapMarketSettings.Instance.LastMap, Is.Empty);
+			Assert.That(app.Get<Button>("btnBind").Visible && !app.Get<Button>("allowBindingButton").Visible);
+			Assert.That(app.Select("tabPageClients"), Is.False, "no binding, no leaving");
+
+			// Not a map file: the error names it and nothing is loaded.
+			string bad = Path.Combine(Path.GetDirectoryName(app.MapPath), "bad.map");
+			File.WriteAllText(bad, "no map");
+			WithDialogs(app.Get<Button>("btnOpenMap").PerformClick, FileName(bad));
+			Assert.That(Map.Map, Is.Null);
+			Assert.That(app.Messages.Single(), Does.StartWith("Не могу открыть карту " + bad));
+
+			WithDialogs(app.Get<Button>("btnOpenMap").PerformClick, FileName(app.MapPath));
+			Assert.That(MapName, Is.EqualTo("test.map"));
+			Assert.That(Map.Map.CanTransform);
+			Assert.That(app.Get<Label>("lblMapSize").Text, Is.EqualTo("600 X 520"));
+			Assert.That(MapMarketSettings.Instance.LastMap, Is.EqualTo(app.MapPath));
+		}
+
+		[Test]
+		public void M4_BindByControlPoints_DegreeEditor_AsksOnLeave()
+		{
+			Open("tabPageSettingsMap");
+			app.Get<Button>("allowBindingButton").PerformClick();
+			Assert.That(app.Messages.Single(), Does.StartWith("Подтвердите включение режима привязки карты."));
+			Assert.That(Map.WorkMode, Is.EqualTo(MapViewWorkMode.Binding));
+
+			// Point 5: its column, a click on the map, degrees typed in the editor, ticked active.
+			Points.Select(1, 5);
+			Assert.That(Map.SelectedIndexControlPoint, Is.EqualTo(4));
+			Map.TopLeftOffset = Point.Empty;
+			Mouse(Map, "Click", MouseButtons.Left, 300, 250);
+			Assert.That(Points[1, 5], Is.EqualTo(300));
+			Assert.That(Points[2, 5], Is.EqualTo(250));
+			var editor = Field<DegreeEditor>("_degreeEditor");
+			foreach (var cell in new[] { new { Row = 3, Deg = "30", Min = "18" }, new { Row = 4, Deg = "59", Min = "45" } })
+			{
+				Points.Select(cell.Row, 5);
+				Call("grdControlPoints_StartEdit", Points, new RowColEventArgs(cell.Row, 5));
+				Assert.That(editor.Visible);
+				((TextBox)typeof(DegreeEditor).GetField("txtDegrees", Any).GetValue(editor)).Text = cell.Deg;
+				((TextBox)typeof(DegreeEditor).GetField("txtMinutes", Any).GetValue(editor)).Text = cell.Min;
+				Points.Focus();
+				AppFixture.Pump();
+				Assert.That(editor.Visible, Is.False);
+			}
+			Points.Select(5, 5);
+			On(Points, "KeyPress", new KeyPressEventArgs(' '));
+			Assert.That(Map.ControlPoints[4], Is.EqualTo(new ControlPoint(new Point(300, 250), new GeoPoint(30.3m, 59.75m), true)));
+			Assert.That(app.Get<Button>("btnBind").Enabled);
+
+			// Leaving asks; No stays on the page, Yes binds and leaves.
+			app.Messages.Clear();
+			app.Reply = DialogResult.No;
+			Assert.That(app.Select("tabPageClients"), Is.False);
+			Assert.That(app.Messages.Single(), Is.EqualTo("Точки привязки изменены. Привязать изображение?"));
+			app.Reply = DialogResult.Yes;
+			Assert.That(app.Select("tabPageClients"));
+			Assert.That(Map.ControlPoints[4], Is.EqualTo(new ControlPoint(new Point(300, 250), new GeoPoint(30.3m, 59.75m), true)));
+			Assert.That(Map.Map.CanTransform);
+		}
+
+		[Test]
+		public void M5_BindFromOziExplorerFile()
+		{
+			Open("tabPageSettingsMap");
+			string dir = Path.GetDirectoryName(app.MapPath), ozi = Path.Combine(dir, "ozi.map");
+			// Points on the fixture's binding: (100, 100) at 30.1 E 59.9 N, and so on.
+			var lines = new[] { "OziExplorer Map Data File Version 2.2", "test", "test.png", "1 ,Map Code," }.Concat(
+				Enumerable.Range(1, 30).Select(i =>
+				{
+					int[] p = i == 1 ? new[] { 100, 100, 30, 6, 59, 54 } : i == 2 ? new[] { 500, 100, 30, 30, 59, 54 } :
+						i == 3 ? new[] { 100, 400, 30, 6, 59, 36 } : i == 4 ? new[] { 500, 400, 30, 30, 59, 36 } : new int[6];
+					return string.Format("Point{0:00},xy,{1,5},{2,5},in, deg,{5,4},{6,8:0.0000},N,{3,4},{4,8:0.0000},E, grid,   ,           ,           ,N", i, p[0], p[1], p[2], p[3], p[4], p[5]);
+				})).ToArray();
+			File.WriteAllLines(ozi, lines);
+			app.Get<Button>("allowBindingButton").PerformClick();
+			app.Messages.Clear();
+			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
+			Assert.That(app.Messages, Is.EqualTo(new[] { "Текущие точки привязки будут потеряны.\nЗагрузить точки привязки?", "Карта успешно привязана по точкам привязки из файла." }));
+			Assert.That(Map.ControlPoints[3], Is.EqualTo(new ControlPoint(new Point(500, 400), new GeoPoint(30.5m, 59.6m), true)));
+			Assert.That(Points[3, 4], Is.EqualTo(30.5f));
+			Assert.That(Map.Map.PointToGeoPoint(new Point(300, 250)), Is.EqualTo(new GeoPoint(30.3m, 59.75m)));
+
+			// Not an OziExplorer file.
+			File.WriteAllText(ozi, "hello");
+			app.Messages.Clear();
+			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
+			Assert.That(app.Messages.Last(), Does.Contain("Не правильный формат файла."));
+		}
+
+		[Test]
+		public void M6_MouseShowsPixelAndGeoCoordinates()
+		{
+			Open("tabPageSettingsMap");
+			Map.TopLeftOffset = Point.Empty;
+			Mouse(Map, "Move", MouseButtons.None, 250, 150);
+			Assert.That(new[] { "lblMapX", "lblMapY", "lblMapLong", "lblMapLat" }.Select(l => app.Get<Label>(l).Text),
+				Is.EqualTo(new[] { "250", "150", Utils.DegreesToString(DegreesType.Longitude, 30.25f), Utils.DegreesToString(DegreesType.Latitude, 59.85f) }));
+		}
+
+		[Test]
+		public void M7_MapListTogglesSwitchingAndLoadsAMap()
+		{
+			Open("tabPageSettingsMap");
+			SharperMap();
+			app.Get<Button>("btnRefreshMapList").PerformClick();
+			Assert.That(app.Column("grdMaps", "Имя файла карты"), Is.EquivalentTo(new[] { "test.map", "sharp.map" }));
+			int sharp = Array.IndexOf(app.Column("grdMaps", "Имя файла карты"), "sharp.map") + 1;
+
+			ClickCell("grdMaps", sharp, "Загружать");
+			Assert.That(app.Get<C1FlexGrid>("grdMaps")[sharp, "Загружать"], Is.EqualTo(false));
+			Assert.That(Settings.Default.MapFileList.Single(m => m.FileName.EndsWith("sharp.map")).Active, Is.False);
+
+			ClickCell("grdMaps", sharp, "Имя файла карты");
+			Assert.That(MapName, Is.EqualTo("sharp.map"));
+			Assert.That(Field<bool>("_disableMapSwitch"), "an inactive map does not switch");
+		}
+
+		[Test]
+		public void M8_ScrollingSwitchesToTheSharperMap_ZoomingOutBack()
+		{
+			Open("tabPageClients");
+			SharperMap();
+			Assert.IsTrue(app.Select("tabPageSettingsMap"));
+			app.Get<Button>("btnRefreshMapList").PerformClick();
+			Assert.IsTrue(app.Select("tabPageClients"));
+			Map.ZoomFactor = PaintDotNet.ScaleFactor.OneToOne;
+			Map.TopLeftOffset = Point.Empty;
+			Assert.That(MapName, Is.EqualTo("test.map"));
+
+			// A right-button drag moves pixel (250, 260) towards the middle of the view, over the sharper map.
+			Point to = new Point(Map.ClientSize.Width / 2, Map.ClientSize.Height / 2), from = new Point(250, 260);
+			Mouse(Map, "Down", MouseButtons.Right, from.X, from.Y);
+			Mouse(Map, "Move", MouseButtons.Right, to.X, to.Y);
+			Mouse(Map, "Up", MouseButtons.Right, to.X, to.Y);
+			Assert.That(MapName, Is.EqualTo("sharp.map"));
+
+			// Zooming out until the sharper map is smaller than the view brings back the map around it.
+			for (int i = 0; i < 4; i++)
+				Map.ZoomOut();
+			Assert.That(MapName, Is.EqualTo("test.map"));
+			// A finished scroll-bar move is a scroll too: back on the sharper map.
+			On(Map, "Scroll", new ScrollEventArgs(ScrollEventType.EndScroll, 0));
+			Assert.That(MapName, Is.EqualTo("sharp.map"));
+		}
+
+		[Test]
+		public void T1_ATFlagMakesAVehicleAvailable()
+		{
+			Open("tabPageSettingsTransport");
+			ClickCell("grdTransport", 2, "AT");
+			Assert.That(Scalar("SELECT AT FROM Транспорт WHERE [Код транспорта] = 2"), Is.EqualTo(true));
+			var work = app.Get<C1FlexGrid>("grdWorkTransport");
+			Assert.That(app.Select("tabPageWork"));
+			Assert.That(Enumerable.Range(work.Rows.Fixed, work.Rows.Count - work.Rows.Fixed).Select(r => work[r, 1]), Has.Member("В456ЕК"));
+			Assert.That(app.Select("tabPageSettingsTransport"));
+
+			// Vehicle 1 has a route sheet: hiding it asks, No keeps it.
+			app.Reply = DialogResult.No;
+			ClickCell("grdTransport", 1, "AT");
+			Assert.That(app.Messages.Single(), Is.EqualTo("Машина содержит маршрутные листы.\n Скрыть машину?"));
+			Assert.That(Scalar("SELECT AT FROM Транспорт WHERE [Код транспорта] = 1"), Is.EqualTo(true));
+		}
+
+		[Test]
+		public void T2_T3_VehicleColourChangedAndReset()
+		{
+			Open("tabPageSettingsTransport");
+			WithDialogs(() => ClickCell("grdTransport", 1, "Цветовой код", true), PickColor(Color.FromArgb(10, 20, 30)));
+			Assert.That(Scalar("SELECT [Цветовой код] FROM Транспорт WHERE [Код транспорта] = 1"), Is.EqualTo(Color.FromArgb(10, 20, 30).ToArgb()));
+
+			app.Get<Button>("btnColoring").PerformClick();
+			var palette = Field<Color[]>("_transportColor");
+			Assert.That(Scalar("SELECT [Цветовой код] FROM Транспорт WHERE [Код транспорта] = 1"), Is.EqualTo(palette[0].ToArgb()));
+			Assert.That(Scalar("SELECT [Цветовой код] FROM Транспорт WHERE [Код транспорта] = 2"), Is.EqualTo(palette[1].ToArgb()));
+		}
+
+		[Test]
+		public void R1_R2_AgentColourChangedAndReset()
+		{
+			Open("tabPageSettingsAgents");
+			WithDialogs(() => ClickCell("gridAgents", 2, "Цвет", true), PickColor(Color.FromArgb(1, 2, 3)));
+			Assert.That(Scalar("SELECT Цвет FROM [Торговые агенты] WHERE [Код торгового агента] = 2"), Is.EqualTo(Color.FromArgb(1, 2, 3).ToArgb()));
+
+			app.Get<Button>("btnAgentsColoring").PerformClick();
+			var palette = Field<Color[]>("_transportColor");
+			Assert.That(Scalar("SELECT Цвет FROM [Торговые агенты] WHERE [Код торгового агента] = 1"), Is.EqualTo(palette[0].ToArgb()));
+			Assert.That(Scalar("SELECT Цвет FROM [Торговые агенты] WHERE [Код торгового агента] = 2"), Is.EqualTo(palette[1].ToArgb()));
+		}
+
+		[Test]
+		public void MapView_HitTestFindsTheVisibleFilteredItem()
+		{
+			Open("tabPageClients");
+			var alpha = Map.Items.OfType<MapViewWorkItem>().First(i => i.Filter == 0 && i.Id == 1);
+			Point p = Map.MapToClient(Map.Map.GeoPointToPoint(alpha.LongLat));
+			MapViewHitTest hit = Map.HitTest(p);
+			Assert.That(hit.HitType == MapViewHitTestType.Item && hit.Item == alpha);
+			Map.RemoveFilter(0);
+			Assert.That(Map.HitTest(p).HitType, Is.EqualTo(MapViewHitTestType.None));
+		}
+	}
+}
