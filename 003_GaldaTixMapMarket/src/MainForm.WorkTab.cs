@@ -232,18 +232,6 @@ namespace GaldaTix.MapMarket
 			_dragging = false;
 		}
 		
-		private class DragDropInfo
-		{
-			public readonly object Source;
-			public readonly object Data;
-
-			public DragDropInfo(object source, object data)
-			{
-				Source = source;
-				Data = data;
-			}
-		}
-
 		private void grdWorkTransport_DragDrop(object sender, DragEventArgs e)
 		{
 			Cursor.Current = Cursors.Default;

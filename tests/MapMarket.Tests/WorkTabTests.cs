@@ -74,8 +74,7 @@ namespace MapMarket.Tests
 		/// <summary>Drops rows of a grid (source) on a cell of the target grid through the target's DragDrop handler.</summary>
 		void Drop(C1FlexGrid source, int firstRow, int count, C1FlexGrid target, int targetRow)
 		{
-			Type info = typeof(MainForm).GetNestedType("DragDropInfo", BindingFlags.NonPublic);
-			object ddi = Activator.CreateInstance(info, source, new DragDropRows(firstRow, count));
+			object ddi = new DragDropInfo(source, new DragDropRows(firstRow, count));
 			Rectangle cell = target.GetCellRect(targetRow, 1);
 			Point screen = target.PointToScreen(new Point(cell.X + cell.Width / 2, cell.Y + cell.Height / 2));
 			var e = new DragEventArgs(new DataObject(ddi), 0, screen.X, screen.Y, DragDropEffects.Move, DragDropEffects.Move);
