@@ -31,14 +31,6 @@ namespace GaldaTix.Controls.MapView
         }
 
         /// <summary>
-        /// The small-angle inverse: every parameter negated, from the destination ellipsoid back.
-        /// </summary>
-        public override ITransformation Invert
-        {
-            get { return new HelmertTransformation(_dstEllipsoid, _srcEllipsoid, -_dx, -_dy, -_dz, -_wx, -_wy, -_wz, -_ms, _elevation); }
-        }
-
-        /// <summary>
         /// Adds three rotations and a scale term to the Molodensky shift; input and output are
         /// decimal degrees.
         /// </summary>

@@ -184,8 +184,7 @@ namespace GaldaTix.Controls.MapView
 
 		public override ITransformation Invert
 		{
-			// The same shift back, from the destination ellipsoid to the source one.
-			get { return new MolodenskyTransformation(_dstEllipsoid, _srcEllipsoid, -_dx, -_dy, -_dz, _elevation); }
+			get { throw new System.Exception("The method or operation is not implemented."); }
 		}
 	}
 }

@@ -451,7 +451,7 @@ namespace GaldaTix.MapMarket
 			});
 			for (var i = grdClients.Rows.Fixed; i < grdClients.Rows.Count; i++)
 			{
-				// Column 0 holds the partner id; grid rows with no map item are skipped.
+				// Read the partner id by its column name; grid rows with no map item are skipped.
 				var client = GetClientItemById((int)grdClients[i, "Код партнера"]);
 				if (client != null)
 				{

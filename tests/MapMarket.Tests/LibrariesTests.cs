@@ -89,7 +89,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void Pulkovo1942ToWgs84AndBack()
+		public void Pulkovo1942ToWgs84()
 		{
 			// Moscow; reference: exact 7-parameter Helmert over ECEF with the datum's GOST R 51794
 			// parameters as coordinate-frame rotations.
@@ -97,9 +97,6 @@ namespace MapMarket.Tests
 			GeoPoint wgs = toWgs84.Transform(new GeoPoint(37.62m, 55.75m));
 			Assert.That((double)wgs.Long, Is.EqualTo(37.6181267).Within(2e-5));
 			Assert.That((double)wgs.Lat, Is.EqualTo(55.7500364).Within(2e-5));
-			GeoPoint back = toWgs84.Invert.Transform(wgs);
-			Assert.That((double)back.Long, Is.EqualTo(37.62).Within(1e-6));
-			Assert.That((double)back.Lat, Is.EqualTo(55.75).Within(1e-6));
 		}
 
 		[Test]

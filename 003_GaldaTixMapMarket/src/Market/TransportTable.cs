@@ -58,10 +58,17 @@ namespace GaldaTix.MapMarket.Market
 
             Transport item = this[e.NewIndex];
             string sql;
+            int value;
             if (e.PropertyDescriptor.DisplayName == "Цветовой код")
-                sql = string.Format(MarketSqlString.TransportUpdateColor, item.Код_транспорта, item.Цветовой_код.ToArgb());
+            {
+                sql = MarketSqlString.TransportUpdateColor;
+                value = item.Цветовой_код.ToArgb();
+            }
             else if (e.PropertyDescriptor.DisplayName == "AT")
-                sql = string.Format(MarketSqlString.TransportUpdateAT, item.Код_транспорта, item.AT ? 1 : 0);
+            {
+                sql = MarketSqlString.TransportUpdateAT;
+                value = item.AT ? 1 : 0;
+            }
             else
                 return;
 
@@ -69,6 +76,8 @@ namespace GaldaTix.MapMarket.Market
             {
                 using (SqlCommand upd = MarketDB.CreateSqlCommand(sql))
                 {
+                    upd.Parameters.AddWithValue("@Код", item.Код_транспорта);
+                    upd.Parameters.AddWithValue("@Значение", value);
                     upd.ExecuteNonQuery();
                 }
             }
