@@ -650,13 +650,11 @@ namespace GaldaTix.Controls.MapView
 
                 return _selectedCP;
             }
-            // The range check is on the current _selectedCP, not on the new value, so a value
-            // outside 0–29 is stored and only fails when the cursor array or the points are read.
             set
             {
                 if (IsDesignMode())
                     return;
-                if (_selectedCP >= 0 && _selectedCP < 30)
+                if (value >= 0 && value < 30)
                 {
                     _selectedCP = value;
                     if (_workMode == MapViewWorkMode.Binding)

@@ -264,7 +264,11 @@ namespace GaldaTix.MapMarket {
 						continue;
 					}
 					int[] ourNaklIds = GetNaklsFromMlistNode(ndd);
-					if (SubstactArray(ourFilteredNaklIds.ToArray(), ourNaklIds).Length != 0) {
+					int[] restNaklIds = SubstactArray(ourFilteredNaklIds.ToArray(), ourNaklIds);
+					if (restNaklIds.Length != 0) {
+						// A sheet that lost only some of its documents is re-summed.
+						if (restNaklIds.Length != ourNaklIds.Length)
+							MListSumm((int)ndd.Row[10], (int)ndd.GetNode(NodeTypeEnum.Parent).Row[10]);
 						continue;
 					}
 					MListDelete((int)ndd.Row[10]);

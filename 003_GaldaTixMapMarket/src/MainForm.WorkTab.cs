@@ -174,7 +174,7 @@ namespace GaldaTix.MapMarket
 			_wtDragInfo = new DragDropInfo(grdWorkTransport, new DragDropRows(r, 1));
 			// Movement within the system drag size of the press point is treated as a click, not a
 			// drag.
-			_wtDragRectangle = new Rectangle(e.X, e.Y, dragSize.Width, dragSize.Height);
+			_wtDragRectangle = new Rectangle(e.X - dragSize.Width / 2, e.Y - dragSize.Height / 2, dragSize.Width, dragSize.Height);
 		}
 
 		private void grdWorkTransport_MouseClick(object sender, MouseEventArgs e)
@@ -222,9 +222,9 @@ namespace GaldaTix.MapMarket
 
 			if(e.Button != MouseButtons.Left || Control.ModifierKeys != 0)
 				return;
-			// The drag starts only after the pointer leaves the rectangle set on mouse-down. With
-			// no press it is Empty and contains nothing, so no drag starts.
-			if(_wtDragRectangle.Location == e.Location || !_wtDragRectangle.Contains(e.X, e.Y))
+			// The drag starts only after the pointer leaves the rectangle set on mouse-down; with
+			// no press it is Empty and no drag starts.
+			if(_wtDragRectangle.IsEmpty || _wtDragRectangle.Contains(e.X, e.Y))
 				return;
 			// _dragging stays true for the whole blocking DoDragDrop call.
 			_dragging = true;

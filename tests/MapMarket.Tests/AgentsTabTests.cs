@@ -247,6 +247,10 @@ namespace MapMarket.Tests
 			slider.Value = slider.Maximum / 8;
 			Assert.That(track.ViewableInterval.Maximum, Is.EqualTo(AppFixture.Today.AddHours(10.5)).Within(TimeSpan.FromMinutes(1)));
 			Assert.That(panel.Value, Is.EqualTo(workStart));
+			int raised = 0;
+			panel.ValueChanged += delegate { raised++; };
+			panel.Value = AppFixture.Today.AddHours(11);
+			Assert.That(raised, Is.EqualTo(1));
 		}
 
 		[Test]

@@ -227,6 +227,8 @@ namespace MapMarket.Tests
 			// Point 5: its column, a click on the map, degrees typed in the editor, ticked active.
 			Points.Select(1, 5);
 			Assert.That(Map.SelectedIndexControlPoint, Is.EqualTo(4));
+			Assert.Throws<IndexOutOfRangeException>(() => Map.SelectedIndexControlPoint = 30);
+			Assert.That(Map.SelectedIndexControlPoint, Is.EqualTo(4));
 			Map.TopLeftOffset = Point.Empty;
 			Mouse(Map, "Click", MouseButtons.Left, 300, 250);
 			Assert.That(Points[1, 5], Is.EqualTo(300));

@@ -264,6 +264,28 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
+		public void W4_AllocatedClientTakenFromASheetLeavesItReSummed()
+		{
+			var tree = Open(Vehicle2);
+			ExpandAll();
+			Choose("МЛ-5");
+			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
+			var menu = app.Get<ToolStripMenuItem>("mniSelectAllocated");
+			bool was = menu.Checked;
+			if (!was) menu.PerformClick();
+			app.Get<ToolStripMenuItem>("mniSelectionModeRectangle").PerformClick();
+			tree.Select(TreeRow("В456ЕК"), 1);
+			Point a = ItemPoint(Item("Альфа"));
+			Mouse("Down", MouseButtons.Left, a - new Size(20, 20));
+			Mouse("Move", MouseButtons.Left, a + new Size(20, 20));
+			Mouse("Up", MouseButtons.Left, a + new Size(20, 20));
+			if (!was) menu.PerformClick();
+			ExpandAll();
+			StringAssert.StartsWith("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:", TreeText());
+			Assert.AreEqual(120.0, Convert.ToDouble(Scalar("SELECT Вес FROM Документы WHERE [Код документа] = 5")));
+		}
+
+		[Test]
 		public void W5_W6_SheetsMoveToAnotherVehicleAndMerge()
 		{
 			var tree = Open(Vehicle2);

@@ -111,7 +111,6 @@ namespace GaldaTix.MapMarket.Track
     {
       InitializeComponent();
 
-      timeline.ValueChanged += timeline_ValueChanged;
       topTick.MouseMove += new MouseEventHandler(topTick_MouseMove);
       topTick.MouseLeave += new EventHandler(topTick_MouseLeave);
 
