@@ -35,22 +35,7 @@ Public Class Новая_запись
     ''' </summary>
     Private Sub Запись_фильтра_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim name As String = Наименование.Text.Trim
-        If name = String.Empty Then
-            MessageBox.Show(Me, "Заполните поле.", String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Exit Sub
-        End If
-        If name.Contains("'") Then
-            MessageBox.Show(Me, "Вместо апострофа используйте кавычки.", String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Exit Sub
-        End If
-        Using cmd = cnn.CreateCommand
-            cmd.CommandText = "SELECT COUNT(*) FROM [Фильтр_в_формах] WITH(NOLOCK) WHERE [Наименование фильтра]=@Name"
-            cmd.Parameters.AddWithValue("@Name", name)
-            If CInt(cmd.ExecuteScalar) <> 0 Then
-                MessageBox.Show(Me, String.Format("{0} [{1}] уже существует.", Надпись_Наименование.Text, name), String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Sub
-            End If
-        End Using
+        If Not Работа_с_таблицей.ПроверитьНаименование("Фильтр_в_формах", "Наименование фильтра", name) Then Exit Sub
         Dim code As Integer
         Using cmd = cnn.CreateCommand
             cmd.CommandText = "INSERT INTO [Фильтр_в_формах] ([Наименование формы], [Наименование фильтра], [Имя пользователя]) VALUES (@Форма, @Name, dbo.Пользователь()); SELECT CAST(SCOPE_IDENTITY() AS int)"

@@ -207,7 +207,7 @@ Public Class Работа_с_таблицей
         End Using
     End Sub
 
-    Private Function ПроверитьНаименование(имяТаблицы As String, имяПоля As String, проверяемоеИмя As String) As Boolean
+    Friend Shared Function ПроверитьНаименование(имяТаблицы As String, имяПоля As String, проверяемоеИмя As String) As Boolean
         ' Nothing and whitespace-only input are both treated as empty.
         Dim Name As String = IIf(проверяемоеИмя IsNot Nothing, проверяемоеИмя.Trim, String.Empty)
         If String.IsNullOrEmpty(Name) Then

@@ -468,9 +468,10 @@ namespace GaldaTix.MapMarket {
                 }
 
                 // Ошибка валидации минутной части координаты 
-                if (!ValidateMinutes(this.txtMinutes.Text)) {
+                if ((this.txtMinutes.Text.Trim().Length != 0) && !ValidateMinutes(this.txtMinutes.Text)) {
                     this.txtMinutes.Focus();
                     this.ShowMinutesToolTip();
+                    return;
                 }
 
                 // Blank or whitespace-only minutes count as zero.

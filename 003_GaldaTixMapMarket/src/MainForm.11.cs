@@ -1,6 +1,7 @@
 using System.Windows.Forms;
 
 using C1.Win.C1FlexGrid;
+using C1.Win.C1Command.Docking;
 using C1.Win.C1Command;
 using C1.Win.C1SuperTooltip;
 

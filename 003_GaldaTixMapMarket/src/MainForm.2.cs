@@ -69,6 +69,9 @@ namespace GaldaTix.MapMarket
 
             //Готовим картограф и грид к отображению карты 
             _disableMapSwitch = true;
+            // The map it replaces is disposed as CloseMap does, so a map not in the list is not left open.
+            if ((_currentMap != null) && ((_mapInfo == null) || (Array.Find(_mapInfo, m => m.Map == _currentMap) == null)))
+                _currentMap.Dispose();
             LoadMapFromMapFile(mapFile, false);
             FillControlPointGrid();
         }

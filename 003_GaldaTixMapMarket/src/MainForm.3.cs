@@ -58,6 +58,7 @@ namespace GaldaTix.MapMarket
 					client.TransportData.NaklCount++;
 					client.TransportData.AddFreeWeight((float) row.Вес);
 					client.TransportData.AddFreeCapacity((float)row.Объем);
+					client.CanSelect = true;
 					client.Visible = true;
 					// Keyed by partner code, so a partner with several documents is stored once
 					// while its counts and weights build up.
@@ -69,6 +70,7 @@ namespace GaldaTix.MapMarket
 					wh.TransportData.NaklCount++;
 					wh.TransportData.AddFreeWeight((float)row.Вес);
 					wh.TransportData.AddFreeCapacity((float)row.Объем);
+					wh.CanSelect = true;
 					wh.Visible = true;
 					_workDocWarehousesVisibility[row.Код_партнера] = wh;
 				}

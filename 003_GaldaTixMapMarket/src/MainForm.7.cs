@@ -14,6 +14,7 @@ using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using C1.Win.C1Command;
 using C1.Win.C1FlexGrid;
+using C1.Win.C1FlexGrid.Util;
 using C1.Win.C1SuperTooltip;
 using GaldaTix.Controls.MapView;
 using GaldaTix.Internal;

@@ -12,6 +12,7 @@ using GaldaTix.Internal;
 using C1.Win.C1FlexGrid;
 using C1.Win.C1SuperTooltip;
 using C1.Win.C1Command;
+using C1.Win.C1FlexGrid.Util;
 
 using GaldaTix.Controls.MapView;
 
@@ -88,8 +89,9 @@ namespace GaldaTix.MapMarket {
 		}
 
 		private void GpsTrackLoadToolStripMenuItem_Click(object sender, EventArgs e) {
-			OziLoadTrackForm form = new OziLoadTrackForm(this);
-			form.ShowDialog(this);
+			using (OziLoadTrackForm form = new OziLoadTrackForm(this)) {
+				form.ShowDialog(this);
+			}
 			_gpsSourceTable.Refresh();
 		}
 		#endregion
@@ -229,6 +231,7 @@ namespace GaldaTix.MapMarket {
 						continue;
 					}
 					ourFilteredNaklIds.Add((int)grdWorkTransport[i, 10]);
+					isOnlyAllocatedItemSelected = true;
 				}
 			}
 

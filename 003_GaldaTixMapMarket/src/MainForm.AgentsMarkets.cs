@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using System.Data.OleDb;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using GaldaTix.Internal;

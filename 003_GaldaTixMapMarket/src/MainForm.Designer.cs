@@ -6,6 +6,7 @@ using System.IO;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using C1.Win.C1SuperTooltip;
+using C1.Win.C1FlexGrid.Util;
 using C1.Win.C1Command;
 
 using GaldaTix.Controls.MapView;

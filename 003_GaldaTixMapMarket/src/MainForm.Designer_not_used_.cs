@@ -1,12 +1,14 @@
 using System;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
+using C1.Win.C1FlexGrid.Util;
 using C1.Win.C1SuperTooltip;
 using C1.Win.C1Command;
 using GaldaTix.Controls;
 using GaldaTix.Controls.MapView;
 using System.Drawing;
 using C1.Win.C1FlexGrid;
+using C1.Win.C1FlexGrid.Util;
 
 namespace GaldaTix.MapMarket
 {

@@ -3,6 +3,7 @@ using System.Data;
 using System.Drawing;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
+using C1.Win.C1FlexGrid.Util;
 using C1.Win.C1Command;
 using C1.Win.C1SuperTooltip;
 using GaldaTix.Internal;
@@ -232,6 +233,18 @@ namespace GaldaTix.MapMarket
 			_dragging = false;
 		}
 		
+		private class DragDropInfo
+		{
+			public readonly object Source;
+			public readonly object Data;
+
+			public DragDropInfo(object source, object data)
+			{
+				Source = source;
+				Data = data;
+			}
+		}
+
 		private void grdWorkTransport_DragDrop(object sender, DragEventArgs e)
 		{
 			Cursor.Current = Cursors.Default;

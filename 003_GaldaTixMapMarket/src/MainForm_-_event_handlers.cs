@@ -50,6 +50,9 @@ namespace GaldaTix.MapMarket
 
             for (int i = 0; i < listMlist.Length; i++)
                 MListSetTransport(listMlist[i], codTransport);
+            foreach (Row row in WTEnumRowInNode(transportNode, 1))
+                foreach (int codNakl in GetNaklsFromMlistNode(row.Node))
+                    MListSetTransport(codNakl, codTransport);
 
             // The grid is rebuilt here, so the target is reselected by its row index only after
             // the rebuild.
@@ -246,6 +249,8 @@ namespace GaldaTix.MapMarket
                 if (dstNode.Row.Equals(mlistNode.GetNode(NodeTypeEnum.Parent).Row)) return;
                 node = dstNode;
                 MListSetTransport((int)(int)mlistNode.Row[10], (int)(int)dstNode.Row[10]);
+                for (int i = 0; i < listNakl.Length; i++)
+                    MListSetTransport(listNakl[i], (int)dstNode.Row[10]);
             }
             else if (dstNode.Level == 1 || dstNode.Level == 2)
             {

@@ -69,6 +69,17 @@ namespace GaldaTix.MapMarket
                 defaultInstance;
 
             /// <summary>
+            /// Mono writes a value still at its default, or never read, as an empty text, which loads
+            /// back as Color.Empty or ""; assigning each value to itself has it written as its text.
+            /// </summary>
+            protected override void OnSettingsSaving(object sender, System.ComponentModel.CancelEventArgs e)
+            {
+                foreach (SettingsPropertyValue value in PropertyValues)
+                    value.PropertyValue = value.PropertyValue;
+                base.OnSettingsSaving(sender, e);
+            }
+
+            /// <summary>
             /// The default text is parsed by the Font converter, giving Verdana at 12 points. Each
             /// Font read from settings is a GDI object the caller receives as is.
             /// </summary>

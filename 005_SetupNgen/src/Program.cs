@@ -6,7 +6,8 @@ namespace SetupNgen
 {
 	class Program
 	{
-		static readonly string ourPath = Path.GetDirectoryName(typeof(Program).Assembly.Location); // the exe's folder (under Mono MainModule is mono itself)
+		// The exe's folder (under Mono MainModule is mono itself).
+		static readonly string ourPath = Path.GetDirectoryName(typeof(Program).Assembly.Location);
 
 		static void Main(string[] args)
 		{

@@ -13,11 +13,11 @@ using System.Windows.Forms;
 
 namespace C1.Win.C1Command
 {
-	public enum VisualStyle { Custom, System, Office2007Blue, Office2007Black, Office2007Silver, Office2010Blue, Office2010Black, Office2010Silver }
+	public enum VisualStyle { Custom, Office2007Blue }
 
 	public enum ButtonLookFlags { Text = 1, Image = 2, TextAndImage = 3 }
 
-	public enum TabStyleEnum { Classic, Rounded, Sloping, Office2003, Office2007, WindowsXP }
+	public enum TabStyleEnum { Office2007 }
 
 	public enum HotFrameEnum { None, Flat, Raised }
 

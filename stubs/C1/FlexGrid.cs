@@ -752,7 +752,6 @@ namespace C1.Win.C1FlexGrid
 			y = Math.Max(0, Math.Min(y, totalH - viewH));
 			if (x == scrollX && y == scrollY) return;
 			EndEditing(true);
-			var old = VisibleRange();
 			scrollX = x;
 			scrollY = y;
 			updatingBars = true;
@@ -763,7 +762,7 @@ namespace C1.Win.C1FlexGrid
 			}
 			finally { updatingBars = false; }
 			Invalidate();
-			if (AfterScroll != null) AfterScroll(this, new RangeEventArgs(old, VisibleRange()));
+			if (AfterScroll != null) AfterScroll(this, new RangeEventArgs(VisibleRange()));
 		}
 
 		/// <summary>First scrollable row shown at the top.</summary>
@@ -984,13 +983,21 @@ namespace C1.Win.C1FlexGrid
 			if (oldRow != row || oldCol != col)
 			{
 				if (AfterRowColChange != null)
-					AfterRowColChange(this, new RangeEventArgs(new CellRange(oldRow, oldCol, oldRow, oldCol), new CellRange(row, col, row, col)));
+					AfterRowColChange(this, new RangeEventArgs(new CellRange(row, col, row, col)));
 			}
 			if (forceSelChange || !old.Same(now))
 			{
 				if (SelChange != null) SelChange(this, EventArgs.Empty);
-				if (AfterSelChange != null) AfterSelChange(this, new RangeEventArgs(old, now));
+				if (AfterSelChange != null) AfterSelChange(this, new RangeEventArgs(now));
 			}
+		}
+
+		/// <summary>The cursor and selection stay on their rows when a row is inserted (n = 1) or
+		/// removed (n = -1) at index above them.</summary>
+		internal void ShiftSelection(int index, int n)
+		{
+			if (row > index || (row == index && n > 0)) row += n;
+			if (rowSel > index || (rowSel == index && n > 0)) rowSel += n;
 		}
 
 		void ClampSelection()
@@ -1000,6 +1007,8 @@ namespace C1.Win.C1FlexGrid
 			int lastCol = cols.Count - 1;
 			if (r >= rows.Count) r = lastRow;
 			if (rs >= rows.Count) rs = lastRow;
+			// a grid with scrollable rows has a cursor: rows added under none put it on the first of them
+			if (r < 0 && lastRow >= 0) r = rs = rows.Fixed;
 			if (c >= cols.Count) c = lastCol;
 			if (cs >= cols.Count) cs = lastCol;
 			if (r != row || rs != rowSel || c != col || cs != colSel)
@@ -1028,7 +1037,7 @@ namespace C1.Win.C1FlexGrid
 				Invalidate();
 				var s = Selection;
 				if (SelChange != null) SelChange(this, EventArgs.Empty);
-				if (AfterSelChange != null) AfterSelChange(this, new RangeEventArgs(s, s));
+				if (AfterSelChange != null) AfterSelChange(this, new RangeEventArgs(s));
 			}
 			else if (value)
 				Select(r.index, Math.Max(col, cols.Fixed), true);

@@ -147,6 +147,7 @@ namespace C1.Win.C1FlexGrid
 			var r = new Row(grid);
 			List.Insert(index, r);
 			if (index < fixedCount) fixedCount++;
+			grid.ShiftSelection(index, 1);
 			grid.RowsChanged();
 			return r;
 		}
@@ -161,6 +162,7 @@ namespace C1.Win.C1FlexGrid
 		{
 			List.RemoveAt(index);
 			if (index < fixedCount) fixedCount--;
+			grid.ShiftSelection(index, -1);
 			grid.RowsChanged();
 		}
 		internal void RemoveRange(int index, int count)
@@ -168,7 +170,6 @@ namespace C1.Win.C1FlexGrid
 			for (int i = 0; i < count; i++) Remove(index);
 		}
 		internal void Renumber() { for (int i = 0; i < List.Count; i++) List[i].index = i; }
-		internal void ResetFixed(int value) { fixedCount = value; }
 	}
 
 	public class ColumnCollection : IEnumerable
@@ -238,7 +239,6 @@ namespace C1.Win.C1FlexGrid
 			grid.ColsChanged();
 		}
 		internal void Renumber() { for (int i = 0; i < List.Count; i++) List[i].index = i; }
-		internal void ResetFixed(int value) { fixedCount = value; }
 	}
 
 	/// <summary>Outline node of a node row. A node's descendants are the rows after it up to the

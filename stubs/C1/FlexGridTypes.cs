@@ -28,12 +28,12 @@ namespace C1.Win.C1FlexGrid
 	public enum DrawModeEnum { Normal, OwnerDraw }
 	public enum DropModeEnum { None, Manual }
 	[Flags] public enum EditFlags { None = 0 }
-	public enum FocusRectEnum { None, Light, Heavy, Solid, Raised, Inset }
+	public enum FocusRectEnum { None, Solid, Raised }
 	public enum HitTestTypeEnum { None, Cell, ColumnHeader, RowHeader }
 	public enum NodeTypeEnum { Parent, FirstChild, LastChild }
 	[Flags] public enum ScrollFlags { None = 0, AlwaysVisible = 1 }
 	public enum SelectionModeEnum { Cell, CellRange, Row, RowRange, Column, ListBox }
-	public enum ShowThemedHeadersEnum { None, Both, Rows, Columns }
+	public enum ShowThemedHeadersEnum { Rows }
 	[Flags] public enum StyleElementFlags { None = 0, All = -1 }
 	public enum SubtotalPositionEnum { AboveData, BelowData }
 	public enum TextAlignEnum
@@ -62,8 +62,7 @@ namespace C1.Win.C1FlexGrid
 
 	public class RangeEventArgs : EventArgs
 	{
-		public RangeEventArgs(CellRange oldRange, CellRange newRange) { OldRange = oldRange; NewRange = newRange; }
-		public CellRange OldRange { get; private set; }
+		public RangeEventArgs(CellRange newRange) { NewRange = newRange; }
 		public CellRange NewRange { get; private set; }
 		public bool Cancel { get; set; }
 	}
@@ -137,8 +136,6 @@ namespace C1.Win.C1FlexGrid
 		internal CellRange(int r1, int c1, int r2, int c2) { this.r1 = r1; this.c1 = c1; this.r2 = r2; this.c2 = c2; }
 		public int TopRow { get { return Math.Min(r1, r2); } }
 		public int BottomRow { get { return Math.Max(r1, r2); } }
-		public int LeftCol { get { return Math.Min(c1, c2); } }
-		public int RightCol { get { return Math.Max(c1, c2); } }
 		internal bool Same(CellRange o) { return r1 == o.r1 && c1 == o.c1 && r2 == o.r2 && c2 == o.c2; }
 	}
 

@@ -15,16 +15,16 @@ namespace C1.Win.C1Input
 {
 	public enum VisualStyle { Custom, System, Office2007Blue, Office2007Black, Office2007Silver }
 
-	public enum FormatTypeEnum { DefaultFormat, UseEvent, CustomFormat, ShortDate, LongDate, ShortTime, LongTime, GeneralDate, LongDateShortTime }
+	public enum FormatTypeEnum { ShortDate, LongDate, ShortTime, LongTime }
 
 	[Flags]
-	public enum DropDownControlButtonFlags { None = 0, DropDown = 1, UpDown = 2, Modal = 4 }
+	public enum DropDownControlButtonFlags { None = 0, DropDown = 1 }
 
 	[Flags]
 	public enum PreValidationInheritFlags
 	{
-		None = 0, CaseSensitive = 1, ErrorMessage = 2, MismatchBehavior = 4, TrimStart = 8, TrimEnd = 16,
-		PartialMatchAllowed = 32, DisplayFormatInverseTest = 64, TriggerBeginGroup = 128, TriggerEndGroup = 256, TriggerLiteral = 512
+		MismatchBehavior = 4, PartialMatchAllowed = 32, DisplayFormatInverseTest = 64, TriggerBeginGroup = 128, TriggerEndGroup = 256,
+		TriggerLiteral = 512
 	}
 
 	public class DateEditMonthCalendar

@@ -19,9 +19,9 @@ namespace C1.Win.C1List
 
 	public enum DataModeEnum { Normal, AddItem }
 
-	public enum DropdownPositionEnum { Default, LeftDown, RightDown, LeftUp, RightUp, AutoAlign }
+	public enum DropdownPositionEnum { Default, AutoAlign }
 
-	public enum LineStyleEnum { None, Single, Double, Raised, Inset }
+	public enum LineStyleEnum { None }
 
 	public class Style
 	{

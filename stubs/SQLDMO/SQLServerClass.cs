@@ -6,13 +6,7 @@ using System.Net.Sockets;
 
 namespace SQLDMO
 {
-	public interface SQLServer
-	{
-		bool LoginSecure { get; set; }
-		void Connect(object serverName, object login, object password);
-	}
-
-	public class SQLServerClass : SQLServer
+	public class SQLServerClass
 	{
 		const int DefaultPort = 1433;
 

@@ -214,11 +214,12 @@ namespace MarketServer
 
 		static string TypeOfValues(ResultSet rs, int i)
 		{
+			// Any real value makes the column float (COALESCE(x, 0) gives an integer 0 in other rows).
+			if (rs.Rows.Exists(row => row[i] is double)) return "float";
 			foreach (object[] row in rs.Rows)
 			{
 				object v = row[i];
 				if (v is long) return (long)v >= int.MinValue && (long)v <= int.MaxValue ? "int" : "bigint";
-				if (v is double) return "float";
 				if (v is byte[]) return "varbinary(8000)";
 				if (v != null) return "nvarchar(4000)";
 			}

@@ -160,7 +160,8 @@ namespace MarketServer
 		}
 
 		// @spid int, @Тип_операции nvarchar = 'Маршрутный лист', OUTPUT @Сообщение -> RETURN the new sheet's code or -1.
-		// The sheet takes the latest date and the most frequent main warehouse of its documents.
+		// The sheet is numbered one above the highest number of its type (numbers of deleted sheets
+		// are not taken again) and takes the latest date and the most frequent main warehouse of its documents.
 		[Procedure("Создание_Сводной_накладной")]
 		static void СозданиеСводнойНакладной(ProcCall c)
 		{
@@ -171,7 +172,7 @@ namespace MarketServer
 			if (typeCode == null) { Fail(c, "Нет типа операции '" + type + "'"); return; }
 			string list = string.Join(",", ids);
 			int sheet = ToInt(c.Scalar("INSERT INTO Документы ([Номер документа], Дата, [Дата создания], [Код типа операции], [Главный склад]) " +
-				"SELECT (SELECT COUNT(*) + 1 FROM Документы WHERE [Код типа операции] = $0), (SELECT MAX(Дата) FROM Документы WHERE [Код документа] IN (" + list + ")), $1, $0, " +
+				"SELECT (SELECT COALESCE(MAX(CAST([Номер документа] AS INTEGER)), 0) + 1 FROM Документы WHERE [Код типа операции] = $0), (SELECT MAX(Дата) FROM Документы WHERE [Код документа] IN (" + list + ")), $1, $0, " +
 				"COALESCE((SELECT [Главный склад] FROM Документы WHERE [Код документа] IN (" + list + ") GROUP BY 1 ORDER BY COUNT(*) DESC, 1 LIMIT 1), 0); SELECT last_insert_rowid()",
 				typeCode, DateTime.Now));
 			c.Execute("UPDATE Документы SET [Код связи с маршрутным листом] = $0 WHERE [Код документа] = $0 OR [Код документа] IN (" + list + ")", sheet);

@@ -46,10 +46,6 @@ int GdipGetDC(GpGraphics g, void **hdc);
 int GdipReleaseDC(GpGraphics g, void *hdc);
 int GdipSetEmpty(GpRegion r);
 int GdipCombineRegionRectI(GpRegion r, const GpRect *rect, int combine);
-int GdipCreateMatrix(void **m);
-int GdipDeleteMatrix(void *m);
-int GdipGetRegionScansCount(GpRegion r, unsigned *count, void *m);
-int GdipGetRegionScansI(GpRegion r, GpRect *rects, int *count, void *m);
 
 #define FORMAT_32RGB 0x00022009
 #define UNIT_PIXEL 2
@@ -190,19 +186,6 @@ int GetObject(void *obj, int size, void *out)
 	return sizeof bm;
 }
 
-int GetObjectW(void *obj, int size, void *out) { return GetObject(obj, size, out); }
-int GetObjectA(void *obj, int size, void *out) { return GetObject(obj, size, out); }
-
-int GetBitmapDimensionEx(void *bitmap, POINT *size)
-{
-	/* No dimension is ever set with SetBitmapDimensionEx, so it is 0 x 0. */
-	if (!bitmap || !size)
-		FAIL(ERROR_INVALID_PARAMETER, 0);
-	size->x = size->y = 0;
-	errno = 0;
-	return 1;
-}
-
 int SetStretchBltMode(void *hdc, int mode)
 {
 	Dc *d = find_dc(hdc);
@@ -321,47 +304,6 @@ int ScrollDC(void *hdc, int dx, int dy, const RECT *scroll, const RECT *clip, Gp
 	return 1;
 }
 
-/* RGNDATA of a region (a GpRegion): a 32-byte header (size, RDH_RECTANGLES, count, bytes,
-   bounds) and the RECTs. Answers the size needed when the buffer is missing or short. */
-unsigned GetRegionData(GpRegion rgn, unsigned size, void *data)
-{
-	void *m = NULL;
-	unsigned count = 0, need, i;
-	int n;
-	GpRect *rects;
-	uint32_t *head = data;
-	RECT *out, bound = { 0, 0, 0, 0 };
-	if (!rgn || GdipCreateMatrix(&m) != 0 || GdipGetRegionScansCount(rgn, &count, m) != 0) {
-		if (m) GdipDeleteMatrix(m);
-		FAIL(ERROR_INVALID_HANDLE, 0);
-	}
-	need = 32 + count * sizeof(RECT);
-	if (!data || size < need) {
-		GdipDeleteMatrix(m);
-		return need;
-	}
-	rects = calloc(count + 1, sizeof(GpRect));
-	n = count;
-	GdipGetRegionScansI(rgn, rects, &n, m);
-	GdipDeleteMatrix(m);
-	out = (RECT *)(head + 8);
-	for (i = 0; i < (unsigned)n; i++) {
-		out[i] = (RECT){ rects[i].X, rects[i].Y, rects[i].X + rects[i].Width, rects[i].Y + rects[i].Height };
-		bound = i == 0 ? out[i] : (RECT){ bound.left < out[i].left ? bound.left : out[i].left,
-			bound.top < out[i].top ? bound.top : out[i].top,
-			bound.right > out[i].right ? bound.right : out[i].right,
-			bound.bottom > out[i].bottom ? bound.bottom : out[i].bottom };
-	}
-	free(rects);
-	head[0] = 32;
-	head[1] = 1;
-	head[2] = n;
-	head[3] = n * sizeof(RECT);
-	memcpy(head + 4, &bound, sizeof bound);
-	errno = 0;
-	return 32 + n * sizeof(RECT);
-}
-
 /* CopyImage for IMAGE_BITMAP: a copy at cx x cy (0 keeps the source size); LR_COPYDELETEORG
    deletes the source. */
 void *CopyImage(void *image, unsigned type, int cx, int cy, unsigned flags)
@@ -395,21 +337,11 @@ void *CopyImage(void *image, unsigned type, int cx, int cy, unsigned flags)
 /* ------------------------------------------------------------------ user32: window manager */
 
 intptr_t SendMessage(void *hwnd, unsigned msg, intptr_t w, intptr_t l) { return 0; }
-intptr_t SendMessageW(void *hwnd, unsigned msg, intptr_t w, intptr_t l) { return 0; }
-intptr_t SendMessageA(void *hwnd, unsigned msg, intptr_t w, intptr_t l) { return 0; }
-void *SetForegroundWindow(void *hwnd) { return NULL; }
 int ShowWindow(void *hwnd, int cmd) { return 0; }
-void *SetActiveWindow(void *hwnd) { return NULL; }
 int IsIconic(void *hwnd) { return 0; }
 int SetWindowText(void *hwnd, const char *text) { return 1; }
-int GetComboBoxInfo(void *hwnd, void *info) { FAIL(ERROR_INVALID_HANDLE, 0); }
-int ScrollWindow(void *hwnd, int dx, int dy, const RECT *rect, const RECT *clip) { return 0; }
 void *WindowFromPoint(POINT pt) { return NULL; }
-void *SetCapture(void *hwnd) { return NULL; }
-/* Market_lib declares these with VB Longs (64-bit) and Integers. */
-int64_t SetCursorPos(int64_t x, int64_t y) { return 0; }
 int GetCursorPos(POINT *pt) { if (pt) pt->x = pt->y = 0; return 1; }
-int GetWindowText(int hwnd, char *text, int max) { if (text && max > 0) *text = 0; return 0; }
 
 /* A stable id per string in the range 0xC000..0xFFFF (FNV-1a hash of its bytes). */
 unsigned RegisterWindowMessage(const char *s)

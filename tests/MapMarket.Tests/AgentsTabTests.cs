@@ -131,6 +131,8 @@ namespace MapMarket.Tests
 			Open("tabPageAgentsClientsBase");
 			Assert.That(app.Column("gridAgentsOrders", "ФИО агента"), Is.EqualTo(new[] { "Иванов И.И.", "Петров П.П." }));
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2, 3 }));
+			// The orders committed at agent 1's GPS position.
+			Assert.That(Map.Items.OfType<MapViewCommitedOrderItem>().Select(i => i.LongLat), Is.EqualTo(new[] { AppFixture.Geo(200, 150), AppFixture.Geo(200, 150) }));
 			var tracks = Tracks("_agentsOrderTrackVisibility");
 			Assert.That(tracks.Length, Is.EqualTo(2));
 			Assert.That(tracks.All(t => t.Visible));
@@ -313,7 +315,11 @@ namespace MapMarket.Tests
 		public void S0_S1_OpenAndChooseTheAgent()
 		{
 			Open("tabPageAgentsScheduleOfVisits");
-			Assert.That(Schedule(), Is.EqualTo("Понедельник: Альфа, Среда: Бета"));
+			// The test user's agent: visits on Monday and Wednesday, the agent's contract clients.
+			Assert.That(app.Get<ComboBox>("cbxScheduleAgents").Text, Is.EqualTo("Иванов И.И."));
+			Assert.That(Enumerable.Range(1, Days.Rows.Count - 1).Select(r => Days[r, 0] + "" + Days[r, 1]),
+				Is.EqualTo(new[] { "Понедельник", "Альфа", "Вторник", "Среда", "Бета", "Четверг", "Пятница", "Суббота", "Воскресенье" }));
+			Assert.That(app.Column("grdScheduleAgentClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Бета" }));
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2 }));
 			app.Get<ComboBox>("cbxScheduleAgents").SelectedIndex = 1;
 			Call("cbxScheduleAgents_SelectionChangeCommitted", null, EventArgs.Empty);

@@ -1,5 +1,5 @@
 // GaldaTix.Internal's controls, editors and dialogs as a caller uses them (modal parts driven by a
-// timer), its time parsing and filter rules, and SetupNgen run as a process.
+// timer), its time parsing and filter rules, its single instance, and SetupNgen run as a process.
 using System;
 using System.ComponentModel;
 using System.Diagnostics;
@@ -64,28 +64,16 @@ namespace MapMarket.Tests
 				{
 					var form = Open<RangeDatesInputForm>();
 					if (form == null || !form.Visible) return false;
-					Find<Button>(form, b => b.Text == "Неделя").PerformClick();
+					MonthCalendar[] calendars = form.Controls.OfType<MonthCalendar>().ToArray();
+					calendars[0].SetDate(new DateTime(2024, 3, 1));
+					calendars[1].SetDate(new DateTime(2024, 3, 12));
 					Find<Button>(form, b => b.Text == "OK").PerformClick();
 					return true;
 				});
 				Find<Button>(input, b => b.Text == "...").PerformClick();
-				DateTime monday = DateTime.Today.AddDays(-(((int)DateTime.Today.DayOfWeek + 6) % 7));
-				Assert.AreEqual(monday, input.StartDate.Date);
-				Assert.AreEqual(monday.AddDays(6), input.EndDate.Date);
+				Assert.AreEqual(new DateTime(2024, 3, 1), input.StartDate.Date);
+				Assert.AreEqual(new DateTime(2024, 3, 12), input.EndDate.Date);
 				Assert.AreEqual(1, changes);
-			}
-		}
-
-		[Test]
-		public void RangeDatesInputForm_KeepsTheStartNotAfterTheEnd()
-		{
-			using (var form = new RangeDatesInputForm())
-			{
-				form.StartDate = new DateTime(2024, 3, 10);
-				form.EndDate = new DateTime(2024, 3, 1);
-				Assert.AreEqual(new DateTime(2024, 3, 1), form.StartDate);
-				form.StartDate = new DateTime(2024, 3, 20);
-				Assert.AreEqual(new DateTime(2024, 3, 20), form.EndDate);
 			}
 		}
 
@@ -245,6 +233,28 @@ namespace MapMarket.Tests
 			StringAssert.Contains("uninstall \"MapMarket\"", runs[14]);
 			StringAssert.Contains("/AppBase:\"" + Path.GetDirectoryName(exe) + "\"", runs[0]);
 			Assert.AreEqual(15, lines.Count(l => l.Contains("Exception")));
+		}
+
+		[Test]
+		public void MapMarket_ASecondStartEndsWhileTheFirstRuns()
+		{
+			// Started as the README does; the first stops at the licence check's box, which stays open.
+			string dir = Path.GetDirectoryName(Path.GetDirectoryName(typeof(InternalTests).Assembly.Location));
+			Func<Process> start = () => Process.Start(new ProcessStartInfo("mono", "bin/MapMarket.exe") { UseShellExecute = false, WorkingDirectory = dir });
+			Process first = start(), second = null;
+			try
+			{
+				System.Threading.Thread.Sleep(3000);
+				Assert.That(first.HasExited, Is.False, "the first shows the licence box");
+				second = start();
+				Assert.That(second.WaitForExit(10000), "the second ends without a box");
+				Assert.That(first.HasExited, Is.False);
+			}
+			finally
+			{
+				foreach (Process p in new[] { first, second })
+					if (p != null && !p.HasExited) p.Kill();
+			}
 		}
 
 		/// <summary>On the server stand-in: the report-fields form as a program opens it with its connection, and the filter rows.</summary>

@@ -126,6 +126,9 @@ namespace MapMarket.Tests
 		{
 			OpenGps(0, 0);
 			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
+			// Today's track of the agent: 1.5 km (the points' offsets) in an hour.
+			Assert.That(app.Column("gridGpsDataSources", "Длина трека"), Is.EqualTo(new[] { string.Format("{0:0.00} км", 1.5) }));
+			Assert.That(app.Column("gridGpsDataSources", "Средняя скорость"), Is.EqualTo(new[] { string.Format("{0:0.00}", 1.5) }));
 			MapViewTrack track = Sources[0].Track;
 			Assert.That(app.MapView.Tracks.Contains(track) && !track.Visible && track.Count == 2);
 
@@ -259,7 +262,7 @@ namespace MapMarket.Tests
 		{
 			OziLoadTrackForm form = null;
 			Func<string, object> field = name => typeof(OziLoadTrackForm).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
-			return Modal(Get<ToolStripMenuItem>("GpsTrackLoadToolStripMenuItem").PerformClick,
+			int steps = Modal(Get<ToolStripMenuItem>("GpsTrackLoadToolStripMenuItem").PerformClick,
 				() =>
 				{
 					form = Application.OpenForms.OfType<OziLoadTrackForm>().FirstOrDefault(f => f.Visible);
@@ -284,6 +287,9 @@ namespace MapMarket.Tests
 					if (form.Visible) ((Button)field("btnCancel")).PerformClick();
 					return true;
 				});
+			// Left to the finalizer, the form's Dispose aborts the process (GDI+).
+			Assert.That(form.IsDisposed, "the import form is disposed");
+			return steps;
 		}
 
 		// ---- «Клиенты», «Склады» ----
@@ -338,6 +344,35 @@ namespace MapMarket.Tests
 			var item = app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == 4);
 			Assert.That(item.Selected && item.Visible);
 			Centred(item);
+
+			// The program saves its settings on every change and reads them at its next start; the
+			// schedule tab's swatches read the weekday colours.
+			WeekDay.GetWeekDayColor("Понедельник");
+			GaldaTix.MapMarket.Properties.Settings.Default.Save();
+			GaldaTix.MapMarket.Properties.Settings.Default.Reload();
+			Handler("UpdateClientsProperties");
+			app.MapView.Refresh();
+			using (var shot = new Bitmap(1, 1))
+			{
+				using (var g = Graphics.FromImage(shot))
+					g.CopyFromScreen(app.MapView.PointToScreen(ItemPoint(item)), Point.Empty, shot.Size);
+				Assert.That(shot.GetPixel(0, 0).ToArgb(), Is.EqualTo(Color.Red.ToArgb()), "the chosen partner's cross");
+			}
+			Assert.That(WeekDay.GetWeekDayColor("Понедельник"), Is.Not.EqualTo(Color.Empty));
+
+			// A partner without coordinates sorts first; the next partner's Long/Lat come through exact.
+			Exec("INSERT INTO Партнеры ([Код партнера], [Наименование партнера]) VALUES (5, N'Аист')");
+			try
+			{
+				Filter("btnClientFilter", "ClientSpid", 0, 0);
+				var grid = Get<C1FlexGrid>("grdClients");
+				Assert.That(new[] { grid[1, "Наименование партнера"], grid[1, "Long"], grid[2, "Long"], grid[2, "Lat"] }, Is.EqualTo(new object[] { "Аист", 0m, 30.2m, 59.85m }));
+			}
+			finally
+			{
+				Exec("DELETE FROM Партнеры WHERE [Код партнера] = 5");
+				Filter("btnClientFilter", "ClientSpid", 0, 0);
+			}
 		}
 
 		[Test]

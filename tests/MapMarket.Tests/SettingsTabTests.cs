@@ -190,6 +190,14 @@ namespace MapMarket.Tests
 			WithDialogs(create.PerformClick, FileName(image), FileName(Path.Combine(dir, "junk.map")));
 			Assert.That(app.Messages.Single(), Does.StartWith("Не могу создать карту."));
 			Assert.That(MapName, Is.EqualTo("city2.map"));
+
+			// A second created map closes the first, which then opens.
+			WithDialogs(create.PerformClick, FileName(Path.Combine(dir, "city.bmp")), FileName(Path.Combine(dir, "city3.map")));
+			Assert.That(MapName, Is.EqualTo("city3.map"));
+			app.Messages.Clear();
+			WithDialogs(app.Get<Button>("btnOpenMap").PerformClick, FileName(Path.Combine(dir, "city2.map")));
+			Assert.That(app.Messages, Is.Empty);
+			Assert.That(MapName, Is.EqualTo("city2.map"));
 		}
 
 		[Test]
@@ -234,7 +242,8 @@ namespace MapMarket.Tests
 			Assert.That(Points[1, 5], Is.EqualTo(300));
 			Assert.That(Points[2, 5], Is.EqualTo(250));
 			var editor = Field<DegreeEditor>("_degreeEditor");
-			foreach (var cell in new[] { new { Row = 3, Deg = "30", Min = "18" }, new { Row = 4, Deg = "59", Min = "45" } })
+			// 75 minutes are refused: the editor stays and nothing is written.
+			foreach (var cell in new[] { new { Row = 3, Deg = "30", Min = "18" }, new { Row = 4, Deg = "56", Min = "75" }, new { Row = 4, Deg = "59", Min = "45" } })
 			{
 				Points.Select(cell.Row, 5);
 				Call("grdControlPoints_StartEdit", Points, new RowColEventArgs(cell.Row, 5));
@@ -243,7 +252,8 @@ namespace MapMarket.Tests
 				((TextBox)typeof(DegreeEditor).GetField("txtMinutes", Any).GetValue(editor)).Text = cell.Min;
 				Points.Focus();
 				AppFixture.Pump();
-				Assert.That(editor.Visible, Is.False);
+				Assert.That(editor.Visible, Is.EqualTo(cell.Min == "75"));
+				Assert.That(Points[4, 5], Is.Not.EqualTo(56.25));
 			}
 			Points.Select(5, 5);
 			On(Points, "KeyPress", new KeyPressEventArgs(' '));
@@ -266,13 +276,13 @@ namespace MapMarket.Tests
 		{
 			Open("tabPageSettingsMap");
 			string dir = Path.GetDirectoryName(app.MapPath), ozi = Path.Combine(dir, "ozi.map");
-			// Points on the fixture's binding: (100, 100) at 30.1 E 59.9 N, and so on.
+			// Points on the fixture's binding: (100, 100) at 30.1 E 59.9 N, and so on; minutes with a dot, as OziExplorer writes them.
 			var lines = new[] { "OziExplorer Map Data File Version 2.2", "test", "test.png", "1 ,Map Code," }.Concat(
 				Enumerable.Range(1, 30).Select(i =>
 				{
 					int[] p = i == 1 ? new[] { 100, 100, 30, 6, 59, 54 } : i == 2 ? new[] { 500, 100, 30, 30, 59, 54 } :
 						i == 3 ? new[] { 100, 400, 30, 6, 59, 36 } : i == 4 ? new[] { 500, 400, 30, 30, 59, 36 } : new int[6];
-					return string.Format("Point{0:00},xy,{1,5},{2,5},in, deg,{5,4},{6,8:0.0000},N,{3,4},{4,8:0.0000},E, grid,   ,           ,           ,N", i, p[0], p[1], p[2], p[3], p[4], p[5]);
+					return string.Format(System.Globalization.CultureInfo.InvariantCulture, "Point{0:00},xy,{1,5},{2,5},in, deg,{5,4},{6,8:0.0000},N,{3,4},{4,8:0.0000},E, grid,   ,           ,           ,N", i, p[0], p[1], p[2], p[3], p[4], p[5]);
 				})).ToArray();
 			File.WriteAllLines(ozi, lines);
 			app.Get<Button>("allowBindingButton").PerformClick();
@@ -349,13 +359,13 @@ namespace MapMarket.Tests
 		[Test]
 		public void T1_ATFlagMakesAVehicleAvailable()
 		{
-			Open("tabPageSettingsTransport");
+			// The work tab was opened first: its tree takes the vehicle and keeps its route sheets.
+			Open("tabPageWork");
+			Assert.That(app.Select("tabPageSettingsTransport"));
 			ClickCell("grdTransport", 2, "AT");
 			Assert.That(Scalar("SELECT AT FROM Транспорт WHERE [Код транспорта] = 2"), Is.EqualTo(true));
 			var work = app.Get<C1FlexGrid>("grdWorkTransport");
-			Assert.That(app.Select("tabPageWork"));
-			Assert.That(Enumerable.Range(work.Rows.Fixed, work.Rows.Count - work.Rows.Fixed).Select(r => work[r, 1]), Has.Member("В456ЕК"));
-			Assert.That(app.Select("tabPageSettingsTransport"));
+			Assert.That(Enumerable.Range(work.Rows.Fixed, work.Rows.Count - work.Rows.Fixed).Select(r => work[r, 1]), Has.Member("В456ЕК").And.Member("МЛ-5"));
 
 			// Vehicle 1 has a route sheet: hiding it asks, No keeps it.
 			app.Reply = DialogResult.No;
@@ -367,7 +377,8 @@ namespace MapMarket.Tests
 		[Test]
 		public void T2_T3_VehicleColourChangedAndReset()
 		{
-			Open("tabPageSettingsTransport");
+			Open("tabPageWork");
+			Assert.That(app.Select("tabPageSettingsTransport"));
 			WithDialogs(() => ClickCell("grdTransport", 1, "Цветовой код", true), PickColor(Color.FromArgb(10, 20, 30)));
 			Assert.That(Scalar("SELECT [Цветовой код] FROM Транспорт WHERE [Код транспорта] = 1"), Is.EqualTo(Color.FromArgb(10, 20, 30).ToArgb()));
 

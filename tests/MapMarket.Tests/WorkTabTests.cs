@@ -74,7 +74,8 @@ namespace MapMarket.Tests
 		/// <summary>Drops rows of a grid (source) on a cell of the target grid through the target's DragDrop handler.</summary>
 		void Drop(C1FlexGrid source, int firstRow, int count, C1FlexGrid target, int targetRow)
 		{
-			object ddi = new DragDropInfo(source, new DragDropRows(firstRow, count));
+			Type info = typeof(MainForm).GetNestedType("DragDropInfo", BindingFlags.NonPublic);
+			object ddi = Activator.CreateInstance(info, source, new DragDropRows(firstRow, count));
 			Rectangle cell = target.GetCellRect(targetRow, 1);
 			Point screen = target.PointToScreen(new Point(cell.X + cell.Width / 2, cell.Y + cell.Height / 2));
 			var e = new DragEventArgs(new DataObject(ddi), 0, screen.X, screen.Y, DragDropEffects.Move, DragDropEffects.Move);
@@ -218,12 +219,12 @@ namespace MapMarket.Tests
 		[Test]
 		public void W3_NewSheetOnEmptyVehicle_InsertBeforeDocument_EmptySheet_Cancel()
 		{
-			// Sheet 7 of vehicle 2 has no linked documents at all (MAX(Очередность) is NULL).
+			// Sheet 7 (number 2) of vehicle 2 has no linked documents at all (MAX(Очередность) is NULL).
 			var tree = Open(Vehicle2, "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Главный склад], [Код транспорта]) " +
-				"VALUES (7, N'МЛ-7', '" + AppFixture.Today.ToString("yyyy-MM-dd") + "', 5, 1, 2)");
+				"VALUES (7, N'2', '" + AppFixture.Today.ToString("yyyy-MM-dd") + "', 5, 1, 2)");
 			ExpandAll();
-			Drop(Docs, DocRow("В-3"), 1, tree, TreeRow("МЛ-7"));
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:МЛ-7 2:В-3", TreeText());
+			Drop(Docs, DocRow("В-3"), 1, tree, TreeRow("2"));
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:2 2:В-3", TreeText());
 			// Dropped on document Р-6 (sequence 1), Р-1 takes its place before it.
 			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("Р-6"));
 			Assert.AreEqual(1, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
@@ -234,9 +235,10 @@ namespace MapMarket.Tests
 			Assert.AreEqual("М-4 П-2", DocNumbers());
 			Scalar("DELETE FROM Документы WHERE [Код документа] = 5");
 			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
-			// Vehicle 1 has no sheet now: the drop makes a new one without asking.
+			// Vehicle 1 has no sheet now: the drop makes a new one without asking, numbered after
+			// the highest sheet number (not after the count, which the deleted sheet lowered).
 			Drop(Docs, DocRow("П-2"), 1, tree, TreeRow("А123ВС"));
-			StringAssert.StartsWith("0:А123ВС 1:", TreeText());
+			StringAssert.StartsWith("0:А123ВС 1:3 ", TreeText());
 			StringAssert.Contains("2:П-2", TreeText());
 			CollectionAssert.IsEmpty(app.Messages);
 		}
@@ -246,6 +248,7 @@ namespace MapMarket.Tests
 		{
 			var tree = Open();
 			ExpandAll();
+			GaldaTix.MapMarket.Properties.Settings.Default.SelectAllocated = false;
 			app.Get<ToolStripMenuItem>("mniSelectionModeRectangle").PerformClick();
 			Assert.AreEqual(MapViewSelectionMode.Rectangle, Map.SelectionMode);
 			tree.Select(TreeRow("МЛ-5"), 1);
@@ -261,12 +264,16 @@ namespace MapMarket.Tests
 			ExpandAll();
 			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
 			Assert.AreEqual(0, Map.SelectedItems.Count);
+			// Allocated items are not selectable now; freed again, Альфа is.
+			Drop(tree, TreeRow("Р-1"), 1, Docs, 2);
+			Assert.IsTrue(Item("Альфа").CanSelect);
 		}
 
 		[Test]
 		public void W4_AllocatedClientTakenFromASheetLeavesItReSummed()
 		{
-			var tree = Open(Vehicle2);
+			var tree = Open(Vehicle2, "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], [Главный склад], Вес, Объем) " +
+				"VALUES (7, N'Р-7', '" + AppFixture.Today.ToString("yyyy-MM-dd") + "', 1, 4, 1, 80, 0.5)");
 			ExpandAll();
 			Choose("МЛ-5");
 			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
@@ -283,6 +290,13 @@ namespace MapMarket.Tests
 			ExpandAll();
 			StringAssert.StartsWith("0:А123ВС 1:МЛ-5 2:Р-6 0:В456ЕК 1:", TreeText());
 			Assert.AreEqual(120.0, Convert.ToDouble(Scalar("SELECT Вес FROM Документы WHERE [Код документа] = 5")));
+			// Дельта has a free document and МЛ-5's last one: both go, and the emptied МЛ-5 is deleted.
+			Point d = ItemPoint(Item("Дельта"));
+			Mouse("Down", MouseButtons.Left, d - new Size(20, 20));
+			Mouse("Move", MouseButtons.Left, d + new Size(20, 20));
+			Mouse("Up", MouseButtons.Left, d + new Size(20, 20));
+			StringAssert.StartsWith("0:А123ВС 0:В456ЕК 1:", TreeText());
+			Assert.IsNull(Scalar("SELECT 1 FROM Документы WHERE [Код документа] = 5"));
 		}
 
 		[Test]
@@ -294,9 +308,12 @@ namespace MapMarket.Tests
 			string sheet = Convert.ToString(tree[TreeRow("В456ЕК") + 1, 1]);
 			Drop(tree, TreeRow("А123ВС"), 1, tree, TreeRow("В456ЕК"));
 			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-6 1:" + sheet + " 2:Р-1", TreeText());
+			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 6"));
 			Drop(tree, TreeRow(sheet), 1, tree, TreeRow("МЛ-5"));
 			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
 			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 5"));
+			Drop(tree, TreeRow("МЛ-5"), 1, tree, TreeRow("А123ВС"));
+			Assert.AreEqual(1, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 6"));
 		}
 
 		[Test]

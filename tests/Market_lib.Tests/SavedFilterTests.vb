@@ -1,12 +1,9 @@
-Imports System.Data.SqlClient
-Imports System.Linq
-Imports C1.Win.C1FlexGrid
-
 ''' <summary>
 ''' Saved filters of Работа_с_фильтром opened as MapMarket opens it for its partner list, on the
-''' database server stand-in: saving the session's conditions under a name and loading them back by
-''' choosing it, and the saved-filters editor (Работа_с_таблицей) the dialog opens. Its modal windows
-''' and message boxes are answered from a timer.
+''' database server stand-in: the conditions the user writes (stored for the session, so that the
+''' partner list procedure honours them), saving them under a name and loading them back by choosing
+''' it, and the saved-filters editor (Работа_с_таблицей) the dialog opens. Its modal windows and
+''' message boxes are answered from a timer.
 ''' </summary>
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class SavedFilterTests
@@ -111,6 +108,16 @@ Public Class SavedFilterTests
             saved.Text = "по умолчанию"
             Assert.AreEqual("1 2", Partners(db.Spid))
             saved.Text = "Только Бета"
+            Assert.AreEqual("2", Partners(db.Spid))
+            ' A second condition (the partner's code), written, edited and deleted: each reaches the code, not the partner.
+            tree.Row = tree.FindRow("По коду-счетчику партнера", 0, 0, False, True, False)
+            Dim value = Find(Of TextBox)(dlg, "Значение1")
+            value.Text = "2"
+            dlg.ValidateChildren()
+            value.Text = "1"
+            dlg.ValidateChildren()
+            Assert.AreEqual("", Partners(db.Spid))
+            dlg.Delete_filter()
             Assert.AreEqual("2", Partners(db.Spid))
             dlg.Close()
             Assert.AreEqual(Scalar("SELECT [Код фильтра в форме] FROM Фильтр_в_формах WHERE [Наименование фильтра] = N'Только Бета'"), dlg.CodFilter)

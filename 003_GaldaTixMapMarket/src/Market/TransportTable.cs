@@ -53,7 +53,7 @@ namespace GaldaTix.MapMarket.Market
             // As in AgentTable: an edited colour or AT flag is written to the database at once.
             base.OnListChanged(e);
 
-            if (e.ListChangedType != ListChangedType.ItemChanged || e.PropertyDescriptor == null)
+            if (e.ListChangedType != ListChangedType.ItemChanged)
                 return;
 
             Transport item = this[e.NewIndex];

@@ -5,9 +5,9 @@ using System.Windows.Forms;
 namespace GaldaTix.Controls
 {
 	/// <summary>
-	/// The larger range form of RangeDatesInput: two month calendars and a few presets. The start
-	/// never stays after the end. OK (or Enter) and leaving the form keep the dates; Escape
-	/// restores the ones the form was opened with. The form closes itself in every case.
+	/// The larger range form of RangeDatesInput: two month calendars. The start never stays after
+	/// the end. OK (or Enter) and leaving the form keep the dates; Escape restores the ones the form
+	/// was opened with. The form closes itself in every case.
 	/// </summary>
 	public class RangeDatesInputForm : Form
 	{
@@ -78,35 +78,13 @@ namespace GaldaTix.Controls
 		}
 
 		/// <summary>
-		/// Sets both dates; the week starts on Monday, the month and the year end today, as in the
-		/// Market_lib date-interval form.
+		/// Sets both dates.
 		/// </summary>
 		void SetRange(DateTime start, DateTime end)
 		{
 			startDate = start;
 			endDate = end;
 			ShowDates();
-		}
-
-		void btnToday_Click(object sender, EventArgs e)
-		{
-			SetRange(DateTime.Today, DateTime.Today);
-		}
-
-		void btnWeek_Click(object sender, EventArgs e)
-		{
-			DateTime monday = DateTime.Today.AddDays(-(((int)DateTime.Today.DayOfWeek + 6) % 7));
-			SetRange(monday, monday.AddDays(6));
-		}
-
-		void btnMonth_Click(object sender, EventArgs e)
-		{
-			SetRange(DateTime.Today.AddDays(1 - DateTime.Today.Day), DateTime.Today);
-		}
-
-		void btnYear_Click(object sender, EventArgs e)
-		{
-			SetRange(new DateTime(DateTime.Today.Year, 1, 1), DateTime.Today);
 		}
 
 		void btnOk_Click(object sender, EventArgs e)
@@ -174,10 +152,6 @@ namespace GaldaTix.Controls
 			Controls.Add(calStart);
 			Controls.Add(calEnd);
 			int y = Math.Max(calStart.Bottom, calEnd.Bottom) + 6;
-			AddButton("Сегодня", 6, y, btnToday_Click);
-			AddButton("Неделя", 92, y, btnWeek_Click);
-			AddButton("Месяц", 178, y, btnMonth_Click);
-			AddButton("Год", 264, y, btnYear_Click);
 			AcceptButton = AddButton("OK", calEnd.Right - 80, y, btnOk_Click);
 			ClientSize = new Size(calEnd.Right + 6, y + 29);
 			FormBorderStyle = FormBorderStyle.FixedToolWindow;

@@ -1,7 +1,10 @@
 using System;
+using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Diagnostics;
 using System.Runtime.InteropServices;
+using System.Text;
 using System.ComponentModel;
 
 namespace GaldaTix.Internal
@@ -40,6 +43,10 @@ namespace GaldaTix.Internal
 		//---------------------------------------------------------------------------------- SendMessage ------
 		[DllImport("user32.dll", CharSet = CharSet.Auto)]
 		static extern IntPtr SendMessage(IntPtr hWnd, uint Msg, IntPtr wParam, IntPtr lParam);
+
+		// Under Mono: the folder another process runs in, the target of /proc/<pid>/cwd.
+		[DllImport("libc")]
+		static extern int readlink(string path, byte[] buffer, int size);
 
 		//-----------------------------------------------------------------------------------------  SingleInstance 
 		/// <summary>
@@ -95,9 +102,14 @@ namespace GaldaTix.Internal
 		public bool IsRunning(bool activate)
 		{
 			// Candidates share the process name; the full path check then drops copies of the
-			// executable run from another location.
+			// executable run from another location. Under Mono other programs are listed under the
+			// runtime's name with the runtime as their main module; the assembly they run is the one
+			// named on their command line (a relative path from the folder it runs in).
 			Process current = Process.GetCurrentProcess();
+			string location = Assembly.GetEntryAssembly().Location, runtime = current.MainModule.FileName;
 			Process[] processes = Process.GetProcessesByName(current.ProcessName);
+			if(runtime != location)
+				processes = processes.Concat(Process.GetProcessesByName(Path.GetFileNameWithoutExtension(runtime))).ToArray();
 			bool foundInstance = false;
 
 			foreach(Process process in processes)
@@ -108,7 +120,14 @@ namespace GaldaTix.Internal
 					// Reading MainModule of another process can throw Win32Exception, for example
 					// on access denied or a 32/64-bit mismatch, and the exception propagates to
 					// the caller.
-					if(Assembly.GetEntryAssembly().Location.Replace("/", "\\") == process.MainModule.FileName)
+					string fileName = process.MainModule.FileName;
+					if(runtime != location && fileName == runtime)
+					{
+						byte[] folder = new byte[4096];
+						int length = readlink("/proc/" + process.Id + "/cwd", folder, folder.Length);
+						fileName = Path.GetFullPath(Path.Combine(Encoding.UTF8.GetString(folder, 0, length), File.ReadAllText("/proc/" + process.Id + "/cmdline").Split('\0')[1])).Replace("/", "\\");
+					}
+					if(location.Replace("/", "\\") == fileName)
 					{
 						foundInstance = true;
 						// Stops at the first match, so later instances are not looked at.
