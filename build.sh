@@ -10,7 +10,7 @@ tests=$(ls "$bin"/*.Tests.dll)
 rc=0
 # A fresh home for the run: Mono keeps file-dialog history and settings there.
 home=$(mktemp -d)
-HOME="$home" xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" $tests --inprocess --noheader \
+HOME="$home" LANG=ru_RU.UTF-8 xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" $tests --inprocess --noheader \
     --result="$bin/TestResult.xml" || rc=$?
 python3 - "$bin/TestResult.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET

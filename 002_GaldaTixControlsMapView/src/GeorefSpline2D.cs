@@ -28,8 +28,6 @@ namespace GaldaTix.Controls.MapView
 
         public GeorefSpline2D(int nofVars)
         {
-            if (nofVars < 1)
-                throw new ArgumentOutOfRangeException("nofVars");
             this.nofVars = nofVars;
         }
 
@@ -40,8 +38,6 @@ namespace GaldaTix.Controls.MapView
 
         public void AddPoint(double x, double y, double[] values)
         {
-            if (values == null || values.Length < nofVars)
-                throw new ArgumentException("values");
             xs.Add(x);
             ys.Add(y);
             this.values.Add((double[])values.Clone());
@@ -184,23 +180,15 @@ namespace GaldaTix.Controls.MapView
             {
                 // A shift: the point moves by the same offset as the control point.
                 for (int k = 0; k < nofVars; k++)
-                    result[k] = values[0][k] + (k == 0 ? x - xs[0] : k == 1 ? y - ys[0] : 0);
+                    result[k] = values[0][k] + (k == 0 ? x - xs[0] : y - ys[0]);
             }
             else if (n == 2)
             {
                 // With z = x + iy and w = v0 + i*v1: w = c * conj(z - z0) + w0, c fixed by the
-                // second point (rotation, uniform scale and a mirror). Further values go linearly
-                // along the line through the two points.
+                // second point (rotation, uniform scale and a mirror).
                 double zx = xs[1] - xs[0], zy = ys[1] - ys[0];
                 double d2 = zx * zx + zy * zy;
                 double px = x - xs[0], py = y - ys[0];
-                for (int k = 2; k < nofVars; k++)
-                    result[k] = values[0][k] + (values[1][k] - values[0][k]) * (px * zx + py * zy) / d2;
-                if (nofVars == 1)
-                {
-                    result[0] = values[0][0] + (values[1][0] - values[0][0]) * (px * zx + py * zy) / d2;
-                    return;
-                }
                 double wx = values[1][0] - values[0][0], wy = values[1][1] - values[0][1];
                 // c = w / conj(z) = w * z / |z|^2
                 double cx = (wx * zx - wy * zy) / d2, cy = (wx * zy + wy * zx) / d2;

@@ -648,13 +648,8 @@ namespace GaldaTix.Controls.MapView
             }
 
             // One point gives a shift and two a similarity, so every count but zero is solved.
+            if (forwardTransform.Points != 0)
             {
-                if (forwardTransform.Points == 0)
-                {
-                    IsValideControlPoints = false;
-                    return;
-                }
-
                 var error = false;
 
                 try
@@ -680,6 +675,11 @@ namespace GaldaTix.Controls.MapView
 
                 // Valid only if both directions solved. A failed fit leaves CanTransform false.
                 IsValideControlPoints = !error;
+            }
+            else
+            {
+                IsValideControlPoints = false;
+                return;
             }
 
             UpdateMapRectangle();

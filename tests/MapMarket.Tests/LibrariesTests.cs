@@ -123,10 +123,11 @@ namespace MapMarket.Tests
 				Assert.That(map.CanTransform);
 				Assert.That(map.GeoPointToPoint(new GeoPoint(30.1m + 5, 59.95m - 3)), Is.EqualTo(new Point(105, 97)));
 
-				// Two points: a mirrored similarity through both (here with equal axis scales).
+				// Two points: a mirrored similarity through both (here with equal axis scales), also on a map not bound before.
 				var cps = Points(new Point(100, 100), new Point(900, 700));
 				for (int i = 0; i < 2; i++)
 					cps[i] = new ControlPoint(cps[i].XY, new GeoPoint(30 + cps[i].XY.X / 1000m, 60 - cps[i].XY.Y / 1000m), true);
+				view.ControlPoints = new ControlPointCollection();
 				view.ControlPoints = cps;
 				Assert.That(map.CanTransform);
 				Assert.That(map.GeoPointToPoint(new GeoPoint(30.5m, 59.8m)), Is.EqualTo(new Point(500, 200)));

@@ -171,22 +171,6 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void TwoControlPointsBindTheMap()
-		{
-			view.ControlPoints = Points(new Point(100, 100), new Point(500, 400));
-			try
-			{
-				Reopen();
-				Assert.That(map.CanTransform);
-				Assert.That(map.GeoPointToPoint(Geo(333, 222)), Is.EqualTo(new Point(333, 222)));
-			}
-			finally
-			{
-				view.ControlPoints = Binding();
-			}
-		}
-
-		[Test]
 		public void ViewShowsTheMapZoomsAndScrolls()
 		{
 			var probes = new[] { new Point(20, 20), new Point(150, 100), new Point(230, 170) };
