@@ -3,7 +3,7 @@
 # Last line: "N passed, N failed".
 set -eo pipefail
 cd "$(dirname "$0")"
-bin="${BUILD_ROOT:-.}/bin"
+bin=bin
 dotnet build MapMarket.sln -nologo -v q -clp:ErrorsOnly
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/nunit.consolerunner/3.22.0/tools/nunit3-console.exe"
 tests=$(ls "$bin"/*.Tests.dll)
