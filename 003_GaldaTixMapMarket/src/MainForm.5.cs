@@ -458,7 +458,7 @@ namespace GaldaTix.MapMarket
 			}
 			if (e.PropertyDescriptor.Name == "Цвет")
 			{
-				Market.AgentCO c = ActiveAgentCOTable[e.NewIndex];
+				Market.AgentCO c = ((Market.AgentCOTable)sender)[e.NewIndex];
 				UpdateAgentOrdersColor(c);
 			}
 		}

@@ -65,8 +65,11 @@ namespace GaldaTix.MapMarket {
             this.Size = cellRect.Size;
             var dayWorkTime = MapMarketSettings.Instance.AgentWorkTime;
             var dateTime = (DateTime)this.owner[row, col];
-            // Value is set before MinDate and MaxDate. A cell time outside the working hours is
-            // pulled into range when the limits are applied.
+            // The previous cell's limits are dropped first, since its date can differ. Value is
+            // set before MinDate and MaxDate. A cell time outside the working hours is pulled into
+            // range when the limits are applied.
+            this.MinDate = DateTimePicker.MinimumDateTime;
+            this.MaxDate = DateTimePicker.MaximumDateTime;
             this.Value = dateTime;
             this.MinDate = dateTime.Date + dayWorkTime.First.ToTimeSpan();
             this.MaxDate = dateTime.Date + dayWorkTime.Last.ToTimeSpan();

@@ -209,12 +209,13 @@ namespace MapMarket.Tests
 		[Test]
 		public void A5_ChangeAnAgentsColour()
 		{
-			Open("tabPageAgentsClientsBase");
-			Over(Agents, 1, Agents.Cols["Цвет"].Index);
+			// Абрамов has a contract but no orders: the two views list Петров at different rows.
+			Open("tabPageAgentsClientsBase", "INSERT INTO [Торговые агенты] VALUES (3, N'Абрамов А.А.', N'Абрамов', N'А', N'А', -16711936, NULL); INSERT INTO Договоры ([Код партнера], [Код торгового агента]) VALUES (4, 3);");
+			Over(Agents, 2, Agents.Cols["Цвет"].Index);
 			PickColor(Color.Lime);
 			Call("gridAgentsOrders_DoubleClick", Agents, EventArgs.Empty);
-			Assert.That(Scalar("SELECT Цвет FROM [Торговые агенты] WHERE [Код торгового агента] = 1"), Is.EqualTo(Color.Lime.ToArgb()));
-			Assert.That(Field<Dictionary<int, MapViewTrack>>("_agentsOrderTrackVisibility")[1].Color.ToArgb(), Is.EqualTo(Color.Lime.ToArgb()));
+			Assert.That(Scalar("SELECT Цвет FROM [Торговые агенты] WHERE [Код торгового агента] = 2"), Is.EqualTo(Color.Lime.ToArgb()));
+			Assert.That(Field<Dictionary<int, MapViewTrack>>("_agentsOrderTrackVisibility")[2].Color.ToArgb(), Is.EqualTo(Color.Lime.ToArgb()));
 		}
 
 		[Test]
@@ -440,7 +441,8 @@ namespace MapMarket.Tests
 		[Test]
 		public void S8_EditAVisitTime()
 		{
-			Open("tabPageAgentsScheduleOfVisits");
+			// Бета's Wednesday visit has a time of today (Альфа's has none, on 01.01.1900).
+			Open("tabPageAgentsScheduleOfVisits", "UPDATE CRM_Расписания SET Ср_Время = '" + AppFixture.Today.AddHours(12).ToString("yyyy-MM-dd HH:mm:ss") + "' WHERE [Код расписания] = 2;");
 			var editor = Field<VisitTimeEditor>("visitTimeEditor");
 			ClickDay(DayRow("Альфа"), Days.Cols["Время"].Index, MouseButtons.Left, 2);
 			Assert.That(editor.Visible && editor.MinDate == editor.Value.Date + MapMarketSettings.Instance.AgentWorkTime.First.ToTimeSpan());
@@ -448,11 +450,12 @@ namespace MapMarket.Tests
 			Invoke(typeof(VisitTimeEditor), editor, "OnKeyDown", new KeyEventArgs(Keys.Return));
 			AppFixture.Pump();
 			Assert.That(((DateTime)Days[DayRow("Альфа"), "Время"]).TimeOfDay, Is.EqualTo(TimeSpan.FromHours(10.25)));
-			// Esc leaves the time as it was.
-			ClickDay(DayRow("Альфа"), Days.Cols["Время"].Index, MouseButtons.Left, 2);
-			editor.Value = editor.Value.Date.AddHours(12);
+			// Another date's visit: Esc leaves the time as it was.
+			ClickDay(DayRow("Бета"), Days.Cols["Время"].Index, MouseButtons.Left, 2);
+			Assert.That(editor.Value, Is.EqualTo(AppFixture.Today.AddHours(12)));
+			editor.Value = editor.Value.Date.AddHours(13);
 			Invoke(typeof(VisitTimeEditor), editor, "OnKeyDown", new KeyEventArgs(Keys.Escape));
-			Assert.That(Convert.ToDateTime(Scalar("SELECT Пн_Время FROM CRM_Расписания WHERE [Код расписания] = 1")).TimeOfDay, Is.EqualTo(TimeSpan.FromHours(10.25)));
+			Assert.That(Convert.ToDateTime(Scalar("SELECT Ср_Время FROM CRM_Расписания WHERE [Код расписания] = 2")), Is.EqualTo(AppFixture.Today.AddHours(12)));
 		}
 
 		[Test]
@@ -476,5 +479,6 @@ namespace MapMarket.Tests
 			Call("grdScheduleAgentClients_MouseClick", clients, new MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0));
 			Assert.That(Tip(), Is.EqualTo("Бета|Торговый агент: Иванов И.И.|Среда"));
 		}
+
 	}
 }
