@@ -703,11 +703,11 @@ namespace GaldaTix.MapMarket {
 		}
 
 		private void ScheduleAgentsShowContextMenu(MouseEventArgs e, HitTestInfo hitTest) {
-			Row hitRow = grdScheduleWeekdays.Rows[hitTest.Row];
-			Node hitNode = hitRow.Node;
 			if (hitTest.Type != HitTestTypeEnum.Cell) {
 				return;
 			}
+			Row hitRow = grdScheduleWeekdays.Rows[hitTest.Row];
+			Node hitNode = hitRow.Node;
 			CellRange selection = grdScheduleWeekdays.Selection;
 			// A right click outside the current selection moves the selection to the clicked row;
 			// a click inside keeps a multi-row selection.

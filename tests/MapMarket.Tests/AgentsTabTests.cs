@@ -411,6 +411,8 @@ namespace MapMarket.Tests
 		public void S6_DeleteAllVisitsOfAWeekday()
 		{
 			Open("tabPageAgentsScheduleOfVisits", AlfaAlsoWednesday);
+			// A right click below the rows shows nothing.
+			Invoke(typeof(C1FlexGrid), Days, "OnMouseClick", new MouseEventArgs(MouseButtons.Right, 1, 30, Days.ClientSize.Height - 3, 0));
 			Choose("Удалить все посещения");
 			ClickDay(DayRow("Среда"), 0, MouseButtons.Right);
 			Assert.That(app.Messages, Is.EqualTo(new[] { "Удалить все посещения из 'Среда'?" }));
