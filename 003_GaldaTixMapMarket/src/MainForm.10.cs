@@ -122,6 +122,8 @@ namespace GaldaTix.MapMarket {
       _agentByUserTable.Refresh();
       // Mono's combo box does not follow its list's position after the reload.
       cbxScheduleAgents.SelectedIndex = cbxScheduleAgents.BindingContext[_agentByUserTable].Position;
+      // Clients no longer listed for any agent are hidden too.
+      SetScheduleAgentsMapViewClientVisibility(false);
       RefreshAgentsScheduleJobs(false);
     }
 

@@ -489,6 +489,7 @@ namespace GaldaTix.MapMarket {
                 }
             }
             var agent = (AgentByUser)cbxScheduleAgents.SelectedItem;
+            if (agent == null) { mapView.EndUpdate(); return; }
             AddScheduleAgentsJobsToTree(agent.Код_торгового_агента);
 
             List<MapViewClientItem> clients;

@@ -337,6 +337,11 @@ namespace MapMarket.Tests
 			Call("btnRefreshScheduleAgents_Click", null, EventArgs.Empty);
 			Assert.That(Schedule(), Is.EqualTo("Понедельник: Альфа, Среда: Бета, Пятница: Бета"));
 			Assert.That(app.Column("grdScheduleAgentClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Бета", "Дельта" }));
+			// No agent left with a user: nothing to show.
+			Scalar("UPDATE [Торговые агенты] SET [Код пользователя] = NULL");
+			Call("btnRefreshScheduleAgents_Click", null, EventArgs.Empty);
+			Assert.That(Schedule(), Is.Empty);
+			Assert.That(app.VisibleItems(0), Is.Empty);
 		}
 
 		[Test]
