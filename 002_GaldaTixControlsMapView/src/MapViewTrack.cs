@@ -59,8 +59,7 @@ namespace GaldaTix.Controls.MapView
         private DateTimeInterval viewableInterval;
         /// <summary>
         /// Map-space points for the visible part of the track. When the start is clipped, index 0
-        /// is an interpolated point, so index j maps to points[j + startOffset] only after that
-        /// shift.
+        /// is an interpolated point, so index j maps to points[j - 1 + startOffset].
         /// </summary>
         private Point[] viewablePoints;
         /// <summary>
@@ -583,7 +582,7 @@ namespace GaldaTix.Controls.MapView
                         {
                             DateTime dt = (startTruncated && (j == 0)) ? intetsectInterval.Minimum :
                                 (endTruncated && (j == viewablePoints.Length - 1)) ? intetsectInterval.Maximum :
-                                points[j + startOffset].Time;
+                                points[j + startOffset - (startTruncated ? 1 : 0)].Time;
                             string tmpStr = dt.ToString("dd.MM.yy") + Environment.NewLine + dt.ToString("HH:mm:ss");
                             Point clientPoint = mapView.MapToClient(viewablePoints[j]);
                             DrawString(g, textBrush, tmpStr, clientPoint);

@@ -253,6 +253,11 @@ namespace MapMarket.Tests
 				Assert.That(shot.GetPixel(170, 80), Is.EqualTo(track.Color));
 				Assert.That(shot.GetPixel(45, 70), Is.Not.EqualTo(track.Color));
 				Assert.That(shot.GetPixel(95, 110), Is.Not.EqualTo(track.Color));
+				// With time labels: after the clipped start they are the points' own.
+				track.ShowText = true;
+				track.Font = SystemFonts.DefaultFont;
+				using (Graphics g = Graphics.FromImage(shot))
+					typeof(MapViewTrack).GetMethod("DrawImplementation", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(track, new object[] { g, null });
 			}
 			finally
 			{
