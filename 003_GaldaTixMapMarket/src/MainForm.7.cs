@@ -520,6 +520,12 @@ namespace GaldaTix.MapMarket
 
         private void tabPageGpsObserve_Leave(object sender, DockingTabLeaveEventArgs e)
         {
+            // The route sheets' vehicle colours are this tab's (RestoreVisibility adds them
+            // again); left on the clients, they would show in the work tab's pies.
+            SetMapViewClientsProps(delegate(MapViewClientItem client)
+                                     {
+                                         client.TransportData.ResetData();
+                                     });
             mapView.ClearFilter();
             mapView.ShowItems = false;
             mapView.ShowTrack = false;

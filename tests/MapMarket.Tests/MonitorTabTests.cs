@@ -156,6 +156,7 @@ namespace MapMarket.Tests
 			Assert.That(items[0].LongLat == AppFixture.Geo(200, 150));
 			Assert.That(items[0].Visible);
 			Assert.That(items[1].Visible, Is.False);
+			Sources[0].Checked = true; // kept while the vehicles' positions are re-read
 			// Vehicles' positions show after switching the sources, without a reload.
 			Get<ComboBox>("cbxGpsDataSource").SelectedIndex = 1;
 			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "А123ВС" }));
@@ -172,6 +173,9 @@ namespace MapMarket.Tests
 				Assert.That(car.Visible);
 				Mouse(app.MapView, "OnMouseMove", MouseButtons.None, ItemPoint(car) + new Size(5, 5));
 				Assert.That(Tip(), Is.EqualTo("Транспорт|А123ВС|" + GaldaTix.Internal.Utils.DateTimeToString(AppFixture.Today.AddHours(23))));
+				Get<ComboBox>("cbxGpsDataSource").SelectedIndex = 0;
+				Assert.That(Sources[0].Checked);
+				Sources[0].Checked = false;
 			}
 			finally
 			{
@@ -183,11 +187,16 @@ namespace MapMarket.Tests
 		[Test]
 		public void G2_G3_G9_VehicleTracksAfterRefreshWithTheirRouteSheetClients()
 		{
+			// Vehicle 2 (not in the work tab) has no points but a route sheet to Гамма.
+			Exec("INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], [Главный склад], Вес, Объем, Очередность, " +
+				"[Код транспорта], [Код связи с маршрутным листом]) VALUES (7, N'МЛ-7', @p0, 5, NULL, 1, 50, 1, 0, 2, 7), (8, N'Р-8', @p0, 1, 3, 1, 50, 1, 1, 2, 7)", AppFixture.Today);
+			Assert.That(app.Select("tabPageAgentsClientsBase"));
 			OpenGps(0, 1);
 			Get<Button>("btnObserveRefresh").PerformClick();
 			AppFixture.Pump();
-			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "А123ВС" }));
-			Assert.That(app.Column("gridGpsDataSources", "Длина трека"), Is.EqualTo(new[] { string.Format("{0:0.00} км", 40) }));
+			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "А123ВС", "В456ЕК" }));
+			Assert.That(app.Column("gridGpsDataSources", "Длина трека"), Is.EqualTo(new[] { string.Format("{0:0.00} км", 40), string.Format("{0:0.00} м", 0) }));
+			Assert.That(app.Column("gridGpsDataSources", "Начальное время")[1], Is.EqualTo(GaldaTix.Internal.Utils.DateTimeToString(DateTime.MinValue)));
 			Gps[1, "Активный"] = true;
 			AppFixture.Pump();
 			MapViewClientItem client = Sources[0].LiveClientItems.Single();
@@ -202,6 +211,13 @@ namespace MapMarket.Tests
 				Assert.That(Enumerable.Range(cell.Left, cell.Width).Any(x => bmp.GetPixel(x, cell.Top + cell.Height / 2).ToArgb() == Color.FromArgb(-16744448).ToArgb()));
 			}
 			Sources[0].Checked = false;
+			// The other tabs keep their own pies: no vehicle colour on Гамма, the agents' colours.
+			Exec("DELETE FROM Документы WHERE [Код документа] IN (7, 8)");
+			Assert.That(app.Select("tabPageWork"));
+			Func<int, MapViewClientItem> item = id => app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == id);
+			Assert.That(item(3).TransportData.TransportCount, Is.EqualTo(0));
+			Assert.That(app.Select("tabPageAgentsClientsBase"));
+			Assert.That(item(1).AgentData.ContainsAgent(1));
 			OpenGps(0, 0);
 			Get<Button>("btnObserveRefresh").PerformClick();
 		}

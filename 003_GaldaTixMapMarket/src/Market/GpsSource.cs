@@ -107,9 +107,9 @@ namespace GaldaTix.MapMarket.Market
         {
             get 
             { 
-                // Without a track, StartTime shows DateTime.MinValue and EndTime shows
+                // Without a track or its points, StartTime shows DateTime.MinValue and EndTime shows
                 // DateTime.MaxValue.
-                return Utils.DateTimeToString((Track != null) ? Track[0].Time : DateTime.MinValue); 
+                return Utils.DateTimeToString((Track != null && Track.Count != 0) ? Track[0].Time : DateTime.MinValue); 
             }
         }
 
@@ -119,7 +119,7 @@ namespace GaldaTix.MapMarket.Market
         {
             get
             {
-                return Utils.DateTimeToString((Track != null) ? Track[Track.Count - 1].Time : DateTime.MaxValue);
+                return Utils.DateTimeToString((Track != null && Track.Count != 0) ? Track[Track.Count - 1].Time : DateTime.MaxValue);
             }
         }
 

@@ -514,9 +514,10 @@ namespace GaldaTix.MapMarket.Market {
             foreach(MapViewItem item in mapView.Items) {
                 item.Visible = false;
                 MapViewClientItem clientItem = item as MapViewClientItem;
+                // Only the transport colours are this tab's; the agents' colours stay for the
+                // agents tab, which does not rebuild them on its later visits.
                 if(clientItem != null) {
                     clientItem.TransportData.ResetData();
-                    clientItem.AgentData.ResetData();
                 }
             }
         }
@@ -556,24 +557,20 @@ namespace GaldaTix.MapMarket.Market {
 
         #region Override
         /// <summary>
-        /// Keeps the checked state across a reload by matching on Id; sources that no longer exist
-        /// are dropped.
+        /// Keeps the checked state across a reload by matching on type and Id, also of the cached
+        /// sources of the other fill type; sources that no longer exist are dropped.
         /// </summary>
         public override void Refresh() {
-            List<int> prevCheckedIds = new List<int>();
+            List<GpsSource> prevChecked = new List<GpsSource>();
 
-            foreach(GpsSource source in this) {
-                if(source.Checked) {
-                    prevCheckedIds.Add(source.Id);
-                }
-            }
+            if(data.AllItems != null)
+                prevChecked.AddRange(Array.FindAll(data.AllItems, s => s.Checked));
 
             BeginGroupOperation();
             base.Refresh();
 
-            foreach(int id in prevCheckedIds) {
-                GpsSource source = GetById(id);
-                if(source != null) 
+            foreach(GpsSource source in data.AllItems ?? new GpsSource[0]) {
+                if(prevChecked.Exists(p => p.SourceType == source.SourceType && p.Id == source.Id)) 
                     source.Checked = true;
             }
 
