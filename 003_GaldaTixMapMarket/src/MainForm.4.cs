@@ -218,6 +218,10 @@ namespace GaldaTix.MapMarket {
         private void UpdateWorkTabGrids(UpdateWorkTabGridsFlags flags, bool save) {
 
             sttMapItem.Hide();
+            // An item keeps one set of data for its documents and its route sheets, and a reset
+            // clears both, so once the tab has been filled both parts are rebuilt.
+            if (!_tabPageWorkFirstOpen)
+                flags = UpdateWorkTabGridsFlags.All;
             using (new AppWaitCursor()) {
 
                 if ((flags & UpdateWorkTabGridsFlags.Transport) == UpdateWorkTabGridsFlags.Transport) {

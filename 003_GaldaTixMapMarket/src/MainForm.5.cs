@@ -369,6 +369,12 @@ namespace GaldaTix.MapMarket
 
 			using (new AppWaitCursor())
 			{
+				// The items keep the data of the last opening, so it is cleared before both parts
+				// add to it again.
+				ResetTransportDataClientsByMap(_workDocClientsVisibility);
+				ResetTransportDataWarehousesByMap(_workDocWarehousesVisibility);
+				ResetTransportDataClientsByMap(_workTransClientsVisibility);
+				ResetTransportDataWarehousesByMap(_workTransWarehousesVisibility);
 				FillWorkDocumentGrid();
 				FillWorkTransportGrid();
 				FillWorkTransportTree();

@@ -217,7 +217,7 @@ namespace GaldaTix.MapMarket {
             if (item.TransportData.TransportCount == 0) {
                 var numbers = new List<string>();
                 for (int row = 2; row < grdWorkDocuments.Rows.Count; row++) {
-                    if ((int)grdWorkDocuments[row, "Код партнера"] == item.Id) {
+                    if (IsDocumentOf(item, (int)grdWorkDocuments[row, "Код партнера"], (string)grdWorkDocuments[row, "Операция"])) {
                         // The cell holds a boxed double, so it is unboxed as double before
                         // narrowing to float.
                         weight += (float)(double)grdWorkDocuments[row, "Вес"];
@@ -253,7 +253,7 @@ namespace GaldaTix.MapMarket {
                                 Row subRow in WTEnumRowInNode(node)) {
                                 // In document rows, column 11 is the partner id, 3 the weight, 4
                                 // the volume and 1 the document number.
-                                if ((int)subRow[11] == item.Id) {
+                                if (IsDocumentOf(item, (int)subRow[11], (string)subRow[14])) {
                                     weight += (float)subRow[3];
                                     capacity += (float)subRow[4];
                                     numbers.Add((string)subRow[1]);
@@ -658,11 +658,17 @@ namespace GaldaTix.MapMarket {
             return nodes.ToArray();
         }
 
-        private int[] GetNaklsFromMlistNode(Node mlist, int idClient) {
+        // Partner and warehouse codes overlap, so a document belongs to an item only when its
+        // operation is of the item's kind too.
+        private static bool IsDocumentOf(MapViewWorkItem item, int partnerId, string operation) {
+            return partnerId == item.Id && ValidWarehouseOperations.Contains(operation) == item is MapViewWarehouseItem;
+        }
+
+        private int[] GetNaklsFromMlistNode(Node mlist, MapViewWorkItem client) {
             var nodes = new List<int>(mlist.Children);
             foreach (var row in WTEnumRowInNode(mlist)) {
-                // Only documents of the given partner, by column 11, are returned.
-                if ((int)row[11] == idClient) {
+                // Only documents of the given partner, by columns 11 and 14, are returned.
+                if (IsDocumentOf(client, (int)row[11], (string)row[14])) {
                     nodes.Add((int)row[10]);
                 }
             }

@@ -74,7 +74,7 @@ namespace GaldaTix.MapMarket
                     // read as documents.
                     for (int i = 0x02; i < grdWorkDocuments.Rows.Count; ++i)
                     {
-                        if ((int)grdWorkDocuments[i, "Код партнера"] == dragClient.Id)
+                        if (IsDocumentOf(dragClient, (int)grdWorkDocuments[i, "Код партнера"], (string)grdWorkDocuments[i, "Операция"]))
                         {
                             naklsId.Add((int)grdWorkDocuments[i, "Код документа"]);
                         }
@@ -118,7 +118,7 @@ namespace GaldaTix.MapMarket
                             foreach (var id in mListIds)
                             {
                                 Node mlist = GetMlistNodeById(id);
-                                var naklIds = GetNaklsFromMlistNode(mlist, dragClient.Id);
+                                var naklIds = GetNaklsFromMlistNode(mlist, dragClient);
                                 naklsId.AddRange(naklIds);
                                 // If every document in this route list belongs to the dragged
                                 // client, the whole list is deleted. Otherwise only this client's
@@ -162,7 +162,7 @@ namespace GaldaTix.MapMarket
                         foreach (var id in mListIds)
                         {
                             Node mlist = GetMlistNodeById(id);
-                            var naklIds = GetNaklsFromMlistNode(mlist, dragClient.Id);
+                            var naklIds = GetNaklsFromMlistNode(mlist, dragClient);
                             if (naklIds.Length == GetNaklCount(mlist))
                             {
                                 MListDelete(id);

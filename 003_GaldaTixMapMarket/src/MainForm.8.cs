@@ -695,7 +695,7 @@ namespace GaldaTix.MapMarket
 			// The chosen filter id is kept so reopening the dialog starts from it.
 			idDocumentFilter = filterDialog.CodFilter;
 
-			UpdateWorkTabGrids(UpdateWorkTabGridsFlags.Documents, false);
+			UpdateWorkTabGrids(UpdateWorkTabGridsFlags.Documents, true);
 			SetWorkMapViewClientsVisibility();
 			SetWorkMapViewWarehouseVisibility();
 		}

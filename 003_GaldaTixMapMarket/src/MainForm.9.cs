@@ -150,7 +150,7 @@ namespace GaldaTix.MapMarket {
 			}
 			_isInMapViewSelectionHandler = true;
 			bool isOnlyAllocatedItemSelected = false;
-			List<int> viewSelectedIds = new List<int>();
+			List<MapViewWorkItem> viewSelectedIds = new List<MapViewWorkItem>();
 			MapViewClientItem cli;
 			MapViewWarehouseItem wai;
 			MapViewClientItem hcli;
@@ -163,16 +163,16 @@ namespace GaldaTix.MapMarket {
 					// An item counts only if it is the very instance stored for that id among the
 					// unallocated document clients; a different item with the same id is ignored.
 					if (_workDocClientsVisibility.TryGetValue(cli.Id, out hcli) && cli == hcli) {
-						viewSelectedIds.Add(cli.Id);
+						viewSelectedIds.Add(cli);
 					} else if (MapMarketSettings.SelectAllocated && _workTransClientsVisibility.TryGetValue(cli.Id, out hcli) && cli == hcli) {
-						viewSelectedIds.Add(cli.Id);
+						viewSelectedIds.Add(cli);
 						isOnlyAllocatedItemSelected = true;
 					}
 				} else if (wai != null) {
 					if (_workDocWarehousesVisibility.TryGetValue(wai.Id, out hwai) && wai == hwai) {
-						viewSelectedIds.Add(wai.Id);
+						viewSelectedIds.Add(wai);
 					} else if (MapMarketSettings.SelectAllocated && _workTransWarehousesVisibility.TryGetValue(wai.Id, out hwai) && wai == hwai) {
-						viewSelectedIds.Add(wai.Id);
+						viewSelectedIds.Add(wai);
 						isOnlyAllocatedItemSelected = true;
 					}
 				}
@@ -217,9 +217,9 @@ namespace GaldaTix.MapMarket {
 			}
 
 			List<int> ourFilteredNaklIds = new List<int>();
-			foreach (int viewSelectedId in viewSelectedIds) {
+			foreach (MapViewWorkItem viewSelected in viewSelectedIds) {
 				foreach (MarketDataSet.RS_Список_документов_для_картыRow r in marketDataSet.RS_Список_документов_для_карты.Rows) {
-					if (r.Код_партнера == viewSelectedId) {
+					if (IsDocumentOf(viewSelected, r.Код_партнера, r.Операция)) {
 						ourFilteredNaklIds.Add(r.Код_документа);
 					}
 				}
@@ -227,7 +227,7 @@ namespace GaldaTix.MapMarket {
 				// gathered too, so an allocated client is moved whole.
 				for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++) {
 					if (grdWorkTransport.Rows[i].Node.Level != 2
-						|| (int)grdWorkTransport[i, 11] != viewSelectedId) {
+						|| !IsDocumentOf(viewSelected, (int)grdWorkTransport[i, 11], (string)grdWorkTransport[i, 14])) {
 						continue;
 					}
 					ourFilteredNaklIds.Add((int)grdWorkTransport[i, 10]);

@@ -111,6 +111,9 @@ namespace MapMarket.Tests
 		}
 
 		const string Vehicle2 = "UPDATE Транспорт SET AT = 1 WHERE [Код транспорта] = 2";
+		/// <summary>A free document Р-7 of Дельта, whose Р-6 is on МЛ-5.</summary>
+		static readonly string FreeDelta = "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], [Главный склад], Вес, Объем) " +
+			"VALUES (7, N'Р-7', '" + AppFixture.Today.ToString("yyyy-MM-dd") + "', 1, 4, 1, 80, 0.5)";
 
 		MapView Map { get { return app.Get<MapView>("mapView"); } }
 
@@ -148,6 +151,25 @@ namespace MapMarket.Tests
 			AppFixture.Pump();
 		}
 
+		/// <summary>The texts of the shown map item tooltip, in order.</summary>
+		string TipText()
+		{
+			var stt = app.Get<C1.Win.C1SuperTooltip.C1SuperTooltip>("sttMapItem");
+			var tip = (Form)typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", Any).GetValue(stt);
+			var texts = new List<string>();
+			Action<object> walk = null;
+			walk = o =>
+			{
+				if (o == null || o is string || o is Font || o.GetType().IsValueType) return;
+				if (o is System.Collections.IEnumerable) { foreach (object x in (System.Collections.IEnumerable)o) walk(x); return; }
+				FieldInfo text = o.GetType().Name == "Run" ? o.GetType().GetField("Text") : null;
+				if (text != null) texts.Add((string)text.GetValue(o));
+				else foreach (FieldInfo f in o.GetType().GetFields(Any)) walk(f.GetValue(o));
+			};
+			walk(tip.GetType().GetField("layout", Any).GetValue(tip));
+			return string.Join(" ", texts);
+		}
+
 		TransportInfoForm Info { get { return (TransportInfoForm)typeof(MainForm).GetProperty("TransportInfo", Any).GetValue(app.Form); } }
 
 		[Test]
@@ -163,6 +185,11 @@ namespace MapMarket.Tests
 			Assert.AreEqual(1, Item("Дельта").TransportData.TransportCount, "the sheet's client is coloured by its vehicle");
 			Assert.AreEqual(1, Item("Альфа").TransportData.NaklCount);
 			Assert.IsFalse(Item("Склад Северный").Visible, "a warehouse without documents is hidden");
+			// Opened again, the tab counts each document once.
+			Assert.IsTrue(app.Select("tabPageClients"));
+			Assert.IsTrue(app.Select("tabPageWork"));
+			Assert.AreEqual(1, Item("Альфа").TransportData.NaklCount);
+			Assert.AreEqual(120f, Item("Дельта").TransportData.AllocatedWeight);
 		}
 
 		[Test]
@@ -179,7 +206,7 @@ namespace MapMarket.Tests
 		[Test]
 		public void W2_FilterDialogRestrictsTheDocuments()
 		{
-			Open();
+			Open(FreeDelta);
 			// The user picks the partner analytic, marks Бета and closes the dialog.
 			var t = new Timer { Interval = 100 };
 			t.Tick += delegate
@@ -201,6 +228,7 @@ namespace MapMarket.Tests
 			Call("btnWorkDocumentFilter_Click", null, EventArgs.Empty);
 			t.Dispose();
 			Assert.AreEqual("П-2", DocNumbers());
+			Assert.AreEqual(1, Item("Дельта").TransportData.TransportCount, "the sheet's client keeps its vehicle");
 		}
 
 		[Test]
@@ -252,17 +280,19 @@ namespace MapMarket.Tests
 			app.Get<ToolStripMenuItem>("mniSelectionModeRectangle").PerformClick();
 			Assert.AreEqual(MapViewSelectionMode.Rectangle, Map.SelectionMode);
 			tree.Select(TreeRow("МЛ-5"), 1);
-			Point a = ItemPoint(Item("Альфа"));
+			Point a = ItemPoint(Item("Альфа")), b = ItemPoint(Item("Бета"));
 			Mouse("Down", MouseButtons.Left, a - new Size(20, 20));
-			Mouse("Move", MouseButtons.Left, a + new Size(20, 20));
+			Mouse("Move", MouseButtons.Left, b + new Size(20, 20));
 			var wcv = Info.weightCapacityViewer;
 			Assert.IsTrue(wcv.Active);
-			Assert.AreEqual("Выделено: 1 ", wcv.BeforeText);
-			Assert.AreEqual(220f, wcv.Weight, "the sheet's 120 and Альфа's 100");
+			Assert.AreEqual("Выделено: 2 ", wcv.BeforeText);
+			Assert.AreEqual(420f, wcv.Weight, "the sheet's 120, Альфа's 100 and Бета's 200");
 			Assert.IsFalse(wcv.OverloadWeight);
-			Mouse("Up", MouseButtons.Left, a + new Size(20, 20));
+			Mouse("Up", MouseButtons.Left, b + new Size(20, 20));
 			ExpandAll();
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			// Бета is partner 2; М-4 goes to warehouse 2 and stays.
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:П-2 2:Р-6", TreeText());
+			Assert.AreEqual("М-4 В-3", DocNumbers());
 			Assert.AreEqual(0, Map.SelectedItems.Count);
 			// Allocated items are not selectable now; freed again, Альфа is.
 			Drop(tree, TreeRow("Р-1"), 1, Docs, 2);
@@ -272,8 +302,7 @@ namespace MapMarket.Tests
 		[Test]
 		public void W4_AllocatedClientTakenFromASheetLeavesItReSummed()
 		{
-			var tree = Open(Vehicle2, "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], [Главный склад], Вес, Объем) " +
-				"VALUES (7, N'Р-7', '" + AppFixture.Today.ToString("yyyy-MM-dd") + "', 1, 4, 1, 80, 0.5)");
+			var tree = Open(Vehicle2, FreeDelta);
 			ExpandAll();
 			Choose("МЛ-5");
 			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
@@ -302,13 +331,14 @@ namespace MapMarket.Tests
 		[Test]
 		public void W5_W6_SheetsMoveToAnotherVehicleAndMerge()
 		{
-			var tree = Open(Vehicle2);
+			var tree = Open(Vehicle2, FreeDelta);
 			ExpandAll();
 			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("В456ЕК"));
 			string sheet = Convert.ToString(tree[TreeRow("В456ЕК") + 1, 1]);
 			Drop(tree, TreeRow("А123ВС"), 1, tree, TreeRow("В456ЕК"));
 			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-6 1:" + sheet + " 2:Р-1", TreeText());
 			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 6"));
+			Assert.AreEqual(80f, Item("Дельта").TransportData.FreeWeight, "Дельта's free Р-7 still counts");
 			Drop(tree, TreeRow(sheet), 1, tree, TreeRow("МЛ-5"));
 			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
 			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 5"));
@@ -374,6 +404,10 @@ namespace MapMarket.Tests
 			ExpandAll();
 			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
 			Assert.AreEqual("М-4 П-2 В-3", DocNumbers());
+			// Бета's П-2 follows; М-4 goes to warehouse 2, not to partner 2, and stays.
+			Call("mapView_DragDrop", Map, new DragEventArgs(new DataObject(Item("Бета")), 0, to.X, to.Y, DragDropEffects.Move, DragDropEffects.Move));
+			AppFixture.Pump();
+			Assert.AreEqual("М-4 В-3", DocNumbers());
 		}
 
 		[Test]
@@ -428,6 +462,9 @@ namespace MapMarket.Tests
 			Assert.IsTrue(tip.Visible);
 			Call("mapView_ItemMouseLeave", Map, new MapViewItemMouseLeaveEventArgs(Item("Дельта")));
 			Assert.IsFalse(tip.Visible);
+			// Partner 2's documents only, not М-4 to warehouse 2.
+			Call("mapView_ItemMouseEnter", Map, new MapViewItemMouseEnterEventArgs(Item("Бета")));
+			StringAssert.EndsWith("Документов:  1 Номер(а): П-2", TipText());
 			app.Get<ToolStripMenuItem>("mniInfoAboutSelected").PerformClick();
 			Assert.IsTrue(Info.Visible);
 			bool allocated = Item("Дельта").CanSelect;
