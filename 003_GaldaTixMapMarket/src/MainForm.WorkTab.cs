@@ -76,7 +76,8 @@ namespace GaldaTix.MapMarket
 							break;
 					}
 					// Deleting changes both the documents and the transport trees, so all work-tab
-					// grids are rebuilt.
+					// grids are rebuilt; sequence mode holds rows of the old tree and ends first.
+					StopSequenceMode();
 					UpdateWorkTabGrids(UpdateWorkTabGridsFlags.All, true);
 					break;
 				}

@@ -446,6 +446,11 @@ namespace MapMarket.Tests
 				StringAssert.StartsWith("W,Склад Северный,", lines[6]);
 			}
 			finally { Directory.Delete(desktop, true); }
+			// Disbanding the sheet with Delete ends the mode, which held its rows.
+			Choose("Задать очередность развоза");
+			RightClick(TreeRow("МЛ-5"));
+			Key(Keys.Delete);
+			Assert.IsFalse((bool)typeof(MainForm).GetField("_sequenceMode", Any).GetValue(app.Form));
 		}
 
 		[Test]
