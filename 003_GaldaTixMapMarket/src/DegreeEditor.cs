@@ -495,8 +495,11 @@ namespace GaldaTix.MapMarket {
             // a stale keystroke.
             this.currentPendingKey = (char)0;
             this.Visible = false;
-            // Leave is raised after the value is written, so its handler reads the new value.
-            base.OnLeave(e);
+            // Leave is raised after the value is written, so its handler reads the new value;
+            // after Escape nothing was written and it is not raised.
+            if (!this.canceled) {
+                base.OnLeave(e);
+            }
         }
 
         /// <summary>

@@ -433,7 +433,8 @@ namespace GaldaTix.MapMarket {
                     }
                 }
             }
-            else {
+            // A zoom in, even one at the largest factor that keeps the zoom, never switches.
+            else if (zoomType == MapViewZoomType.Out) {
                 Size imageSize = newZoom.ScaleSize(_currentMap.ImageSize);
                 // Zoom-out branch. While the scaled image still fills the view in either dimension
                 // and the zoom actually changed, the current map stays. Otherwise it picks the

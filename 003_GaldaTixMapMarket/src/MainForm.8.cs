@@ -230,6 +230,7 @@ namespace GaldaTix.MapMarket
 				{
 					LoadMapFromMapFile(_mapInfo[hitTestInfo.Row - 1].Map, false);
 					_disableMapSwitch = !_mapInfo[hitTestInfo.Row - 1].Active;
+					FillControlPointGrid();
 				}
 			}
 		}

@@ -231,6 +231,12 @@ namespace MapMarket.Tests
 			app.Get<Button>("allowBindingButton").PerformClick();
 			Assert.That(app.Messages.Single(), Does.StartWith("Подтвердите включение режима привязки карты."));
 			Assert.That(Map.WorkMode, Is.EqualTo(MapViewWorkMode.Binding));
+			// Escape in the degree editor writes nothing and changes no point.
+			var editor = Field<DegreeEditor>("_degreeEditor");
+			Points.Select(3, 2);
+			Call("grdControlPoints_StartEdit", Points, new RowColEventArgs(3, 2));
+			typeof(DegreeEditor).GetMethod("DegreeEditor_KeyDown", Any).Invoke(editor, new object[] { editor, new KeyEventArgs(Keys.Escape) });
+			Assert.That(!editor.Visible && !app.Get<Button>("btnBind").Enabled);
 
 			// Point 5: its column, a click on the map, degrees typed in the editor, ticked active.
 			Points.Select(1, 5);
@@ -241,7 +247,6 @@ namespace MapMarket.Tests
 			Mouse(Map, "Click", MouseButtons.Left, 300, 250);
 			Assert.That(Points[1, 5], Is.EqualTo(300));
 			Assert.That(Points[2, 5], Is.EqualTo(250));
-			var editor = Field<DegreeEditor>("_degreeEditor");
 			// 75 minutes are refused: the editor stays and nothing is written.
 			foreach (var cell in new[] { new { Row = 3, Deg = "30", Min = "18" }, new { Row = 4, Deg = "56", Min = "75" }, new { Row = 4, Deg = "59", Min = "45" } })
 			{
@@ -325,6 +330,7 @@ namespace MapMarket.Tests
 
 			ClickCell("grdMaps", sharp, "Имя файла карты");
 			Assert.That(MapName, Is.EqualTo("sharp.map"));
+			Assert.That(Points[1, 2], Is.EqualTo(600), "the grid shows the loaded map's points");
 			Assert.That(Field<bool>("_disableMapSwitch"), "an inactive map does not switch");
 		}
 
@@ -346,6 +352,12 @@ namespace MapMarket.Tests
 			Mouse(Map, "Move", MouseButtons.Right, to.X, to.Y);
 			Mouse(Map, "Up", MouseButtons.Right, to.X, to.Y);
 			Assert.That(MapName, Is.EqualTo("sharp.map"));
+			// Zooming in at the largest factor keeps the sharper map.
+			PaintDotNet.ScaleFactor zoom = Map.ZoomFactor;
+			Map.ZoomFactor = Map.MaxZoomFactor;
+			Map.ZoomIn();
+			Assert.That(MapName, Is.EqualTo("sharp.map"));
+			Map.ZoomFactor = zoom;
 
 			// Zooming out until the sharper map is smaller than the view brings back the map around it.
 			for (int i = 0; i < 4; i++)
