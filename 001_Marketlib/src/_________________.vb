@@ -205,6 +205,8 @@ Public Class Работа_с_таблицей
             cmd.Parameters.AddWithValue("@Name", Наименование.Text)
             cmd.ExecuteNonQuery()
         End Using
+        ' The saved name is the new baseline, or the next Validating takes it for a duplicate of itself.
+        oldName = Наименование.Text
     End Sub
 
     Friend Shared Function ПроверитьНаименование(имяТаблицы As String, имяПоля As String, проверяемоеИмя As String) As Boolean

@@ -62,8 +62,9 @@ namespace MarketServer
 							else if (sign == "**") any.Add(col + " LIKE '%' || " + p(v) + " || '%'");
 							else any.Add(col + " = " + p(v));
 							break;
-						case "Контекст":
-							any.Add(col + " LIKE '%' || " + p(v1 ?? name) + " || '%'");
+						case "Контекст": // равно, не содержит, else содержит
+							if (sign == "<>") sb.Append(" AND COALESCE(" + col + ", '') NOT LIKE '%' || " + p(v1 ?? name) + " || '%'");
+							else any.Add(col + (sign == "=" ? " = " + p(v1 ?? name) : " LIKE '%' || " + p(v1 ?? name) + " || '%'"));
 							break;
 						case "Бит":
 							if (name == "Да") any.Add(col + " = 1");

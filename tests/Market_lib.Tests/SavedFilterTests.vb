@@ -14,7 +14,8 @@ Public Class SavedFilterTests
     <OneTimeSetUp>
     Public Sub Start()
         server = MapMarket.Tests.ServerFixture.Start(
-            "INSERT INTO Партнеры ([Код партнера], [Наименование партнера], longitude, latitude) VALUES (1, N'Альфа', 30.1, 59.9), (2, N'Бета', 30.2, 59.8);")
+            "INSERT INTO Партнеры ([Код партнера], [Наименование партнера], Адрес, longitude, latitude) VALUES (1, N'Альфа', N'Невский 1', 30.1, 59.9), (2, N'Бета', N'Лиговский 5', 30.2, 59.8);" &
+            "INSERT INTO Аналитики VALUES (16, N'По адресу', N'Партнеры', N'Контекст', N'Адрес', NULL); INSERT INTO [Аналитики в формах] VALUES (N'" & ClientForm & "', 16);")
         db = server.OpenMarketDB()
     End Sub
 
@@ -119,6 +120,15 @@ Public Class SavedFilterTests
             Assert.AreEqual("", Partners(db.Spid))
             dlg.Delete_filter()
             Assert.AreEqual("2", Partners(db.Spid))
+            ' A text condition: "не содержит" and "равно" are honoured, not taken for "содержит".
+            tree.Row = tree.FindRow("По адресу", 0, 0, False, True, False)
+            Dim text = Find(Of TextBox)(dlg, "Значение"), sign = Find(Of C1.Win.C1List.C1Combo)(dlg, "Знак")
+            text.Text = "Невский"
+            sign.Text = "не содержит"
+            Assert.AreEqual("2", Partners(db.Spid))
+            text.Text = "Лиговский"
+            sign.Text = "равно"
+            Assert.AreEqual("", Partners(db.Spid))
             dlg.Close()
             Assert.AreEqual(Scalar("SELECT [Код фильтра в форме] FROM Фильтр_в_формах WHERE [Наименование фильтра] = N'Только Бета'"), dlg.CodFilter)
         End Using
@@ -127,14 +137,17 @@ Public Class SavedFilterTests
     <Test, Timeout(60000)>
     Public Sub SavedFiltersAreRenamedAndDeletedInTheEditor()
         Scalar("INSERT INTO Фильтр_в_формах ([Наименование формы], [Наименование фильтра], [Имя пользователя]) VALUES (@form, N'Старый', dbo.Пользователь()), (@form, N'Лишний', dbo.Пользователь())")
+        Dim revalidated As Boolean
         Using owner As New Form, dlg = OpenDialog(owner)
             Using Answer(Of Market_lib.Работа_с_таблицей)(
                     Sub(f)
-                        ' Rename one (committed when the name box is validated), then delete the other.
+                        ' Rename one (committed when the name box is validated; validated again, as Mono does on
+                        ' closing, the new name is not a duplicate of itself), then delete the other.
                         Dim grid = Find(Of C1FlexGrid)(f, "Список")
                         grid.Row = grid.FindRow("Старый", 1, 1, False, True, False)
                         Find(Of TextBox)(f, "Наименование").Text = "Новый"
                         f.ValidateChildren()
+                        revalidated = f.ValidateChildren()
                         grid.Row = grid.FindRow("Лишний", 1, 1, False, True, False)
                         Find(Of Button)(f, "Удалить").PerformClick()
                         Find(Of Button)(f, "Выход").PerformClick()
@@ -143,6 +156,7 @@ Public Class SavedFilterTests
             End Using
             Dim names = CType(Find(Of C1.Win.C1List.C1Combo)(dlg, "Сохраненные_фильтры").DataSource, Data.DataTable).Rows.Cast(Of Data.DataRow)().Select(Function(r) CStr(r("Наименование")))
             Assert.That(names, Has.Member("Новый").And.No.Member("Старый").And.No.Member("Лишний"))
+            Assert.IsTrue(revalidated)
         End Using
     End Sub
 
