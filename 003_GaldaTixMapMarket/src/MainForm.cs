@@ -421,9 +421,9 @@ public partial class MainForm : Form
 	private bool Initialization { get { return !_initialization; } set { _initialization = !value; } }
 
 	/// <summary>
-	/// The info window is created lazily on first read, placed over the map view area in form
-	/// coordinates and owned by this form. The Disposed handler clears the field, so the next read
-	/// builds a new window.
+	/// The info window is created lazily on first read, placed over the map view area in screen
+	/// coordinates, showing the pack label as the setting says, and owned by this form. The
+	/// Disposed handler clears the field, so the next read builds a new window.
 	/// </summary>
 	private TransportInfoForm TransportInfo
 	{
@@ -431,7 +431,8 @@ public partial class MainForm : Form
 		{
 			if (_transportInfo == null)
 			{
-				_transportInfo = new TransportInfoForm(new Rectangle(PointToClient(mapView.PointToScreen(Point.Empty)), mapView.ClientSize)) { Owner = this };
+				_transportInfo = new TransportInfoForm(new Rectangle(mapView.PointToScreen(Point.Empty), mapView.ClientSize)) { Owner = this };
+				_transportInfo.lblPackAndUnloadCount.Visible = MapMarketSettings.ShowPackAndUnloadCount;
 				// ReSharper disable UseNameofExpression
 				_transportInfo.Disposed += TransportInfo_Disposed;
 				// ReSharper restore UseNameofExpression

@@ -461,6 +461,17 @@ namespace MapMarket.Tests
 			tree.Select(TreeRow("МЛ-5"), 1);
 			AppFixture.Pump();
 			Assert.AreEqual("<b>Пунктов разгрузки: </b>1   <b>Упаковок: </b>2", Info.lblPackAndUnloadCount.Text);
+			// Closed by the user, the window comes back on the next choice, still without the counts
+			// (the setting is off), and with no position kept over the map's top-right corner.
+			app.Form.Location = new Point(100, 80);
+			Info.Close();
+			GaldaTix.MapMarket.Properties.Settings.Default.TransportInfoFormLocation = new Point(-1, -1);
+			tree.Select(TreeRow("Р-6"), 1);
+			AppFixture.Pump();
+			Assert.IsTrue(Info.Visible);
+			Assert.IsFalse(Info.lblPackAndUnloadCount.Visible);
+			Rectangle map = Map.RectangleToScreen(Map.ClientRectangle);
+			Assert.AreEqual(new Point(map.Right - Info.Width, map.Top), Info.Location);
 			Call("mapView_ItemMouseEnter", Map, new MapViewItemMouseEnterEventArgs(Item("Дельта")));
 			var stt = app.Get<C1.Win.C1SuperTooltip.C1SuperTooltip>("sttMapItem");
 			var tip = (Form)typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", Any).GetValue(stt);
