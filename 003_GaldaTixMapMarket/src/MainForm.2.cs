@@ -260,8 +260,9 @@ namespace GaldaTix.MapMarket
             rS_Список_партнеров_для_картыTableAdapter.Fill(marketDataSet.RS_Список_партнеров_для_карты, MarketDB.Spid);
             _clientIdToClientItem.Clear();
             // Removes all map items, including warehouses, so warehouse items have to be loaded
-            // after clients.
+            // after clients, again.
             mapView.Items.Clear();
+            _warehouseItemsLoaded = false;
             List<MapViewItem> items = new List<MapViewItem>();
 
             UpdateClientsProperties();

@@ -558,6 +558,8 @@ namespace GaldaTix.MapMarket
         private void ClickOnClientTabPageActive(MouseEventArgs e)
         {
             int row = grdClients.Selection.r1;
+            // An empty (filtered) list has no chosen row.
+            if (row < grdClients.Rows.Fixed) return;
 
             MapViewClientItem clientItem = GetClientItemById((int)grdClients[row, "Код партнера"]);
             if (clientItem == null) return;
@@ -590,6 +592,7 @@ namespace GaldaTix.MapMarket
         private void ClickOnWarehouseTabPageActive(MouseEventArgs e)
         {
             int row = grdWarehouses.Selection.r1;
+            if (row < grdWarehouses.Rows.Fixed) return;
 
             MapViewWarehouseItem warehouseItem = GetWarehouseItemById((int)grdWarehouses[row, "Код склада"]);
             if (warehouseItem == null) return;

@@ -427,12 +427,20 @@ namespace MapMarket.Tests
 			Near(item.LongLat, AppFixture.Geo(320, 230));
 			Assert.That(Get<C1FlexGrid>("grdClients")[Get<C1FlexGrid>("grdClients").RowSel, "Long"], Is.EqualTo(item.LongLat.Long));
 			Assert.That(Exec("SELECT COUNT(*) FROM Партнеры WHERE [Код партнера] = 2 AND abs(longitude - 30.32) < 0.002 AND abs(latitude - 59.77) < 0.002"), Is.EqualTo(1));
+			// A search that finds nobody leaves nobody to place.
+			Get<TextBox>("txtClientsFilter").Text = "нет такого";
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
+			Get<TextBox>("txtClientsFilter").Text = "";
 
 			Assert.That(app.Select("tabPageWarehouse"));
 			Choose("grdWarehouses", "Код склада", 2);
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(new Point(320, 230)));
 			Assert.That(app.MapView.Items.OfType<MapViewWarehouseItem>().Single(i => i.Id == 2).LongLat, Is.EqualTo(item.LongLat));
 			Assert.That(Exec("SELECT COUNT(*) FROM Склады WHERE [Код склада] = 2 AND abs(longitude - 30.32) < 0.002"), Is.EqualTo(1));
+			// Nor an empty warehouse list.
+			Filter("button1", "WarehouseSpid", 7, 99);
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
+			Filter("button1", "WarehouseSpid", 0, 0);
 		}
 
 		[Test]
@@ -452,6 +460,18 @@ namespace MapMarket.Tests
 			Assert.That(app.Select("tabPageClients") && app.Select("tabPageWarehouse"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 2 }));
 			Filter("button1", "WarehouseSpid", 0, 0);
+			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
+
+			// Binding the map again (a control point ticked off and on) reloads the map's items: the
+			// warehouses come back with the partners.
+			Assert.That(app.Select("tabPageSettingsMap"));
+			Get<Button>("allowBindingButton").PerformClick();
+			var points = Get<C1FlexGrid>("grdControlPoints");
+			points.Select(5, 1);
+			for (int i = 0; i < 2; i++)
+				points.GetType().GetMethod("OnKeyPress", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(points, new object[] { new KeyPressEventArgs(' ') });
+			Assert.That(app.Select("tabPageWarehouse"));
+			Assert.That(app.Messages.Last(), Is.EqualTo("Точки привязки изменены. Привязать изображение?"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
 		}
 
