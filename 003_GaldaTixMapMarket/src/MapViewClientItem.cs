@@ -50,7 +50,7 @@ namespace GaldaTix.MapMarket
     }
 
     /// <summary>
-    /// No-marker mode and data types other than Agent and ScheduleAgent fall back to the base
+    /// Cross-and-text mode and data types other than Agent and ScheduleAgent fall back to the base
     /// drawing.
     /// </summary>
     protected override void DrawCore(
@@ -61,7 +61,7 @@ namespace GaldaTix.MapMarket
     {
       bool baseDraw = false;
 
-      if ( DrawMode == MapViewClientItemDrawMode.DrawNoMarker )
+      if ( DrawMode == MapViewClientItemDrawMode.CrossAndText )
         baseDraw = true;
       else
       {

@@ -15,9 +15,5 @@ namespace GaldaTix.MapMarket
         /// As a Pie diagram
         /// </summary>
         Pie = 1,
-        /// <summary>
-        /// Only the base marker
-        /// </summary>
-        DrawNoMarker = 2,
     }
 }

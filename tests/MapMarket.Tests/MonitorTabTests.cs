@@ -350,6 +350,8 @@ namespace MapMarket.Tests
 		[Test]
 		public void C0_C1_C2_PartnerSearchedAndChosenInTheListIsCentredOnTheMap()
 		{
+			// Coming from the agents' pies, the partners are drawn as crosses again.
+			Assert.That(app.Select("tabPageAgentsClientsBase"));
 			Assert.That(app.Select("tabPageClients"));
 			Get<TextBox>("txtClientsFilter").Text = "ЛЬ";
 			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Дельта" }));
