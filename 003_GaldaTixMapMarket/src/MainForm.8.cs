@@ -466,6 +466,8 @@ namespace GaldaTix.MapMarket
 		{
 			Settings.Default.WorkListRange = cbxWorkListRange.Checked;
 			UpdateWorkListFilterClients();
+			// The map shows the listed partners, as on entering the tab.
+			UpdateTabClientVisibility();
 		}
 
 		private static void DrawFlexGridCellLatLong(OwnerDrawCellEventArgs e, DegreesType valueType, decimal value)

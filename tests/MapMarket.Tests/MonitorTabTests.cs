@@ -408,9 +408,11 @@ namespace MapMarket.Tests
 			Get<CheckBox>("cbxWorkListRange").Checked = true;
 			AppFixture.Pump();
 			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Бета", "Гамма" }));
+			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2, 3 }));
 			Get<CheckBox>("cbxWorkListRange").Checked = false;
 			AppFixture.Pump();
 			Assert.That(app.Column("grdClients", "Код партнера").Length, Is.EqualTo(4));
+			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2, 3, 4 }));
 		}
 
 		[Test]
