@@ -552,6 +552,8 @@ namespace GaldaTix.Controls.MapView
 
                     prevPoint = point;
                 }
+                // The last point is marked too; the loop marks each segment's start only.
+                DrawPoint(g, prevPoint);
 
                 #endregion
             }
@@ -699,9 +701,9 @@ namespace GaldaTix.Controls.MapView
 
         private static Color InvertColor(Color color)
         {
-            // Each RGB channel is inverted to give a contrasting outline color. Masking with
-            // 0x00ffffff clears alpha, so the result is transparent unless the caller adds alpha.
-            return Color.FromArgb((Int32.MaxValue - color.ToArgb()) & 0x00ffffff);
+            // Each RGB channel is inverted to give a contrasting outline color; the alpha is the
+            // given color's (the mask alone left it 0, and the outline was never seen).
+            return Color.FromArgb(color.A, Color.FromArgb((Int32.MaxValue - color.ToArgb()) & 0x00ffffff));
         }
 
         private static Point ClipPoint(Point point)

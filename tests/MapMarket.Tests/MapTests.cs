@@ -5,6 +5,7 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using GaldaTix.Controls.MapView;
@@ -253,11 +254,16 @@ namespace MapMarket.Tests
 				Assert.That(shot.GetPixel(170, 80), Is.EqualTo(track.Color));
 				Assert.That(shot.GetPixel(45, 70), Is.Not.EqualTo(track.Color));
 				Assert.That(shot.GetPixel(95, 110), Is.Not.EqualTo(track.Color));
+				// Each point is marked, the last too.
+				Assert.That(new[] { shot.GetPixel(120, 100), shot.GetPixel(220, 60) }, Is.All.EqualTo(Color.FromArgb(255, 255, 255)));
 				// With time labels: after the clipped start they are the points' own.
 				track.ShowText = true;
 				track.Font = SystemFonts.DefaultFont;
 				using (Graphics g = Graphics.FromImage(shot))
 					typeof(MapViewTrack).GetMethod("DrawImplementation", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(track, new object[] { g, null });
+				// The labels are outlined in the inverted colour, readable over any map.
+				Color outline = Color.FromArgb(0, 127, 255);
+				Assert.That(Enumerable.Range(220, 60).Any(x => Enumerable.Range(60, 30).Any(y => shot.GetPixel(x, y) == outline)));
 			}
 			finally
 			{
