@@ -129,7 +129,7 @@ namespace GaldaTix.MapMarket {
             foreach (var mlist in mlists) {
                 sb.Append("<table>");
                 sb.Append("<tr><td><b>Маршрутный лист </b></td><td align='right'>").Append(mlist.Number).Append("</td></tr>");
-                sb.Append("<tr><td><b>Дата </b></td><td align='right'>").AppendFormat("{0:dd:MM:yy}", mlist.Date).Append("</td></tr>");
+                sb.Append("<tr><td><b>Дата </b></td><td align='right'>").AppendFormat("{0:dd.MM.yy}", mlist.Date).Append("</td></tr>");
                 sb.Append("<tr><td><b>Вес </b></td><td align='right'>").AppendFormat("{0:#,##0.00}", mlist.Weight).Append("</td></tr>");
                 sb.Append("<tr><td><b>Объем </b></td><td align='right'>").AppendFormat("{0:#,##0.00}", mlist.Capacity).Append("</td></tr>");
                 sb.Append("</table>");

@@ -116,8 +116,12 @@ namespace MapMarket.Tests
 			object layout = window.GetType().GetField("layout", any).GetValue(window);
 			var runs = new System.Collections.Generic.List<string>();
 			foreach (object block in (System.Collections.IEnumerable)layout.GetType().GetField("blocks", any).GetValue(layout))
-				foreach (object run in (System.Collections.IEnumerable)block.GetType().GetField("Runs").GetValue(block))
-					runs.Add((string)run.GetType().GetField("Text").GetValue(run));
+			{
+				var table = (System.Collections.IEnumerable)block.GetType().GetField("Table").GetValue(block);
+				foreach (object holder in table == null ? new[] { block } : table.Cast<System.Collections.IEnumerable>().SelectMany(row => row.Cast<object>()))
+					foreach (object run in (System.Collections.IEnumerable)holder.GetType().GetField("Runs").GetValue(holder))
+						runs.Add((string)run.GetType().GetField("Text").GetValue(run));
+			}
 			return string.Join("|", runs);
 		}
 
@@ -202,7 +206,7 @@ namespace MapMarket.Tests
 			MapViewClientItem client = Sources[0].LiveClientItems.Single();
 			Assert.That(client.Id == 4 && client.Visible && client.DrawMode == MapViewClientItemDrawMode.Pie);
 			Mouse(app.MapView, "OnMouseMove", MouseButtons.None, ItemPoint(client));
-			Assert.That(Tip(), Is.EqualTo("Партнер|Дельта|Документов: |1|Номер(а):|Р-6"));
+			Assert.That(Tip(), Is.EqualTo("Партнер|Дельта|Маршрутный лист |МЛ-5|Дата |" + AppFixture.Today.ToString("dd.MM.yy") + "|Вес |120,00|Объем |1,20|Документов: |1|Номер(а):|Р-6"));
 			// The icon column draws the vehicle picture in its colour.
 			using (var bmp = new Bitmap(Gps.Width, Gps.Height))
 			{
