@@ -68,10 +68,8 @@ namespace GaldaTix.MapMarket
                 return;
 
             //Готовим картограф и грид к отображению карты 
+            CloseMap();
             _disableMapSwitch = true;
-            // The map it replaces is disposed as CloseMap does, so a map not in the list is not left open.
-            if ((_currentMap != null) && ((_mapInfo == null) || (Array.Find(_mapInfo, m => m.Map == _currentMap) == null)))
-                _currentMap.Dispose();
             LoadMapFromMapFile(mapFile, false);
             FillControlPointGrid();
         }
@@ -260,7 +258,7 @@ namespace GaldaTix.MapMarket
             rS_Список_партнеров_для_картыTableAdapter.Fill(marketDataSet.RS_Список_партнеров_для_карты, MarketDB.Spid);
             _clientIdToClientItem.Clear();
             // Removes all map items, including warehouses, so warehouse items have to be loaded
-            // after clients, again.
+            // after clients.
             mapView.Items.Clear();
             _warehouseItemsLoaded = false;
             List<MapViewItem> items = new List<MapViewItem>();

@@ -125,7 +125,9 @@ namespace GaldaTix.Internal
 					{
 						byte[] folder = new byte[4096];
 						int length = readlink("/proc/" + process.Id + "/cwd", folder, folder.Length);
-						fileName = Path.GetFullPath(Path.Combine(Encoding.UTF8.GetString(folder, 0, length), File.ReadAllText("/proc/" + process.Id + "/cmdline").Split('\0')[1])).Replace("/", "\\");
+						// A folder that cannot be read (another user's process) leaves the runtime's name.
+						if(length > 0)
+							fileName = Path.GetFullPath(Path.Combine(Encoding.UTF8.GetString(folder, 0, length), File.ReadAllText("/proc/" + process.Id + "/cmdline").Split('\0')[1])).Replace("/", "\\");
 					}
 					if(location.Replace("/", "\\") == fileName)
 					{
