@@ -767,6 +767,8 @@ namespace GaldaTix.MapMarket
                 MapInfo mi = Array.Find(_mapInfo, m => m.Map == _currentMap);
                 if (mi == null || !mi.Active)
                 {
+                    // A map not in the list is disposed as CloseMap does, so its file can be opened again.
+                    MapFile unlisted = mi == null ? _currentMap : null;
                     mi = Array.Find(_mapInfo, m => m.Active);
                     if (mi == null)
                     {
@@ -775,6 +777,8 @@ namespace GaldaTix.MapMarket
                         return;
                     }
                     LoadMapFromMapFile(mi.Map, false);
+                    if (unlisted != null)
+                        unlisted.Dispose();
                 }
             }
             // The settings tab can be left only once a binding exists.

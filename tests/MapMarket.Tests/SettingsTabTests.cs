@@ -198,6 +198,16 @@ namespace MapMarket.Tests
 			WithDialogs(app.Get<Button>("btnOpenMap").PerformClick, FileName(Path.Combine(dir, "city2.map")));
 			Assert.That(app.Messages, Is.Empty);
 			Assert.That(MapName, Is.EqualTo("city2.map"));
+
+			// Leaving the tab brings back the listed map; the unlisted one is closed (not left to the
+			// collector, kept here) and opens again.
+			MapSource unlisted = Map.Map;
+			Assert.That(app.Select("tabPageClients") && app.Select("tabPageSettingsMap"));
+			Assert.That(MapName, Is.EqualTo("test.map"));
+			WithDialogs(app.Get<Button>("btnOpenMap").PerformClick, FileName(Path.Combine(dir, "city2.map")));
+			Assert.That(app.Messages, Is.Empty);
+			Assert.That(MapName, Is.EqualTo("city2.map"));
+			GC.KeepAlive(unlisted);
 		}
 
 		[Test]
