@@ -80,6 +80,19 @@ namespace GaldaTix.MapMarket
             }
 
             /// <summary>
+            /// Mono's FontConverter writes a size with the current culture's decimal comma even in
+            /// its invariant text ("8,25pt"), which loads back as 8 pixels; the values are written
+            /// under the invariant culture, as .NET writes them.
+            /// </summary>
+            public override void Save()
+            {
+                var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+                System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.InvariantCulture;
+                try { base.Save(); }
+                finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
+            }
+
+            /// <summary>
             /// The default text is parsed by the Font converter, giving Verdana at 12 points. Each
             /// Font read from settings is a GDI object the caller receives as is.
             /// </summary>

@@ -153,17 +153,19 @@ namespace MapMarket.Tests
 			GridItem item = grid.SelectedGridItem;
 			while (item.Parent != null) item = item.Parent;
 			Func<string, GridItem> find = label => item.GridItems.Cast<GridItem>().SelectMany(c => c.GridItems.Cast<GridItem>()).First(g => g.Label == label);
-			GridItem quality = find("Качественное отображение карты"), select = find("Цвет текста выделеного");
+			GridItem quality = find("Качественное отображение карты"), select = find("Цвет текста выделеного"), font = find("Шрифт");
 			Assert.That(Map.BestQualityDraw);
 
 			// The grid writes through the property's descriptor, as on an edit.
 			quality.PropertyDescriptor.SetValue(grid.SelectedObject, false);
 			select.PropertyDescriptor.SetValue(grid.SelectedObject, Color.Green);
+			font.PropertyDescriptor.SetValue(grid.SelectedObject, new Font(FontFamily.GenericSansSerif, 8.25f));
 			Assert.That(Map.BestQualityDraw, Is.False);
 			Assert.That(Field<MapViewClientItemCommonPropertiesProxy>("_clientsPropertiesProxy").Properties.SelectedBrush.Color, Is.EqualTo(Color.Green));
 			Settings.Default.Reload();
 			Assert.That(Settings.Default.MapViewBesqQualityDraw, Is.False);
 			Assert.That(Settings.Default.ClientItemSelectColor, Is.EqualTo(Color.Green));
+			Assert.That(Settings.Default.ClientItemFont.SizeInPoints, Is.EqualTo(8.25f));
 		}
 
 		[Test]
