@@ -1092,8 +1092,8 @@ namespace GaldaTix.Controls.MapView
             clip.X = Math.Max(clip.X, 0);
             clip.Y = Math.Max(clip.Y, 0);
 
-            clip.Width = Math.Min(clip.Width, Width - 1);
-            clip.Height = Math.Min(clip.Height, Height - 1);
+            clip.Width = Math.Min(clip.Width, Width - clip.X);
+            clip.Height = Math.Min(clip.Height, Height - clip.Y);
 
             // Tile index range covering the clip. The end is limited to the last column and row.
             int tcol1 = (int)Math.Floor((float)clip.Left / TileWidth);

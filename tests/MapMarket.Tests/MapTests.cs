@@ -150,7 +150,7 @@ namespace MapMarket.Tests
 				map.Draw(dc, new Rectangle(0, 0, 600, 520), Size.Empty, 1f);
 				dc.SelectObject(old);
 				using (Bitmap drawn = Image.FromHbitmap(target.DangerousGetHandle()))
-					foreach (var p in new[] { new Point(10, 10), new Point(300, 200), new Point(590, 510), new Point(270, 400) })
+					foreach (var p in new[] { new Point(10, 10), new Point(300, 200), new Point(590, 510), new Point(270, 400), new Point(599, 300), new Point(300, 519) })
 						Assert.That(Shows(drawn, p, p), p.ToString());
 			}
 		}
