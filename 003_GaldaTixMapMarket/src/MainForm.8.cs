@@ -47,10 +47,12 @@ namespace GaldaTix.MapMarket
 				// is recomputed from the grid, so the grid and the binding stay in sync.
 				mapView.ControlPoints = mapFile.ControlPoints;
 				FillControlPointGrid();
-				BindControlPointsFromGrid();
+				bool bound = BindControlPointsFromGrid();
 				EnableDisableTabPageMapControls();
 
-				InfoBox.Show("Карта успешно привязана по точкам привязки из файла.");
+				// A failed fit has shown its error; success is not reported after it.
+				if (bound)
+					InfoBox.Show("Карта успешно привязана по точкам привязки из файла.");
 			}
 			catch (Exception err)
 			{

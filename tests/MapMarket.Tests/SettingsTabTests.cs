@@ -301,8 +301,13 @@ namespace MapMarket.Tests
 						i == 3 ? new[] { 100, 400, 30, 6, 59, 36 } : i == 4 ? new[] { 500, 400, 30, 30, 59, 36 } : new int[6];
 					return string.Format(System.Globalization.CultureInfo.InvariantCulture, "Point{0:00},xy,{1,5},{2,5},in, deg,{5,4},{6,8:0.0000},N,{3,4},{4,8:0.0000},E, grid,   ,           ,           ,N", i, p[0], p[1], p[2], p[3], p[4], p[5]);
 				})).ToArray();
-			File.WriteAllLines(ozi, lines);
+			File.WriteAllLines(ozi, lines.Select(l => l.Replace("  500,", "  100,")));
 			app.Get<Button>("allowBindingButton").PerformClick();
+			// Points on one line give no fit: the error alone is shown.
+			app.Messages.Clear();
+			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
+			Assert.That(app.Messages, Is.EqualTo(new[] { "Текущие точки привязки будут потеряны.\nЗагрузить точки привязки?", "Ошибка привязки!" }));
+			File.WriteAllLines(ozi, lines);
 			app.Messages.Clear();
 			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
 			Assert.That(app.Messages, Is.EqualTo(new[] { "Текущие точки привязки будут потеряны.\nЗагрузить точки привязки?", "Карта успешно привязана по точкам привязки из файла." }));
