@@ -350,11 +350,12 @@ namespace GaldaTix.MapMarket
 				grdWorkDocuments.Select(r, 1, r, grdWorkDocuments.Cols.Count - 1, false);
 				sel = grdWorkDocuments.Selection;
 			}
-			int length = sel.BottomRow - sel.TopRow + 1;
 			// The whole contiguous selection is dragged, so three selected rows give TopRow with
-			// length 3 and the NaklNewMany cursor.
+			// length 3 and the NaklNewMany cursor; a selection reaching up to row 1 drags from row 2.
+			int top = Math.Max(sel.TopRow, 2);
+			int length = sel.BottomRow - top + 1;
 			_dragType = length > 1 ? DragTypeEnum.NaklNewMany : DragTypeEnum.NaklNewOne;
-			DragDropInfo ddi = new DragDropInfo(grdWorkDocuments, new DragDropRows(sel.TopRow, length));
+			DragDropInfo ddi = new DragDropInfo(grdWorkDocuments, new DragDropRows(top, length));
 			_dragging = true;
 			this.grdWorkDocuments.DoDragDrop(ddi, DragDropEffects.Move);
 			_dragging = false;

@@ -75,13 +75,48 @@ namespace MapMarket.Tests
 		void Drop(C1FlexGrid source, int firstRow, int count, C1FlexGrid target, int targetRow)
 		{
 			Type info = typeof(MainForm).GetNestedType("DragDropInfo", BindingFlags.NonPublic);
-			object ddi = Activator.CreateInstance(info, source, new DragDropRows(firstRow, count));
+			Drop(Activator.CreateInstance(info, source, new DragDropRows(firstRow, count)), target, targetRow);
+		}
+
+		/// <summary>Drops the data of a drag on a cell of the target grid through the target's DragDrop handler.</summary>
+		void Drop(object ddi, C1FlexGrid target, int targetRow)
+		{
 			Rectangle cell = target.GetCellRect(targetRow, 1);
 			Point screen = target.PointToScreen(new Point(cell.X + cell.Width / 2, cell.Y + cell.Height / 2));
 			var e = new DragEventArgs(new DataObject(ddi), 0, screen.X, screen.Y, DragDropEffects.Move, DragDropEffects.Move);
 			Call(target.Name + "_DragDrop", target, e);
 			AppFixture.Pump();
 			ExpandAll();
+		}
+
+		/// <summary>
+		/// Presses the left button on a row of the documents grid, which starts Mono's drag at once;
+		/// returns the drag's data, ending the drag from another thread as a release would.
+		/// </summary>
+		object Press(int row)
+		{
+			object data = null;
+			IntPtr handle = Docs.Handle;
+			var release = new System.Threading.Thread(() =>
+			{
+				Type x11 = Type.GetType("System.Windows.Forms.XplatUIX11, System.Windows.Forms");
+				object dnd = x11.GetField("Dnd", Any).GetValue(x11.GetField("Instance", Any).GetValue(null));
+				FieldInfo tracking = dnd.GetType().GetField("tracking", Any);
+				for (int i = 0; i < 400 && !(bool)tracking.GetValue(dnd); i++)
+					System.Threading.Thread.Sleep(50);
+				object drag = dnd.GetType().GetField("drag_data", Any).GetValue(dnd);
+				data = drag.GetType().GetField("Data", Any).GetValue(drag);
+				tracking.SetValue(dnd, false);
+				// A message wakes the drag loop up to see that it has ended.
+				Type.GetType("System.Windows.Forms.XplatUI, System.Windows.Forms").GetMethods(Any)
+					.First(m => m.Name == "PostMessage" && m.GetParameters().Length == 4 && m.GetParameters()[0].ParameterType == typeof(IntPtr))
+					.Invoke(null, new object[] { handle, Enum.ToObject(Type.GetType("System.Windows.Forms.Msg, System.Windows.Forms"), 0), IntPtr.Zero, IntPtr.Zero });
+			});
+			release.Start();
+			Rectangle cell = Docs.GetCellRect(row, 2);
+			Call("grdWorkDocuments_BeforeMouseDown", Docs, new BeforeMouseDownEventArgs(MouseButtons.Left, 1, cell.X + 3, cell.Y + 3, 0));
+			release.Join();
+			return data;
 		}
 
 		/// <summary>Clicks the item with this text in the next pop-up menu shown (and closes it).</summary>
@@ -242,6 +277,11 @@ namespace MapMarket.Tests
 			Assert.AreEqual("М-4 В-3", DocNumbers());
 			Assert.AreEqual(1, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 2"));
 			Assert.AreEqual(420.0, Convert.ToDouble(Scalar("SELECT Вес FROM Документы WHERE [Код документа] = 5")));
+			// Shift+click on «Всего» extends the selection up to it; a press on М-4 drags М-4 alone.
+			Docs.Select(1, 1, DocRow("М-4"), Docs.Cols.Count - 1, false);
+			Drop(Press(DocRow("М-4")), tree, TreeRow("МЛ-5"));
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:П-2 2:М-4 2:Р-6", TreeText());
+			Assert.AreEqual("В-3", DocNumbers());
 		}
 
 		[Test]
