@@ -575,10 +575,12 @@ namespace GaldaTix.MapMarket
             GeoPoint gp = mapView.Map.PointToGeoPoint(clientLocation);
             
             // The database, the grid cells and the map item are all updated with the same
-            // GeoPoint, so they stay consistent.
+            // GeoPoint, so they stay consistent. The cells are written through the row's data: a
+            // list sorted by a coordinate moves the row as soon as the first is set.
             UpdateClientLongLat((int)grdClients[row, "Код партнера"], gp.Long, gp.Lat);
-            grdClients[row, "Long"] = gp.Long;
-            grdClients[row, "Lat"] = gp.Lat;
+            DataRow dataRow = ((DataRowView)grdClients.Rows[row].DataSource).Row;
+            dataRow["Long"] = gp.Long;
+            dataRow["Lat"] = gp.Lat;
             clientItem.LongLat = gp;
 
             clientItem.Selected = true;
@@ -606,8 +608,9 @@ namespace GaldaTix.MapMarket
             GeoPoint gp = mapView.Map.PointToGeoPoint(clientLocation);
 
             UpdateWarehouseLongLat((int)grdWarehouses[row, "Код склада"], gp.Long, gp.Lat);
-            grdWarehouses[row, "Longitude"] = gp.Long;
-            grdWarehouses[row, "Latitude"] = gp.Lat;
+            DataRow dataRow = ((DataRowView)grdWarehouses.Rows[row].DataSource).Row;
+            dataRow["Longitude"] = gp.Long;
+            dataRow["Latitude"] = gp.Lat;
             warehouseItem.LongLat = gp;
 
             warehouseItem.Selected = true;

@@ -339,6 +339,30 @@ namespace MapMarket.Tests
 			AppFixture.Pump();
 		}
 
+		object Cell(string grid, string code, int id, string col)
+		{
+			var g = Get<C1FlexGrid>(grid);
+			return g[Enumerable.Range(1, g.Rows.Count - 1).Single(r => (int)g[r, code] == id), col];
+		}
+
+		void SortBy(string grid, string col)
+		{
+			var g = Get<C1FlexGrid>(grid);
+			Point p = g.GetCellRect(0, g.Cols[col].Index).Location + new Size(5, 5);
+			Mouse(g, "OnMouseDown", MouseButtons.Left, p);
+			Mouse(g, "OnMouseUp", MouseButtons.Left, p);
+		}
+
+		/// <summary>Places the row's partner or warehouse at a map point, checks the row's coordinates, and puts it back.</summary>
+		void Place(string grid, string code, int id, string lon, string lat, Point at, Point back)
+		{
+			Choose(grid, code, id);
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(at));
+			Assert.That(new[] { Cell(grid, code, id, lon), Cell(grid, code, id, lat) }, Is.EqualTo(new object[] { AppFixture.Geo(at.X, at.Y).Long, AppFixture.Geo(at.X, at.Y).Lat }).Within(0.002m));
+			Choose(grid, code, id);
+			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(back));
+		}
+
 		/// <summary>Centre of the map view in geo terms.</summary>
 		GeoPoint Centre { get { var r = app.MapView.VisibleGeoMapRectangle; return new GeoPoint((r.Left + r.Right) / 2, (r.Top + r.Bottom) / 2); } }
 
@@ -439,12 +463,20 @@ namespace MapMarket.Tests
 			Get<TextBox>("txtClientsFilter").Text = "нет такого";
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
 			Get<TextBox>("txtClientsFilter").Text = "";
+			// Sorted by longitude, the row moves as the longitude is written: the latitude follows it.
+			SortBy("grdClients", "Long");
+			Place("grdClients", "Код партнера", 1, "Long", "Lat", new Point(450, 300), new Point(200, 150));
+			Assert.That(Cell("grdClients", "Код партнера", 4, "Lat"), Is.EqualTo(59.55m));
 
 			Assert.That(app.Select("tabPageWarehouse"));
 			Choose("grdWarehouses", "Код склада", 2);
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(new Point(320, 230)));
 			Assert.That(app.MapView.Items.OfType<MapViewWarehouseItem>().Single(i => i.Id == 2).LongLat, Is.EqualTo(item.LongLat));
 			Assert.That(Exec("SELECT COUNT(*) FROM Склады WHERE [Код склада] = 2 AND abs(longitude - 30.32) < 0.002"), Is.EqualTo(1));
+			SortBy("grdWarehouses", "Longitude");
+			Place("grdWarehouses", "Код склада", 1, "Longitude", "Latitude", new Point(450, 300), new Point(100, 100));
+			Assert.That(Cell("grdWarehouses", "Код склада", 2, "Latitude"), Is.EqualTo(item.LongLat.Lat));
+			Choose("grdWarehouses", "Код склада", 2);
 			// Nor an empty warehouse list.
 			Filter("button1", "WarehouseSpid", 7, 99);
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
