@@ -261,6 +261,7 @@ namespace GaldaTix.MapMarket
             // after clients.
             mapView.Items.Clear();
             _warehouseItemsLoaded = false;
+            _agentsScheduleInitialized = false;
             List<MapViewItem> items = new List<MapViewItem>();
 
             UpdateClientsProperties();

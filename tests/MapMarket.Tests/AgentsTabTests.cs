@@ -327,6 +327,16 @@ namespace MapMarket.Tests
 			Assert.That(Schedule(), Is.Empty);
 			Assert.That(app.Column("grdScheduleAgentClients", "Наименование партнера"), Is.EqualTo(new[] { "Гамма" }));
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 3 }));
+			// The map bound again (a control point ticked off and on) gets new client items: the
+			// next opening shows them, as the first did.
+			Assert.IsTrue(app.Select("tabPageSettingsMap"));
+			app.Get<Button>("allowBindingButton").PerformClick();
+			var points = app.Get<C1FlexGrid>("grdControlPoints");
+			points.Select(5, 1);
+			for (int i = 0; i < 2; i++)
+				Invoke(typeof(C1FlexGrid), points, "OnKeyPress", new KeyPressEventArgs(' '));
+			Assert.IsTrue(app.Select("tabPageAgentsScheduleOfVisits"));
+			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2 }));
 		}
 
 		[Test]
