@@ -262,6 +262,8 @@ namespace GaldaTix.MapMarket
             mapView.Items.Clear();
             _warehouseItemsLoaded = false;
             _agentsScheduleInitialized = false;
+            _tabPageAgentsOrdersFirstOpen = true;
+            _tabPageObserveItemsReloaded = true;
             List<MapViewItem> items = new List<MapViewItem>();
 
             UpdateClientsProperties();

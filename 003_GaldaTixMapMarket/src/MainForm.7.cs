@@ -513,8 +513,13 @@ namespace GaldaTix.MapMarket
             }
             else
             {
+                // The sources read again take the partners' items loaded again (their route-sheet
+                // clients).
+                if (_tabPageObserveItemsReloaded)
+                    _gpsSourceTable.Refresh();
                 _gpsSourceTable.RestoreVisibility();
             }
+            _tabPageObserveItemsReloaded = false;
             mapView.EndUpdate();
         }
 

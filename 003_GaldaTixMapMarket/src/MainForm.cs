@@ -68,6 +68,8 @@ public partial class MainForm : Form
 	private bool _tabPageWorkFirstOpen= true;
 	private bool _tabPageAgentsOrdersFirstOpen = true;
 	private bool _tabPageObserveFirstOpen = true;
+	/// <summary> The partners' map items were loaded again (the map bound again) since the monitoring tab read its sources. </summary>
+	private bool _tabPageObserveItemsReloaded;
 	private DateTime _lastDragOverTime = DateTime.Now;
 	private List<CollapseInfoItem> _workTransCollapse;
 	private SelectedItem _workTransSelItem;

@@ -99,6 +99,17 @@ namespace MapMarket.Tests
 			AppFixture.Pump();
 		}
 
+		/// <summary>Binds the map again as the user does: a control point ticked off and on, «Привязать изображение?» answered Yes.</summary>
+		void Rebind()
+		{
+			Assert.That(app.Select("tabPageSettingsMap"));
+			Get<Button>("allowBindingButton").PerformClick();
+			var points = Get<C1FlexGrid>("grdControlPoints");
+			points.Select(5, 1);
+			for (int i = 0; i < 2; i++)
+				points.GetType().GetMethod("OnKeyPress", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(points, new object[] { new KeyPressEventArgs(' ') });
+		}
+
 		void SelectGpsRow(int row)
 		{
 			Gps.Select(row, 2, true);
@@ -214,6 +225,11 @@ namespace MapMarket.Tests
 				Rectangle cell = Gps.GetCellRect(1, 0);
 				Assert.That(Enumerable.Range(cell.Left, cell.Width).Any(x => bmp.GetPixel(x, cell.Top + cell.Height / 2).ToArgb() == Color.FromArgb(-16744448).ToArgb()));
 			}
+			// Coming back after the map is bound again (new client items), the client is shown still.
+			Rebind();
+			Assert.That(app.Select("tabPageGpsObserve"));
+			client = app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == 4);
+			Assert.That(client.Visible && client.TransportData.TransportCount == 1);
 			Sources[0].Checked = false;
 			// The other tabs keep their own pies: no vehicle colour on Гамма, the agents' colours.
 			Exec("DELETE FROM Документы WHERE [Код документа] IN (7, 8)");
@@ -504,12 +520,7 @@ namespace MapMarket.Tests
 
 			// Binding the map again (a control point ticked off and on) reloads the map's items: the
 			// warehouses come back with the partners.
-			Assert.That(app.Select("tabPageSettingsMap"));
-			Get<Button>("allowBindingButton").PerformClick();
-			var points = Get<C1FlexGrid>("grdControlPoints");
-			points.Select(5, 1);
-			for (int i = 0; i < 2; i++)
-				points.GetType().GetMethod("OnKeyPress", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(points, new object[] { new KeyPressEventArgs(' ') });
+			Rebind();
 			Assert.That(app.Select("tabPageWarehouse"));
 			Assert.That(app.Messages.Last(), Is.EqualTo("Точки привязки изменены. Привязать изображение?"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
