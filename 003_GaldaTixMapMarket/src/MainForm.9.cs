@@ -543,9 +543,8 @@ namespace GaldaTix.MapMarket {
 
 		private void SequenceModeHideMapViewItems() {
 			foreach (MapViewItem item in mapView.Items) {
-				// Every map item is cast to MapViewWorkItem here, so the map is expected to hold
-				// only work items in this mode.
-				if (!развозSequenceOperations.ContainItem((MapViewWorkItem)item)) {
+				// Items of other tabs (the agents' committed orders, GPS positions) are hidden too.
+				if (!(item is MapViewWorkItem) || !развозSequenceOperations.ContainItem((MapViewWorkItem)item)) {
 					item.Visible = false;
 				}
 			}

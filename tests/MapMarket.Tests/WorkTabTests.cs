@@ -454,6 +454,8 @@ namespace MapMarket.Tests
 		public void W11_W12_DeliveryOrderAndOziRoute()
 		{
 			var tree = Open();
+			// Seen after the agents' tab, whose committed-order marks stay among the map's items.
+			Assert.IsTrue(app.Select("tabPageAgentsClientsBase") && app.Select("tabPageWork"));
 			ExpandAll();
 			Choose("МЛ-5");
 			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
