@@ -141,6 +141,10 @@ namespace MapMarket.Tests
 		{
 			OpenGps(0, 0);
 			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
+			// Switched to the vehicles without a reload (the agents' sources kept), left and opened again.
+			OpenGps(0, 1);
+			Assert.That(app.Select("tabPageClients"));
+			OpenGps(0, 0);
 			// Today's track of the agent: 1.5 km (the points' offsets) in an hour.
 			Assert.That(app.Column("gridGpsDataSources", "Длина трека"), Is.EqualTo(new[] { string.Format("{0:0.00} км", 1.5) }));
 			Assert.That(app.Column("gridGpsDataSources", "Средняя скорость"), Is.EqualTo(new[] { string.Format("{0:0.00}", 1.5) }));
@@ -225,6 +229,11 @@ namespace MapMarket.Tests
 				Rectangle cell = Gps.GetCellRect(1, 0);
 				Assert.That(Enumerable.Range(cell.Left, cell.Width).Any(x => bmp.GetPixel(x, cell.Top + cell.Height / 2).ToArgb() == Color.FromArgb(-16744448).ToArgb()));
 			}
+			// Left while showing the agents, the tab shows the vehicles' clients in their colours again.
+			OpenGps(0, 0);
+			Assert.That(app.Select("tabPageClients"));
+			OpenGps(0, 1);
+			Assert.That(client.Visible && client.DrawMode == MapViewClientItemDrawMode.Pie && client.TransportData.TransportCount == 1);
 			// Coming back after the map is bound again (new client items), the client is shown still.
 			Rebind();
 			Assert.That(app.Select("tabPageGpsObserve"));

@@ -133,7 +133,8 @@ namespace GaldaTix.MapMarket.Market {
             ResetAllMapViewItems();
 
             foreach(GpsSource source in data.AllItems) {
-                if(source.LiveClientItems == null) continue;
+                // The cached sources may be the agents' (the kind switched without a reload).
+                if(source.LiveClientItems == null || source.SourceType != GpsSourceType.Транспорт) continue;
 
                 Transport transport = (Transport) source.Source;
 
@@ -657,8 +658,10 @@ namespace GaldaTix.MapMarket.Market {
                 fillType = value;
 
                 // A fill-type change only re-filters the cached items. It loads no new tracks for
-                // the other fill type.
+                // the other fill type; the vehicles' clients get their colours again (the tab's
+                // leaving took them off).
                 FillBindingList();
+                ReloadMapViewTransportData();
 
                 UpdateGpsSourceDataVisibility();
             }
