@@ -288,6 +288,12 @@ namespace C1.Win.C1FlexGrid
 						rows.List.RemoveAt(at);
 					RowsChanged();
 					break;
+				case ListChangedType.ItemMoved:
+					// the cursor follows its item, as the binding's current position does
+					bool moved = row >= rows.Fixed && rows.List[row].DataIndex == e.OldIndex;
+					BuildRows();
+					if (moved) Row = rows.Fixed + e.NewIndex;
+					break;
 				case ListChangedType.PropertyDescriptorAdded:
 				case ListChangedType.PropertyDescriptorChanged:
 				case ListChangedType.PropertyDescriptorDeleted:

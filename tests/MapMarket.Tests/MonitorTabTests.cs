@@ -384,6 +384,8 @@ namespace MapMarket.Tests
 			Choose(grid, code, id);
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(at));
 			Assert.That(new[] { Cell(grid, code, id, lon), Cell(grid, code, id, lat) }, Is.EqualTo(new object[] { AppFixture.Geo(at.X, at.Y).Long, AppFixture.Geo(at.X, at.Y).Lat }).Within(0.002m));
+			// The cursor follows the moved row: the next click moves the same one.
+			Assert.That(Get<C1FlexGrid>(grid)[Get<C1FlexGrid>(grid).Row, code], Is.EqualTo(id));
 			Choose(grid, code, id);
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, app.MapView.MapToClient(back));
 		}
