@@ -110,19 +110,6 @@ namespace MapMarket.Tests
 			AppFixture.Pump();
 		}
 
-		/// <summary>The text of the map's item tooltip, its runs joined by "|"; null when hidden.</summary>
-		string Tip()
-		{
-			object window = typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", Any).GetValue(app.Get<object>("sttMapItem"));
-			if (window == null || !((Form)window).Visible) return null;
-			object layout = window.GetType().GetField("layout", Any).GetValue(window);
-			var runs = new List<string>();
-			foreach (object block in (System.Collections.IEnumerable)layout.GetType().GetField("blocks", Any).GetValue(layout))
-				foreach (object run in (System.Collections.IEnumerable)block.GetType().GetField("Runs").GetValue(block))
-					runs.Add((string)run.GetType().GetField("Text").GetValue(run));
-			return string.Join("|", runs);
-		}
-
 		// ---- «Клиентская база» ----
 
 		[Test]
@@ -282,9 +269,9 @@ namespace MapMarket.Tests
 				"VALUES ('" + AppFixture.Today.AddHours(10.5).ToString("yyyy-MM-dd HH:mm:ss") + "', 59.7, 30.35, 0, 1, 0);");
 			app.Get<CheckBox>("cbxShowCommitedOrders").Checked = true;
 			Mouse("Move", MouseButtons.None, ItemPoint(Client(2)));
-			Assert.That(Tip(), Is.EqualTo("Бета"));
+			Assert.That(MonitorTabTests.Tip(app), Is.EqualTo("Бета"));
 			Mouse("Move", MouseButtons.None, ItemPoint(Map.Items.OfType<MapViewCommitedOrderItem>().Single(i => i.ClientId == 2)));
-			Assert.That(Tip(), Is.EqualTo("Подтвержденный заказ от|Бета"));
+			Assert.That(MonitorTabTests.Tip(app), Is.EqualTo("Подтвержденный заказ от|Бета"));
 		}
 
 		// ---- «Расписание посещений» ----
@@ -503,12 +490,11 @@ namespace MapMarket.Tests
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			ClickDay(DayRow("Альфа"), 1, MouseButtons.Left);
-			Assert.That(Tip(), Is.EqualTo("Альфа|Торговый агент: Иванов И.И.|Понедельник"));
+			Assert.That(MonitorTabTests.Tip(app), Is.EqualTo("Альфа|Торговый агент: Иванов И.И.|Понедельник"));
 			var clients = app.Get<C1FlexGrid>("grdScheduleAgentClients");
 			Rectangle r = clients.GetCellRect(2, clients.Cols["Наименование партнера"].Index);
 			Call("grdScheduleAgentClients_MouseClick", clients, new MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0));
-			Assert.That(Tip(), Is.EqualTo("Бета|Торговый агент: Иванов И.И.|Среда"));
+			Assert.That(MonitorTabTests.Tip(app), Is.EqualTo("Бета|Торговый агент: Иванов И.И.|Среда"));
 		}
-
 	}
 }

@@ -119,10 +119,10 @@ namespace MapMarket.Tests
 		Point ItemPoint(MapViewItem item) { return app.MapView.MapToClient(app.MapView.Map.GeoPointToPoint(item.LongLat)); }
 
 		/// <summary>The text of the map's item tooltip, its runs joined by "|"; null when hidden.</summary>
-		string Tip()
+		internal static string Tip(AppFixture app)
 		{
 			const BindingFlags any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance;
-			object window = typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", any).GetValue(Get<object>("sttMapItem"));
+			object window = typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", any).GetValue(app.Get<object>("sttMapItem"));
 			if (window == null || !((Form)window).Visible) return null;
 			object layout = window.GetType().GetField("layout", any).GetValue(window);
 			var runs = new System.Collections.Generic.List<string>();
@@ -191,7 +191,7 @@ namespace MapMarket.Tests
 				Assert.That(car.LongLat, Is.EqualTo(AppFixture.Geo(300, 300)));
 				Assert.That(car.Visible);
 				Mouse(app.MapView, "OnMouseMove", MouseButtons.None, ItemPoint(car) + new Size(5, 5));
-				Assert.That(Tip(), Is.EqualTo("Транспорт|А123ВС|" + GaldaTix.Internal.Utils.DateTimeToString(AppFixture.Today.AddHours(23))));
+				Assert.That(Tip(app), Is.EqualTo("Транспорт|А123ВС|" + GaldaTix.Internal.Utils.DateTimeToString(AppFixture.Today.AddHours(23))));
 				Get<ComboBox>("cbxGpsDataSource").SelectedIndex = 0;
 				Assert.That(Sources[0].Checked);
 				Sources[0].Checked = false;
@@ -206,6 +206,9 @@ namespace MapMarket.Tests
 		[Test]
 		public void G2_G3_G9_VehicleTracksAfterRefreshWithTheirRouteSheetClients()
 		{
+			// As at a start, the work tab has filled no partners (entering it clears only those).
+			foreach (string map in new[] { "_workDocClientsVisibility", "_workTransClientsVisibility" })
+				typeof(MainForm).GetMethod("ResetTransportDataClientsByMap", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new[] { Get<object>(map) });
 			// Vehicle 2 (not in the work tab) has no points but a route sheet to Гамма.
 			Exec("INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], [Главный склад], Вес, Объем, Очередность, " +
 				"[Код транспорта], [Код связи с маршрутным листом]) VALUES (7, N'МЛ-7', @p0, 5, NULL, 1, 50, 1, 0, 2, 7), (8, N'Р-8', @p0, 1, 3, 1, 50, 1, 1, 2, 7)", AppFixture.Today);
@@ -221,7 +224,7 @@ namespace MapMarket.Tests
 			MapViewClientItem client = Sources[0].LiveClientItems.Single();
 			Assert.That(client.Id == 4 && client.Visible && client.DrawMode == MapViewClientItemDrawMode.Pie);
 			Mouse(app.MapView, "OnMouseMove", MouseButtons.None, ItemPoint(client));
-			Assert.That(Tip(), Is.EqualTo("Партнер|Дельта|Маршрутный лист |МЛ-5|Дата |" + AppFixture.Today.ToString("dd.MM.yy") + "|Вес |120,00|Объем |1,20|Документов: |1|Номер(а):|Р-6"));
+			Assert.That(Tip(app), Is.EqualTo("Партнер|Дельта|Маршрутный лист |МЛ-5|Дата |" + AppFixture.Today.ToString("dd.MM.yy") + "|Вес |120,00|Объем |1,20|Документов: |1|Номер(а):|Р-6"));
 			// The icon column draws the vehicle picture in its colour.
 			using (var bmp = new Bitmap(Gps.Width, Gps.Height))
 			{
@@ -418,8 +421,12 @@ namespace MapMarket.Tests
 			Assert.That(item.Selected && item.Visible);
 			Centred(item);
 
-			// The program saves its settings on every change and reads them at its next start; the
-			// schedule tab's swatches read the weekday colours.
+			// From a first start (nothing saved, nothing read) the map reads its colours and the schedule tab's
+			// swatches the weekday colours; the program saves its settings on every change and reads them at its next start.
+			foreach (string file in Directory.GetFiles(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME"), "user.config", SearchOption.AllDirectories))
+				File.Delete(file);
+			GaldaTix.MapMarket.Properties.Settings.Default.Reload();
+			Handler("UpdateClientsProperties");
 			WeekDay.GetWeekDayColor("Понедельник");
 			GaldaTix.MapMarket.Properties.Settings.Default.Save();
 			GaldaTix.MapMarket.Properties.Settings.Default.Reload();

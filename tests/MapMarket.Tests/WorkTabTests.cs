@@ -186,25 +186,6 @@ namespace MapMarket.Tests
 			AppFixture.Pump();
 		}
 
-		/// <summary>The texts of the shown map item tooltip, in order.</summary>
-		string TipText()
-		{
-			var stt = app.Get<C1.Win.C1SuperTooltip.C1SuperTooltip>("sttMapItem");
-			var tip = (Form)typeof(C1.Win.C1SuperTooltip.C1SuperTooltip).GetField("window", Any).GetValue(stt);
-			var texts = new List<string>();
-			Action<object> walk = null;
-			walk = o =>
-			{
-				if (o == null || o is string || o is Font || o.GetType().IsValueType) return;
-				if (o is System.Collections.IEnumerable) { foreach (object x in (System.Collections.IEnumerable)o) walk(x); return; }
-				FieldInfo text = o.GetType().Name == "Run" ? o.GetType().GetField("Text") : null;
-				if (text != null) texts.Add((string)text.GetValue(o));
-				else foreach (FieldInfo f in o.GetType().GetFields(Any)) walk(f.GetValue(o));
-			};
-			walk(tip.GetType().GetField("layout", Any).GetValue(tip));
-			return string.Join(" ", texts);
-		}
-
 		TransportInfoForm Info { get { return (TransportInfoForm)typeof(MainForm).GetProperty("TransportInfo", Any).GetValue(app.Form); } }
 
 		[Test]
@@ -522,7 +503,7 @@ namespace MapMarket.Tests
 			Assert.IsFalse(tip.Visible);
 			// Partner 2's documents only, not М-4 to warehouse 2.
 			Call("mapView_ItemMouseEnter", Map, new MapViewItemMouseEnterEventArgs(Item("Бета")));
-			StringAssert.EndsWith("Документов:  1 Номер(а): П-2", TipText());
+			StringAssert.EndsWith("Документов: |1|Номер(а):|П-2", MonitorTabTests.Tip(app));
 			app.Get<ToolStripMenuItem>("mniInfoAboutSelected").PerformClick();
 			Assert.IsTrue(Info.Visible);
 			bool allocated = Item("Дельта").CanSelect;
