@@ -298,7 +298,7 @@ Public Class Работа_с_фильтром
     ''' <summary>
     ''' Writes what the right-hand panel shows as the conditions of the current analytic (the tree's
     ''' current row) for spid, replacing the ones stored, and rebuilds the tree. A yes/no field stores
-    ''' Да, Нет or Частично (Не важно stores nothing); text its sign and text (empty text only with
+    ''' Да, Нет or Частично (Не важно: nothing, for Отложен its text); text its sign and text (empty text only with
     ''' пусто/не пусто); a number its sign and value(s); dates and times the interval; a list or text
     ''' field one row per selected list row, with the sign.
     ''' </summary>
@@ -317,8 +317,8 @@ Public Class Работа_с_фильтром
                     Главный.ФильтрДобавление(spid, code_анал, "Да")
                 ElseIf Нет.Checked Then
                     Главный.ФильтрДобавление(spid, code_анал, "Нет")
-                ElseIf Не_важно.Checked AndAlso Не_важно.Text = "Частично" Then
-                    Главный.ФильтрДобавление(spid, code_анал, "Частично")
+                ElseIf Не_важно.Checked AndAlso (Не_важно.Text = "Частично" OrElse Аналитика = "Отложен") Then
+                    Главный.ФильтрДобавление(spid, code_анал, Не_важно.Text)
                 End If
             Case "Контекст"
                 Главный.ФильтрУдаление(spid, code_анал)

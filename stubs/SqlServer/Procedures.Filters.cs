@@ -1,7 +1,7 @@
 // Stand-in for the Market database's stored procedures (SQL Server can't be had here): the filter
 // procedures. Condition rows live in Фильтр keyed by spid, saved filters in Фильтр_в_формах(_строки),
 // the analytic catalogue in Аналитики (schema.sql). The list procedures honour the rows of their
-// @spid through Where(); no rows means no restriction.
+// @spid through Where(); no rows means no restriction, but for the flags Удален, Проект and Отложен («Нет»).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -35,7 +35,8 @@ namespace MarketServer
 		static string Day(DateTime d) { return d.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture); }
 
 		/// <summary>The predicate of the filter rows of spid over alias.[Поле] of the row set `view`:
-		/// "1=1" plus one condition per analytic whose column the view has. Values go into args ($n).</summary>
+		/// "1=1" plus one condition per analytic whose column the view has (Удален, Проект, Отложен = 0 when none
+		/// is stored). Values go into args ($n).</summary>
 		static string Where(ProcCall c, int spid, string alias, string view, List<object> args)
 		{
 			var cols = new HashSet<string>(c.Query("SELECT name FROM pragma_table_info($0)", view).Rows.Select(r => (string)r[0]),
@@ -86,6 +87,8 @@ namespace MarketServer
 				}
 				if (any.Count > 0) sb.Append(" AND (" + string.Join(" OR ", any) + ")");
 			}
+			foreach (string bit in new[] { "Удален", "Проект", "Отложен" }) // no stored condition is «Нет», as the filter dialog shows it
+				if (cols.Contains(bit) && !rows.Rows.Any(r => (string)r[0] == bit)) sb.Append(" AND COALESCE(" + alias + ".[" + bit + "], 0) = 0");
 			return sb.ToString();
 		}
 

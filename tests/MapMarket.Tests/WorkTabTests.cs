@@ -222,8 +222,12 @@ namespace MapMarket.Tests
 		[Test]
 		public void W2_FilterDialogRestrictsTheDocuments()
 		{
-			Open(FreeDelta);
-			// The user picks the partner analytic, marks Бета and closes the dialog.
+			// Бета's postponed Р-8, deleted Р-9 and draft Р-10: the dialog shows «Нет» for these flags while none is stored.
+			string day = "'" + AppFixture.Today.ToString("yyyy-MM-dd HH:mm:ss") + "', 1, 2, ";
+			Open(FreeDelta, "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], Отложен, Удален, Проект) VALUES " +
+				"(8, N'Р-8', " + day + "1, 0, 0), (9, N'Р-9', " + day + "0, 1, 0), (10, N'Р-10', " + day + "0, 0, 1)");
+			Assert.AreEqual("М-4 Р-1 П-2 В-3 Р-7", DocNumbers());
+			// The user picks the partner analytic, marks Бета, sets «Отложен» to «Не важно» and closes the dialog.
 			var t = new Timer { Interval = 100 };
 			t.Tick += delegate
 			{
@@ -237,13 +241,15 @@ namespace MapMarket.Tests
 					analytics.Row = analytics.FindRow("По партнерам", 0, 0, false, true, false);
 					var list = (C1FlexGrid)dlg.Controls.Find("Список", true)[0];
 					list.Rows[list.FindRow("Бета", 1, 1, false, true, false)].Selected = true;
+					analytics.Row = analytics.FindRow("Отложен", 0, 0, false, true, false);
+					((RadioButton)dlg.Controls.Find("Не_важно", true)[0]).Checked = true;
 				}
 				((Button)dlg.Controls.Find("Выход", true)[0]).PerformClick();
 			};
 			t.Start();
 			Call("btnWorkDocumentFilter_Click", null, EventArgs.Empty);
 			t.Dispose();
-			Assert.AreEqual("П-2", DocNumbers());
+			Assert.AreEqual("П-2 Р-8", DocNumbers());
 			Assert.AreEqual(1, Item("Дельта").TransportData.TransportCount, "the sheet's client keeps its vehicle");
 		}
 
