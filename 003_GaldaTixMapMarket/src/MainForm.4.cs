@@ -116,6 +116,7 @@ namespace GaldaTix.MapMarket {
             Size = Settings.Default.MainFormSize;
             Location = Settings.Default.MainFormLocation;
             WindowState = Settings.Default.MainFormWindowState;
+            cbxWorkListRange.Checked = Settings.Default.WorkListRange;
         }
 
         #endregion

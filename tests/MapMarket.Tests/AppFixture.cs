@@ -124,6 +124,23 @@ namespace MapMarket.Tests
 			}
 		}
 
+		/// <summary>
+		/// Closes the main window and opens a new one on the same session and saved settings, as the
+		/// next start does; the closed window's map files are released, as the ending process releases them.
+		/// </summary>
+		public void Reopen()
+		{
+			var maps = (MapInfo[])typeof(MainForm).GetField("_mapInfo", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(Form);
+			Form.Close();
+			Pump();
+			foreach (MapInfo map in maps ?? new MapInfo[0])
+				map.Map.Dispose();
+			Settings.Default.Reload();
+			Form = new MainForm(new SingleInstance(), Db);
+			Form.Show();
+			Pump();
+		}
+
 		/// <summary>A 600 x 520 map of coloured blocks, bound by four control points (Geo).</summary>
 		static string CreateMap(string dir)
 		{

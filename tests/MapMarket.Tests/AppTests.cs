@@ -48,6 +48,15 @@ namespace MapMarket.Tests
 			Assert.That(app.Select("tabPageSettingsMap"));
 			Assert.That(app.Column("grdMaps", "Имя файла карты"), Is.EqualTo(new[] { "test.map" }));
 			Assert.That(app.Get<C1FlexGrid>("grdControlPoints")[1, 2], Is.EqualTo(590));
+
+			// Closed and started again, the window comes back as it was left, the work-list restriction too.
+			Assert.That(app.Select("tabPageClients"));
+			app.Get<CheckBox>("cbxWorkListRange").Checked = true;
+			app.Form.Size = new System.Drawing.Size(900, 700);
+			app.Reopen();
+			Assert.That(app.Get<C1.Win.C1Command.C1DockingTab>("dockingTab").SelectedTab.Name, Is.EqualTo("tabPageClients"));
+			Assert.That(((MapFile)app.MapView.Map).FileName == app.MapPath && app.Form.Size == new System.Drawing.Size(900, 700));
+			Assert.That(app.Get<CheckBox>("cbxWorkListRange").Checked, "Ограничить рабочим списком");
 		}
 	}
 }
