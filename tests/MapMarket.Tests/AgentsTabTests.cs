@@ -125,22 +125,11 @@ namespace MapMarket.Tests
 			Assert.That(tracks.All(t => t.Visible));
 			// Coming back after the map is bound again (new client items): the same clients with
 			// their pies, and the committed orders.
-			Rebind();
+			MonitorTabTests.Rebind(app);
 			Assert.IsTrue(app.Select("tabPageAgentsClientsBase"));
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2, 3 }));
 			Assert.That(Client(1).AgentData.ContainsAgent(1));
 			Assert.That(Map.Items.OfType<MapViewCommitedOrderItem>().Count(), Is.EqualTo(2));
-		}
-
-		/// <summary>Binds the map again as the user does: a control point ticked off and on, «Привязать изображение?» answered Yes.</summary>
-		void Rebind()
-		{
-			Assert.IsTrue(app.Select("tabPageSettingsMap"));
-			app.Get<Button>("allowBindingButton").PerformClick();
-			var points = app.Get<C1FlexGrid>("grdControlPoints");
-			points.Select(5, 1);
-			for (int i = 0; i < 2; i++)
-				Invoke(typeof(C1FlexGrid), points, "OnKeyPress", new KeyPressEventArgs(' '));
 		}
 
 		[Test]
@@ -334,7 +323,7 @@ namespace MapMarket.Tests
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 3 }));
 			// The map bound again (a control point ticked off and on) gets new client items: the
 			// next opening shows them, as the first did.
-			Rebind();
+			MonitorTabTests.Rebind(app);
 			Assert.IsTrue(app.Select("tabPageAgentsScheduleOfVisits"));
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2 }));
 		}

@@ -100,11 +100,11 @@ namespace MapMarket.Tests
 		}
 
 		/// <summary>Binds the map again as the user does: a control point ticked off and on, «Привязать изображение?» answered Yes.</summary>
-		void Rebind()
+		internal static void Rebind(AppFixture app)
 		{
 			Assert.That(app.Select("tabPageSettingsMap"));
-			Get<Button>("allowBindingButton").PerformClick();
-			var points = Get<C1FlexGrid>("grdControlPoints");
+			app.Get<Button>("allowBindingButton").PerformClick();
+			var points = app.Get<C1FlexGrid>("grdControlPoints");
 			points.Select(5, 1);
 			for (int i = 0; i < 2; i++)
 				points.GetType().GetMethod("OnKeyPress", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(points, new object[] { new KeyPressEventArgs(' ') });
@@ -238,7 +238,7 @@ namespace MapMarket.Tests
 			OpenGps(0, 1);
 			Assert.That(client.Visible && client.DrawMode == MapViewClientItemDrawMode.Pie && client.TransportData.TransportCount == 1);
 			// Coming back after the map is bound again (new client items), the client is shown still.
-			Rebind();
+			Rebind(app);
 			Assert.That(app.Select("tabPageGpsObserve"));
 			client = app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == 4);
 			Assert.That(client.Visible && client.TransportData.TransportCount == 1);
@@ -538,7 +538,7 @@ namespace MapMarket.Tests
 
 			// Binding the map again (a control point ticked off and on) reloads the map's items: the
 			// warehouses come back with the partners.
-			Rebind();
+			Rebind(app);
 			Assert.That(app.Select("tabPageWarehouse"));
 			Assert.That(app.Messages.Last(), Is.EqualTo("Точки привязки изменены. Привязать изображение?"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
