@@ -358,7 +358,7 @@ namespace GaldaTix.MapMarket {
         #region InitializeAgentsScheduleOfVisits
 
         /// <summary>
-        /// The agent table, the clients and the jobs are built once. Later calls only reapply the
+        /// The agent table, the clients and the jobs are built once (again after the map items are reloaded). Later calls only reapply the
         /// map view settings kept for this page.
         /// </summary>
         private void InitializeAgentsScheduleOfVisits() {

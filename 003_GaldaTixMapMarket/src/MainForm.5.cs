@@ -436,7 +436,7 @@ namespace GaldaTix.MapMarket
 
 				_tabPageAgentsOrdersFirstOpen = false;
 
-				// Both tables are built once for the date range set just above; later calls only
+				// Both tables are built once (again after the map items are reloaded) for the date range set just above; later calls only
 				// refresh them.
 				_agentByContractTable = new Market.AgentCOTable(MarketDB, AgentSpid, _agentTable, Market.AgentCOType.Contract,
 					rangeDatesAgentsOrders.StartDate, rangeDatesAgentsOrders.EndDate);
