@@ -1164,6 +1164,8 @@ namespace GaldaTix.Controls.MapView
         {
             if (Map == null)
                 return;
+            // A panel takes no focus on a click, and Ctrl must reach OnKeyDown/OnKeyUp here.
+            Focus();
 
             _isMousePressDown = true;
             _prevMouseLocation = e.Location;

@@ -324,6 +324,18 @@ namespace MapMarket.Tests
 			// Allocated items are not selectable now; freed again, Альфа is.
 			Drop(tree, TreeRow("Р-1"), 1, Docs, 2);
 			Assert.IsTrue(Item("Альфа").CanSelect);
+			// Ctrl+click after working in the tree: the click on the map takes the keys from the tree.
+			tree.Select(TreeRow("МЛ-5"), 1);
+			tree.Focus();
+			Mouse("Down", MouseButtons.Left, new Point(5, 5));
+			Mouse("Up", MouseButtons.Left, new Point(5, 5));
+			Control focused = Map.Focused ? (Control)Map : tree;
+			typeof(Control).GetMethod("OnKeyDown", Any).Invoke(focused, new object[] { new KeyEventArgs(Keys.ControlKey | Keys.Control) });
+			Mouse("Down", MouseButtons.Left, a);
+			Mouse("Up", MouseButtons.Left, a);
+			typeof(Control).GetMethod("OnKeyUp", Any).Invoke(focused, new object[] { new KeyEventArgs(Keys.ControlKey) });
+			ExpandAll();
+			StringAssert.Contains("2:Р-1", TreeText());
 		}
 
 		[Test]
