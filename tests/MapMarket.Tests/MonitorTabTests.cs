@@ -578,17 +578,21 @@ namespace MapMarket.Tests
 				bool shown = false;
 				Func<FileDialog> dialog = () => Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.GetType().Name == "DialogForm")
 					.Select(f => (FileDialog)f.GetType().GetField("owner", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f)).FirstOrDefault();
-				Assert.That(Modal(Get<Button>("btnCreateMap").PerformClick,
-					() => dialog() != null && FileDialog(dialog(), image)(),
-					() => dialog() is SaveFileDialog && FileDialog(dialog(), map)(),
-					() =>
+				// The progress window is looked for often: it is shown only while the map is being created.
+				using (var often = new Timer { Interval = 5 })
+				{
+					often.Tick += delegate
 					{
 						ProgressForm progress = Application.OpenForms.OfType<ProgressForm>().FirstOrDefault(f => f.Visible);
-						if (progress == null) return false;
+						if (progress == null || shown) return;
 						shown = true;
 						((Button)typeof(ProgressForm).GetField("btnCancel", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(progress)).PerformClick();
-						return true;
-					}), Is.EqualTo(3));
+					};
+					often.Start();
+					Assert.That(Modal(Get<Button>("btnCreateMap").PerformClick,
+						() => dialog() != null && FileDialog(dialog(), image)(),
+						() => dialog() is SaveFileDialog && FileDialog(dialog(), map)()), Is.EqualTo(2));
+				}
 				Assert.That(shown && !File.Exists(map));
 				Assert.That(app.MapView.Map, Is.SameAs(before));
 				Assert.That(Application.OpenForms.OfType<ProgressForm>(), Is.Empty);
