@@ -2084,7 +2084,7 @@ namespace GaldaTix.Controls.MapView
 
         /// <summary>
         /// Draws unselected items first and selected items last, so selected ones sit on top. Items
-        /// outside the geo area of the clip are skipped.
+        /// outside the geo area of the clip are skipped unless their drawing reaches into the clip.
         /// </summary>
         private void DrawClients(Graphics g, Rectangle clientClip)
         {
@@ -2099,7 +2099,7 @@ namespace GaldaTix.Controls.MapView
             {
                 if (_mapItems[i].Selected)
                     continue;
-                if (!geoClipRect.Contains(_mapItems[i].LongLat))
+                if (!geoClipRect.Contains(_mapItems[i].LongLat) && !_mapItems[i].DrawBounds.IntersectsWith(clientClip))
                     continue;
                 if (!ApplyFilter(_mapItems[i]))
                     continue;
@@ -2107,7 +2107,7 @@ namespace GaldaTix.Controls.MapView
             }
             for (int i = 0; i < _selectedMapItems.Count; i++)
             {
-                if (!geoClipRect.Contains(_selectedMapItems[i].LongLat))
+                if (!geoClipRect.Contains(_selectedMapItems[i].LongLat) && !_selectedMapItems[i].DrawBounds.IntersectsWith(clientClip))
                     continue;
                 if (!ApplyFilter(_selectedMapItems[i]))
                     continue;

@@ -541,6 +541,8 @@ namespace GaldaTix.MapMarket {
         /// <param name="sender">The <see cref="System.Object"/> instance containing the event data.</param>
         /// <param name="e">The <see cref="System.ComponentModel.CancelEventArgs"/> instance containing the event data.</param>
         private void txtDegrees_Validating(object sender, CancelEventArgs e) {
+            if (!this.Visible)
+                return;
             // Cancelling keeps focus in the box until the value is valid.
             e.Cancel = !this.ValidateDegrees(this.txtDegrees.Text);
             if (e.Cancel) {
@@ -556,6 +558,8 @@ namespace GaldaTix.MapMarket {
         /// <param name="sender">The <see cref="System.Object"/> instance containing the event data.</param>
         /// <param name="e">The <see cref="System.ComponentModel.CancelEventArgs"/> instance containing the event data.</param>
         private void txtMinutes_Validating(object sender, CancelEventArgs e) {
+            if (!this.Visible)
+                return;
             e.Cancel = !ValidateMinutes(this.txtMinutes.Text);
             if (e.Cancel) {
                 this.ShowMinutesToolTip();
@@ -580,6 +584,8 @@ namespace GaldaTix.MapMarket {
         /// <param name="sender">The <see cref="System.Object"/> instance containing the event data.</param>
         /// <param name="e">The <see cref="System.ComponentModel.CancelEventArgs"/> instance containing the event data.</param>
         private void DegreeEditor_Validating(object sender, CancelEventArgs e) {
+            if (!this.Visible)
+                return;
             // Degrees are checked first, so only one tooltip is shown at a time.
             if (!this.ValidateDegrees(this.txtDegrees.Text)) {
                 e.Cancel = true;

@@ -118,7 +118,10 @@ namespace GaldaTix.MapMarket {
 			}
 			bool select = cmdSelectAllocated.Checked;
 			foreach (MapViewClientItem item in _workTransClientsVisibility.Values) {
-				item.CanSelect = select;
+				item.CanSelect = select || item.TransportData.NaklCount > 0;
+			}
+			foreach (MapViewWarehouseItem item in _workTransWarehousesVisibility.Values) {
+				item.CanSelect = select || item.TransportData.NaklCount > 0;
 			}
 		}
 
@@ -130,7 +133,10 @@ namespace GaldaTix.MapMarket {
 			}
 			bool select = mniSelectAllocated.Checked;
 			foreach (MapViewClientItem item in _workTransClientsVisibility.Values) {
-				item.CanSelect = select;
+				item.CanSelect = select || item.TransportData.NaklCount > 0;
+			}
+			foreach (MapViewWarehouseItem item in _workTransWarehousesVisibility.Values) {
+				item.CanSelect = select || item.TransportData.NaklCount > 0;
 			}
 		}
 

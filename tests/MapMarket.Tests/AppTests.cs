@@ -53,7 +53,11 @@ namespace MapMarket.Tests
 			Assert.That(app.Select("tabPageClients"));
 			app.Get<CheckBox>("cbxWorkListRange").Checked = true;
 			app.Form.Size = new System.Drawing.Size(900, 700);
+			var old = app.Form;
+			bool closed = false;
+			old.FormClosed += delegate { closed = true; };
 			app.Reopen();
+			Assert.That(closed && old.IsDisposed, "the old window closed");
 			Assert.That(app.Get<C1.Win.C1Command.C1DockingTab>("dockingTab").SelectedTab.Name, Is.EqualTo("tabPageClients"));
 			Assert.That(((MapFile)app.MapView.Map).FileName == app.MapPath && app.Form.Size == new System.Drawing.Size(900, 700));
 			Assert.That(app.Get<CheckBox>("cbxWorkListRange").Checked, "Ограничить рабочим списком");

@@ -493,6 +493,23 @@ namespace MapMarket.Tests
 			Near(item.LongLat, AppFixture.Geo(320, 230));
 			Assert.That(Get<C1FlexGrid>("grdClients")[Get<C1FlexGrid>("grdClients").RowSel, "Long"], Is.EqualTo(item.LongLat.Long));
 			Assert.That(Exec("SELECT COUNT(*) FROM Партнеры WHERE [Код партнера] = 2 AND abs(longitude - 30.32) < 0.002 AND abs(latitude - 59.77) < 0.002"), Is.EqualTo(1));
+			// Its label repainted apart from its point looks as after a full repaint (it was erased there).
+			Rectangle label = item.DrawBounds, part = Rectangle.FromLTRB(ItemPoint(item).X + 12, label.Top, label.Right, label.Bottom);
+			Func<Bitmap> shot = () =>
+			{
+				var bmp = new Bitmap(part.Width, part.Height);
+				using (var g = Graphics.FromImage(bmp))
+					g.CopyFromScreen(app.MapView.PointToScreen(part.Location), Point.Empty, part.Size);
+				return bmp;
+			};
+			app.MapView.Refresh();
+			using (Bitmap whole = shot())
+			{
+				app.MapView.Invalidate(part);
+				app.MapView.Update();
+				using (Bitmap repainted = shot())
+					Assert.That(Enumerable.Range(0, part.Width).All(x => Enumerable.Range(0, part.Height).All(y => whole.GetPixel(x, y) == repainted.GetPixel(x, y))), "label");
+			}
 			// A search that finds nobody leaves nobody to place.
 			Get<TextBox>("txtClientsFilter").Text = "нет такого";
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);

@@ -528,6 +528,16 @@ namespace MapMarket.Tests
 			app.Get<ToolStripMenuItem>("mniSelectAllocated").PerformClick();
 			Assert.AreEqual(!allocated, Item("Дельта").CanSelect);
 			Assert.AreEqual(!allocated, app.Get<ToolStripMenuItem>("mniSelectAllocated").Checked);
+			// After each toggle items are as the fill leaves them: Дельта, with a free document too, stays
+			// selectable; warehouse 2, only on a sheet, follows the setting.
+			Scalar(FreeDelta);
+			Scalar("UPDATE Документы SET [Код транспорта] = 1, [Код связи с маршрутным листом] = 5 WHERE [Код документа] = 4");
+			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
+			for (int i = 0; i < 2; i++) {
+				app.Get<ToolStripMenuItem>("mniSelectAllocated").PerformClick();
+				Assert.IsTrue(Item("Дельта").CanSelect);
+				Assert.AreEqual(app.Get<ToolStripMenuItem>("mniSelectAllocated").Checked, Item("Склад Южный").CanSelect);
+			}
 		}
 	}
 }
