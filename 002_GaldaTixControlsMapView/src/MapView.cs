@@ -465,8 +465,8 @@ namespace GaldaTix.Controls.MapView
                 if (Map == null)
                     return;
 
-                value.X = Math.Min(value.X, ZoomedImageSize.Width - ClientSize.Width);
-                value.Y = Math.Min(value.Y, ZoomedImageSize.Height - ClientSize.Height);
+                value.X = Math.Min(value.X, ZoomedImageSize.Width - ViewSize.Width);
+                value.Y = Math.Min(value.Y, ZoomedImageSize.Height - ViewSize.Height);
                 value.X = Math.Max(value.X, 0);
                 value.Y = Math.Max(value.Y, 0);
 
@@ -766,7 +766,7 @@ namespace GaldaTix.Controls.MapView
             get
             {
                 if (Map != null)
-                    return ZoomFactor.UnscaleRectangle(new Rectangle(TopLeftOffset, ClientSize));
+                    return ZoomFactor.UnscaleRectangle(new Rectangle(TopLeftOffset, ViewSize));
 
                 return Rectangle.Empty;
             }
@@ -930,6 +930,25 @@ namespace GaldaTix.Controls.MapView
             get
             {
                 return ZoomFactor.ScaleSize(Map.ImageSize);
+            }
+        }
+
+        /// <summary>
+        /// The client size less the scroll bars shown; under Mono ClientSize still holds them, and
+        /// they lie over the view.
+        /// </summary>
+        private Size ViewSize
+        {
+            get
+            {
+                Size size = ClientSize;
+                if (Type.GetType("Mono.Runtime") == null)
+                    return size;
+                if (VScroll)
+                    size.Width -= SystemInformation.VerticalScrollBarWidth;
+                if (HScroll)
+                    size.Height -= SystemInformation.HorizontalScrollBarHeight;
+                return size;
             }
         }
 
@@ -1636,6 +1655,7 @@ namespace GaldaTix.Controls.MapView
         {
             _initializeMap = true;
             _validCacheBitmap = false;
+            ClearCacheBitmap();
             if (Map != null)
             {
                 // Copies every one of the 30 control point slots; this code depends on both
@@ -1889,13 +1909,13 @@ namespace GaldaTix.Controls.MapView
             pt.X = Math.Min(pt.X, Map.Width - 1);
             pt.Y = Math.Min(pt.Y, Map.Height - 1);
             pt = ZoomFactor.ScalePoint(pt);
-            pt.Offset(-ClientSize.Width / 2, -(ClientSize.Height / 2));
+            pt.Offset(-ViewSize.Width / 2, -(ViewSize.Height / 2));
             pt.X = Math.Max(pt.X, 0);
             pt.Y = Math.Max(pt.Y, 0);
             // The inner Max with 0 keeps the upper limit from going negative when the zoomed image
             // is smaller than the client.
-            pt.X = Math.Min(pt.X, Math.Max(ZoomedImageSize.Width - ClientSize.Width, 0));
-            pt.Y = Math.Min(pt.Y, Math.Max(ZoomedImageSize.Height - ClientSize.Height, 0));
+            pt.X = Math.Min(pt.X, Math.Max(ZoomedImageSize.Width - ViewSize.Width, 0));
+            pt.Y = Math.Min(pt.Y, Math.Max(ZoomedImageSize.Height - ViewSize.Height, 0));
             TopLeftOffset = Point.Round(pt);
         }
 

@@ -8,6 +8,8 @@
  * and Bitmap.GetHbitmap() a GpBitmap, so an HBITMAP here is a GpBitmap and an HDC is a
  * GpGraphics. A memory DC is a GpGraphics on a shared 1x1 bitmap (so Graphics.FromHdc accepts
  * it) listed in a table that remembers the bitmap selected into it and its stretch mode.
+ * Graphics.FromHdc draws on the image a GpGraphics names, so SelectObject names the selected
+ * bitmap there too.
  * Window-manager calls answer plainly; file mappings go over mmap.
  * Failures put the Windows error code in errno, which Mono reports as the last Win32 error.
  */
@@ -69,6 +71,20 @@ static Dc *dcs;
 static GpImage stock;		/* the 1x1 bitmap every new memory DC holds, never deleted */
 static GpGraphics screen;	/* what GetDC answers */
 
+/* libgdiplus keeps a bitmap's GpGraphics' image in a field of its own; its place is found once, as
+   the word of a graphics on the stock bitmap that holds the stock bitmap (a new memory DC's, first). */
+static void set_image(GpGraphics g, GpImage bitmap)
+{
+	static int slot = -1;
+	void **word = g;
+	int i;
+	for (i = 0; slot < 0 && i < 32; i++)
+		if (word[i] == stock)
+			slot = i;
+	if (slot >= 0)
+		word[slot] = bitmap;
+}
+
 static Dc *find_dc(void *hdc)
 {
 	Dc *d;
@@ -91,6 +107,7 @@ void *CreateCompatibleDC(void *hdc)
 		FAIL(ERROR_NOT_ENOUGH_MEMORY, NULL);
 	}
 	d->bitmap = stock;
+	set_image(d->g, stock);
 	d->stretch = 1; /* BLACKONWHITE */
 	d->next = dcs;
 	dcs = d;
@@ -144,6 +161,7 @@ void *SelectObject(void *hdc, void *obj)
 		FAIL(ERROR_INVALID_HANDLE, NULL);
 	old = d->bitmap;
 	d->bitmap = obj;
+	set_image(d->g, obj);
 	errno = 0;
 	return old;
 }

@@ -80,11 +80,13 @@ namespace MapMarket.Tests
 			// Client diagonal 250 over rectangle diagonal 375: zoom 2:3, off the table.
 			view.VisibleMapRectangle = new Rectangle(0, 0, 300, 225);
 			Assert.That(view.ZoomFactor.Ratio, Is.EqualTo(2 / 3d).Within(1e-4));
+			// The visible part keeps the centre; the scroll bars then shown cover the rest of the client.
 			Rectangle visible = view.VisibleMapRectangle;
-			Assert.That(visible.Location, Is.EqualTo(Point.Empty));
-			Assert.That(visible.Width, Is.InRange(299, 301));
-			Assert.That(visible.Height, Is.InRange(224, 226));
-			Assert.That(view.MapToClient(new Point(150, 150)), Is.EqualTo(new Point(100, 100)));
+			Assert.That(visible.X + visible.Width / 2, Is.InRange(149, 151));
+			Assert.That(visible.Y + visible.Height / 2, Is.InRange(111, 113));
+			Point corner = view.MapToClient(new Point(visible.Right, visible.Bottom));
+			Assert.That(corner.X, Is.InRange(199 - SystemInformation.VerticalScrollBarWidth, 201 - SystemInformation.VerticalScrollBarWidth));
+			Assert.That(corner.Y, Is.InRange(149 - SystemInformation.HorizontalScrollBarHeight, 151 - SystemInformation.HorizontalScrollBarHeight));
 			view.ZoomFactor = ScaleFactor.OneToOne;
 		}
 

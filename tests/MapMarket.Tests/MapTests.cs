@@ -174,7 +174,7 @@ namespace MapMarket.Tests
 		[Test]
 		public void ViewShowsTheMapZoomsAndScrolls()
 		{
-			var probes = new[] { new Point(20, 20), new Point(150, 100), new Point(230, 170) };
+			var probes = new[] { new Point(20, 20), new Point(160, 100), new Point(230, 170) };
 			view.TopLeftOffset = Point.Empty;
 			Bitmap shot = Shot(view);
 			foreach (var p in probes)
@@ -199,6 +199,10 @@ namespace MapMarket.Tests
 			shot = Shot(view);
 			foreach (var p in probes)
 				Assert.That(Shows(shot, p, view.ClientToMap(p)), "scrolled " + p);
+			// Scrolled to the end, the map's last column and row are in view, not under the scroll bars.
+			view.TopLeftOffset = new Point(10000, 10000);
+			Point last = view.MapToClient(new Point(599, 519));
+			Assert.That(Shows(Shot(view), last, new Point(599, 519)), last.ToString());
 			view.TopLeftOffset = Point.Empty;
 		}
 

@@ -184,6 +184,14 @@ namespace MapMarket.Tests
 			Assert.That(app.Get<Label>("lblMapSize").Text, Is.EqualTo("300 X 200"));
 			Assert.That(MapMarketSettings.Instance.LastMap, Is.EqualTo(Path.Combine(dir, "city2.map")));
 			Assert.That(Points[5, 1], Is.EqualTo(false));
+			// Beside the smaller image the view shows its background, not the map shown before.
+			Map.Refresh();
+			using (var shot = new Bitmap(1, 1))
+			{
+				using (var g = Graphics.FromImage(shot))
+					g.CopyFromScreen(Map.PointToScreen(new Point(100, 300)), Point.Empty, shot.Size);
+				Assert.That(shot.GetPixel(0, 0).ToArgb(), Is.EqualTo(Map.BackColor.ToArgb()));
+			}
 			Assert.That(Field<bool>("_disableMapSwitch"));
 			Assert.That(app.Messages, Is.Empty);
 
