@@ -89,6 +89,8 @@ namespace GaldaTix.MapMarket
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.BackColor = System.Drawing.Color.FromArgb(((int)(((byte)(192)))), ((int)(((byte)(220)))), ((int)(((byte)(192)))));
             this.ClientSize = new System.Drawing.Size(444, 216);
+            // Before ControlBox: under Mono a caption set later takes its title bar off the client area.
+            this.Text = "Режим создания очередности развоза";
             this.ControlBox = false;
             this.Controls.Add(this.cleanButton);
             this.Controls.Add(this.numberLabel);
@@ -99,7 +101,6 @@ namespace GaldaTix.MapMarket
             this.Name = "SequenceModeForm";
             this.ShowIcon = false;
             this.ShowInTaskbar = false;
-            this.Text = "Режим создания очередности развоза";
             this.ResumeLayout(false);
             this.PerformLayout();
         }

@@ -461,11 +461,13 @@ namespace MapMarket.Tests
 			Choose("Задать очередность развоза");
 			RightClick(TreeRow("МЛ-5"));
 			var form = (SequenceModeForm)typeof(MainForm).GetField("sequenceModeForm", Any).GetValue(app.Form);
+			var end = (Button)form.Controls.Find("endButton", true)[0];
+			Assert.IsTrue(form.ClientRectangle.Contains(end.Bounds), "the window shows its buttons whole");
 			Assert.IsFalse(Item("Бета").Visible, "items off the sheet are hidden");
 			Point p = ItemPoint(Item("Альфа"));
 			Call("mapView_MouseClick", Map, new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
 			Assert.AreEqual(2, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
-			((Button)form.Controls.Find("endButton", true)[0]).PerformClick();
+			end.PerformClick();
 			AppFixture.Pump();
 			Assert.IsFalse((bool)typeof(MainForm).GetField("_sequenceMode", Any).GetValue(app.Form));
 			ExpandAll();
