@@ -998,6 +998,8 @@ namespace GaldaTix.MapMarket
             // The map view is saved before the form, which mirrors the restore order in Load.
             SaveMapViewProps();
             SaveMainFormProps();
+            // The info window closes with it, keeping its place (Mono leaves owned windows open).
+            TransportInfo = null;
         }
 
         #endregion

@@ -540,6 +540,10 @@ namespace MapMarket.Tests
 				Assert.IsTrue(Item("Дельта").CanSelect);
 				Assert.AreEqual(app.Get<ToolStripMenuItem>("mniSelectAllocated").Checked, Item("Склад Южный").CanSelect);
 			}
+			// Moved and resized, the window comes back so after a restart.
+			Info.Bounds = new Rectangle(300, 200, 500, 80);
+			app.Reopen();
+			Assert.AreEqual(new Rectangle(300, 200, 500, 80), Info.Bounds);
 		}
 	}
 }
