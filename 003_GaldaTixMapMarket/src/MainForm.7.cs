@@ -697,7 +697,7 @@ namespace GaldaTix.MapMarket
             mapView.ShowItems = true;
             mapView.WorkMode = MapViewWorkMode.Normal;
             mapView.CanSelectItem = true;
-            mapView.CanDragItem = false;
+            mapView.CanDragItem = true;
             mapView.Cursor = Cursors.Default;
             mapView.AddFilter(0);
             SetScheduleAgentsMapViewClientVisibility(false);
