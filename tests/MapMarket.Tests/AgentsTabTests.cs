@@ -235,6 +235,8 @@ namespace MapMarket.Tests
 			Open("tabPageAgentsClientsBase");
 			var panel = app.Get<GaldaTix.MapMarket.Track.AgentsTrackPanel>("agentsTrackPanel1");
 			var slider = (TrackBar)panel.Controls.Find("timeline", true)[0];
+			// The label of the value is shown whole (under Mono it was cut at the panel's bottom).
+			Assert.That(panel.ClientRectangle.Contains(panel.Controls.Find("lblValue", true)[0].Bounds));
 			var track = Field<Dictionary<int, MapViewTrack>>("_agentsOrderTrackVisibility")[1];
 			DateTime workStart = AppFixture.Today + MapMarketSettings.Instance.AgentWorkTime.First.ToTimeSpan();
 			Assert.That(track.ViewableInterval.Maximum, Is.EqualTo(workStart));

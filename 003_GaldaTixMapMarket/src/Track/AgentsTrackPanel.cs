@@ -327,6 +327,17 @@ namespace GaldaTix.MapMarket.Track
     }
 
     /// <summary>
+    /// Масштабирование: under Mono the size limits are not scaled with the bounds, so the scaled
+    /// value label fell below the 100-pixel maximum height and was cut.
+    /// </summary>
+    protected override void ScaleControl(SizeF factor, BoundsSpecified specified)
+    {
+      if (Type.GetType("Mono.Runtime") != null)
+        MaximumSize = new Size(MaximumSize.Width, (int)Math.Round(MaximumSize.Height * factor.Height));
+      base.ScaleControl(factor, specified);
+    }
+
+    /// <summary>
     /// Изменение размера.
     /// </summary>
     protected override void OnResize(EventArgs e)
