@@ -268,12 +268,12 @@ namespace GaldaTix.MapMarket
 
             UpdateClientsProperties();
 
-            // Starts at 1 to skip the header row. The decimal casts throw if Long or Lat is null.
-            for (int i = 1; i < grdClients.Rows.Count; i++)
+            // Every partner of the list, also those the grid's filter (work list) hides. The decimal casts throw if Long or Lat is null.
+            foreach (DataRow row in marketDataSet.RS_Список_партнеров_для_карты.Rows)
             {
-                int id = (int)grdClients[i, "Код партнера"];
-                MapViewClientItem item = new MapViewClientItem(new GeoPoint((decimal)grdClients[i, "Long"], (decimal)grdClients[i, "Lat"]), id, 
-                    (string)grdClients[i, "Наименование партнера"], _clientsPropertiesProxy, 0) {Visible = false};
+                int id = (int)row["Код партнера"];
+                MapViewClientItem item = new MapViewClientItem(new GeoPoint((decimal)row["Long"], (decimal)row["Lat"]), id, 
+                    (string)row["Наименование партнера"], _clientsPropertiesProxy, 0) {Visible = false};
 
                 // Dictionary.Add throws if two rows share the same partner code.
                 _clientIdToClientItem.Add(id, item);

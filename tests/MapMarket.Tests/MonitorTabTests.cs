@@ -471,6 +471,9 @@ namespace MapMarket.Tests
 			AppFixture.Pump();
 			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Бета", "Гамма" }));
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 1, 2, 3 }));
+			// The map bound again meanwhile, the partners outside the work list keep their map items.
+			Rebind(app);
+			Assert.That(app.Select("tabPageClients"));
 			Get<CheckBox>("cbxWorkListRange").Checked = false;
 			AppFixture.Pump();
 			Assert.That(app.Column("grdClients", "Код партнера").Length, Is.EqualTo(4));
