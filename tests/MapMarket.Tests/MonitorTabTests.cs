@@ -167,6 +167,15 @@ namespace MapMarket.Tests
 		[Test]
 		public void G1_G9_LastPositionsFollowNewPointsEverySecondWithTooltip()
 		{
+			// Started again (on the map) in «Последнее положение», the tab's first opening draws the positions (their filter).
+			var settings = GaldaTix.MapMarket.Properties.Settings.Default;
+			settings.ObserveType = 1;
+			settings.LastMap = app.MapPath;
+			settings.LoadLastMap = true;
+			settings.Save();
+			app.Reopen();
+			Assert.That(app.Select("tabPageGpsObserve"));
+			Assert.That(app.MapView.Filter, Is.EqualTo(new[] { 1 }));
 			OpenGps(1, 0);
 			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
 			Assert.That(Gps.Cols["Время"].Visible && !Gps.Cols["Длина трека"].Visible && !Get<Control>("rangeDatesGpsSources").Enabled);
@@ -201,6 +210,11 @@ namespace MapMarket.Tests
 				Exec("DELETE FROM [Координаты коммуникаторов] WHERE [Время записи] = @p0", AppFixture.Today.AddHours(23));
 				OpenGps(0, 0);
 			}
+			// Switched to «Маршрут», the positions are read no more each second (which read the tracks and hid the other tabs' items).
+			Assert.That(app.Select("tabPageWarehouse"));
+			for (var until = DateTime.Now.AddSeconds(1.5); DateTime.Now < until; )
+				AppFixture.Pump();
+			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
 		}
 
 		[Test]
@@ -543,6 +557,7 @@ namespace MapMarket.Tests
 			Assert.That(app.Select("tabPageWarehouse"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
 			app.MapView.ZoomIn();
+			Choose("grdWarehouses", "Код склада", 2); // from another row, whatever the tests before left
 			Choose("grdWarehouses", "Код склада", 1);
 			var item = app.MapView.Items.OfType<MapViewWarehouseItem>().Single(i => i.Id == 1);
 			Assert.That(item.Selected);

@@ -111,7 +111,8 @@ namespace GaldaTix.MapMarket.Market {
             this.refreshGpsItemsTimer.Tick += RefreshGpsItemsTimer_Tick;
 
             // Loads the data at once, so the map and database must be usable when the constructor
-            // runs.
+            // runs; the map shows this data type's filter (a reload of positions leaves it as it is).
+            UpdateMapViewItemFilter();
             Refresh();
         }
 
@@ -538,6 +539,8 @@ namespace GaldaTix.MapMarket.Market {
         /// </summary>
         private void LoadDataIfNeed() {
             if(data.AllItems == null) {
+                // The positions' re-reading stops (a first fill of them starts it).
+                refreshGpsItemsTimer.Enabled = false;
                 Fill();
                 return;
             }
