@@ -1013,8 +1013,8 @@ namespace C1.Win.C1FlexGrid
 			int lastCol = cols.Count - 1;
 			if (r >= rows.Count) r = lastRow;
 			if (rs >= rows.Count) rs = lastRow;
-			// a grid with scrollable rows has a cursor: rows added under none put it on the first of them
-			if (r < 0 && lastRow >= 0) r = rs = rows.Fixed;
+			// a grid with scrollable rows has a cursor: rows added under none put it on the first of them, in the first scrollable column
+			if (r < 0 && lastRow >= 0) { r = rs = rows.Fixed; if (c < cols.Fixed && cols.Fixed <= lastCol) c = cs = cols.Fixed; }
 			if (c >= cols.Count) c = lastCol;
 			if (cs >= cols.Count) cs = lastCol;
 			if (r != row || rs != rowSel || c != col || cs != colSel)

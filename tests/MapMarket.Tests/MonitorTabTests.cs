@@ -425,6 +425,8 @@ namespace MapMarket.Tests
 			// Coming from the agents' pies, the partners are drawn as crosses again.
 			Assert.That(app.Select("tabPageAgentsClientsBase"));
 			Assert.That(app.Select("tabPageClients"));
+			// The partner at the list's cursor (its first row) is chosen on the map.
+			Assert.That(app.MapView.Items.OfType<MapViewClientItem>().Single(i => i.Id == 1).Selected);
 			Get<TextBox>("txtClientsFilter").Text = "ЛЬ";
 			Assert.That(app.Column("grdClients", "Наименование партнера"), Is.EqualTo(new[] { "Альфа", "Дельта" }));
 			Get<TextBox>("txtClientsFilter").Text = "*";
