@@ -194,10 +194,16 @@ namespace C1.Win.C1Command
 		public void EndInit() { }
 	}
 
-	/// <summary>The dock area holding the docking tab; only a container here.</summary>
+	/// <summary>The dock area holding the docking tab, which fills it (and so follows the window's size).</summary>
 	public class C1CommandDock : Panel, ISupportInitialize
 	{
 		public int Id { get; set; }
+
+		protected override void OnControlAdded(ControlEventArgs e)
+		{
+			base.OnControlAdded(e);
+			e.Control.Dock = DockStyle.Fill;
+		}
 
 		public void BeginInit() { }
 

@@ -154,6 +154,9 @@ namespace MapMarket.Tests
 			Gps[1, "Активный"] = true; // the row's check box
 			AppFixture.Pump();
 			Assert.That(track.Visible);
+			// The strip under the list lies inside the window (the tabs follow its size).
+			var strip = Get<Control>("selectDeselectAllObserveItems");
+			Assert.That(app.Form.ClientRectangle.Contains(app.Form.RectangleToClient(strip.RectangleToScreen(strip.ClientRectangle))));
 			Handler("selectDeselectGpsSources_ButtonClick", null, new GaldaTix.Controls.SelectDeselectButtonClickEventAgrs(GaldaTix.Controls.SelectDeselectButtonClickType.DeselectAll));
 			Assert.That(track.Visible, Is.False);
 
