@@ -216,6 +216,28 @@ int SetStretchBltMode(void *hdc, int mode)
 	return old;
 }
 
+/* A copy of bmp's rectangle framed by its edge pixels: smoothed, libgdiplus fades the edge of a
+   source rectangle into the transparency beyond it (lines at the seams of tiles drawn side by
+   side), where GDI's halftone repeats the edge pixels. The rectangle is drawn shifted a pixel
+   each way, then in place. */
+static GpImage framed(GpImage bmp, int sx, int sy, int sw, int sh)
+{
+	GpImage f = NULL;
+	GpGraphics g;
+	int i;
+	if (GdipCreateBitmapFromScan0(sw + 2, sh + 2, 0, FORMAT_32RGB, NULL, &f) != 0)
+		return NULL;
+	if (GdipGetImageGraphicsContext(f, &g) != 0) {
+		GdipDisposeImage(f);
+		return NULL;
+	}
+	GdipSetCompositingMode(g, COMPOSITE_COPY);
+	for (i = 5; i < 14; i++)
+		GdipDrawImageRectRectI(g, bmp, i % 9 % 3, i % 9 / 3, sw, sh, sx, sy, sw, sh, UNIT_PIXEL, NULL, NULL, NULL);
+	GdipDeleteGraphics(g);
+	return f;
+}
+
 /* Draws src's rectangle into dst's, copying pixels (SRCCOPY); a memory DC draws into its
    selected bitmap, any other HDC is the GpGraphics it came from, which GetHdc has marked busy
    until its ReleaseDC, so the draw releases and takes it again. */
@@ -223,6 +245,7 @@ static int blit(void *hdcDest, int x, int y, int w, int h, void *hdcSrc, int sx,
 {
 	Dc *src = find_dc(hdcSrc), *dst = find_dc(hdcDest);
 	GpGraphics g = hdcDest;
+	GpImage frame;
 	int interp = 0, st;
 	if (!src || !hdcDest)
 		FAIL(ERROR_INVALID_HANDLE, 0);
@@ -238,7 +261,11 @@ static int blit(void *hdcDest, int x, int y, int w, int h, void *hdcSrc, int sx,
 	if (dst)
 		GdipSetCompositingMode(g, COMPOSITE_COPY);
 	GdipSetInterpolationMode(g, (dst ? dst->stretch : 1) == HALFTONE ? INTERP_HQ_BILINEAR : INTERP_NEAREST);
-	st = GdipDrawImageRectRectI(g, src->bitmap, x, y, w, h, sx, sy, sw, sh, UNIT_PIXEL, NULL, NULL, NULL);
+	if (dst && dst->stretch == HALFTONE && (w != sw || h != sh) && (frame = framed(src->bitmap, sx, sy, sw, sh)) != NULL) {
+		st = GdipDrawImageRectRectI(g, frame, x, y, w, h, 1, 1, sw, sh, UNIT_PIXEL, NULL, NULL, NULL);
+		GdipDisposeImage(frame);
+	} else
+		st = GdipDrawImageRectRectI(g, src->bitmap, x, y, w, h, sx, sy, sw, sh, UNIT_PIXEL, NULL, NULL, NULL);
 	if (dst)
 		GdipDeleteGraphics(g);
 	else {

@@ -203,6 +203,15 @@ namespace MapMarket.Tests
 			view.TopLeftOffset = new Point(10000, 10000);
 			Point last = view.MapToClient(new Point(599, 519));
 			Assert.That(Shows(Shot(view), last, new Point(599, 519)), last.ToString());
+			// Enlarged smoothly (3:2), the seams of the map's 256-pixel tiles show the map, not lines of the background.
+			view.BestQualityDraw = true;
+			view.ZoomIn();
+			view.TopLeftOffset = new Point(140, 190);
+			shot = Shot(view);
+			view.BestQualityDraw = false;
+			foreach (var p in new[] { new Point(243, 110), new Point(244, 110), new Point(100, 193), new Point(100, 194) })
+				Assert.That(Shows(shot, p, view.ClientToMap(p)), "seam " + p);
+			view.ZoomOut();
 			view.TopLeftOffset = Point.Empty;
 		}
 
