@@ -148,9 +148,11 @@ namespace GaldaTix.MapMarket
 		private void grdControlPoints_StartEdit(object sender, RowColEventArgs e)
 		{
 			// Only the longitude and latitude rows get the degree editor; the built-in editor is
-			// cancelled so the two never open together.
+			// cancelled so the two never open together. A key that started another cell's edit
+			// is not kept for the degree editor's next edit.
 			if (e.Row != 3 && e.Row != 4)
 			{
+				_degreeEditor.SetPendingKey((char)0);
 				return;
 			}
 			e.Cancel = true;

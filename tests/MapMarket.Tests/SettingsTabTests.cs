@@ -251,10 +251,15 @@ namespace MapMarket.Tests
 			app.Get<Button>("allowBindingButton").PerformClick();
 			Assert.That(app.Messages.Single(), Does.StartWith("Подтвердите включение режима привязки карты."));
 			Assert.That(Map.WorkMode, Is.EqualTo(MapViewWorkMode.Binding));
+			// A digit typed on X starts that cell's own edit (Escape drops it); the degree editor then opens on its cell's value.
+			Points.Select(1, 2);
+			On(Points, "KeyPress", new KeyPressEventArgs('5'));
+			On(Points.Controls.OfType<TextBox>().Single(), "KeyDown", new KeyEventArgs(Keys.Escape));
 			// Escape in the degree editor writes nothing and changes no point.
 			var editor = Field<DegreeEditor>("_degreeEditor");
 			Points.Select(3, 2);
 			Call("grdControlPoints_StartEdit", Points, new RowColEventArgs(3, 2));
+			Assert.That(((TextBox)typeof(DegreeEditor).GetField("txtDegrees", Any).GetValue(editor)).Text, Is.EqualTo("30"));
 			typeof(DegreeEditor).GetMethod("DegreeEditor_KeyDown", Any).Invoke(editor, new object[] { editor, new KeyEventArgs(Keys.Escape) });
 			Assert.That(!editor.Visible && !app.Get<Button>("btnBind").Enabled);
 
