@@ -24,7 +24,7 @@ Partial Module Главный
 #Region "api функции"
 
     Public Declare Function SetCursorPos Lib "user32" (ByVal x As Long, ByVal y As Long) As Long
-    Public Declare Function WindowFromPoint Lib "user32" (ByVal xPoint As Integer, ByVal yPoint As Integer) As Integer
+    Public Declare Function WindowFromPoint Lib "user32" (ByVal xyPoint As POINTAPI) As Integer
     Public Structure POINTAPI
         Dim x As Integer
         Dim y As Integer
@@ -44,7 +44,7 @@ Partial Module Главный
     ''' </summary>
     Public Function Дескриптор_окна_под_курсором() As Integer
         GetCursorPos(pt)
-        Дескриптор_окна_под_курсором = WindowFromPoint(pt.x, pt.y)
+        Дескриптор_окна_под_курсором = WindowFromPoint(pt)
     End Function
 
     ''' <summary>

@@ -10,7 +10,8 @@
  * it) listed in a table that remembers the bitmap selected into it and its stretch mode.
  * Graphics.FromHdc draws on the image a GpGraphics names, so SelectObject names the selected
  * bitmap there too.
- * Window-manager calls answer plainly; file mappings go over mmap.
+ * Window-manager calls answer plainly, but for the pointer and the window under it (Xlib);
+ * file mappings go over mmap.
  * Failures put the Windows error code in errno, which Mono reports as the last Win32 error.
  */
 #define _FILE_OFFSET_BITS 64
@@ -48,6 +49,12 @@ int GdipGetDC(GpGraphics g, void **hdc);
 int GdipReleaseDC(GpGraphics g, void *hdc);
 int GdipSetEmpty(GpRegion r);
 int GdipCombineRegionRectI(GpRegion r, const GpRect *rect, int combine);
+
+/* The few Xlib entries used. */
+void *XOpenDisplay(const char *name);
+unsigned long XDefaultRootWindow(void *d);
+int XTranslateCoordinates(void *d, unsigned long src, unsigned long dst, int x, int y, int *dx, int *dy, unsigned long *child);
+int XQueryPointer(void *d, unsigned long w, unsigned long *root, unsigned long *child, int *rx, int *ry, int *wx, int *wy, unsigned *mask);
 
 #define FORMAT_32RGB 0x00022009
 #define UNIT_PIXEL 2
@@ -385,8 +392,41 @@ intptr_t SendMessage(void *hwnd, unsigned msg, intptr_t w, intptr_t l) { return 
 int ShowWindow(void *hwnd, int cmd) { return 0; }
 int IsIconic(void *hwnd) { return 0; }
 int SetWindowText(void *hwnd, const char *text) { return 1; }
-void *WindowFromPoint(POINT pt) { return NULL; }
-int GetCursorPos(POINT *pt) { if (pt) pt->x = pt->y = 0; return 1; }
+/* The pointer and the windows under it, from the X server WinForms draws on (under Mono's X11
+   driver a control's handle is its X window): the deepest window shown at the point. */
+static void *display(void)
+{
+	static void *d;
+	if (!d)
+		d = XOpenDisplay(NULL);
+	return d;
+}
+
+void *WindowFromPoint(POINT pt)
+{
+	void *d = display();
+	unsigned long w, child, found = 0;
+	int x, y;
+	if (!d)
+		return NULL;
+	for (w = XDefaultRootWindow(d); XTranslateCoordinates(d, XDefaultRootWindow(d), w, pt.x, pt.y, &x, &y, &child) && child; w = child)
+		found = child;
+	return (void *)found;
+}
+
+int GetCursorPos(POINT *pt)
+{
+	void *d = display();
+	unsigned long root, child;
+	int x, y;
+	unsigned mask;
+	if (!pt)
+		FAIL(ERROR_INVALID_PARAMETER, 0);
+	pt->x = pt->y = 0;
+	if (d)
+		XQueryPointer(d, XDefaultRootWindow(d), &root, &child, &pt->x, &pt->y, &x, &y, &mask);
+	return 1;
+}
 
 /* A stable id per string in the range 0xC000..0xFFFF (FNV-1a hash of its bytes). */
 unsigned RegisterWindowMessage(const char *s)

@@ -34,6 +34,15 @@ Public Class IntervalsTests
             host.Show()
             Using dlg As New Market_lib.Интервалы_дат(host)
                 dlg.Show(host)
+                ' The pointer moving from the dialog onto its calendar keeps it open.
+                For Each p In {dlg.PointToScreen(New Drawing.Point(100, 20)), dlg.Controls.Find("КонечнаяДата", True)(0).PointToScreen(New Drawing.Point(30, 30))}
+                    Cursor.Position = p
+                    For i = 1 To 10
+                        Threading.Thread.Sleep(20)
+                        Application.DoEvents()
+                    Next
+                Next
+                Assert.IsTrue(dlg.Visible, "open")
                 CType(dlg.Controls.Find(preset, True)(0), RadioButton).Checked = True
                 Application.DoEvents()
             End Using
