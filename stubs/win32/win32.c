@@ -10,11 +10,12 @@
  * it) listed in a table that remembers the bitmap selected into it and its stretch mode.
  * Graphics.FromHdc draws on the image a GpGraphics names, so SelectObject names the selected
  * bitmap there too.
- * Window-manager calls answer plainly, but for the pointer and the window under it (Xlib);
- * file mappings go over mmap.
+ * Window-manager calls answer plainly, but for the pointer and the window under it (Xlib) and
+ * SendMessage (the WinForms window's procedure); file mappings go over mmap.
  * Failures put the Windows error code in errno, which Mono reports as the last Win32 error.
  */
 #define _FILE_OFFSET_BITS 64
+#include <dlfcn.h>
 #include <errno.h>
 #include <pthread.h>
 #include <stdint.h>
@@ -66,6 +67,7 @@ int XQueryPointer(void *d, unsigned long w, unsigned long *root, unsigned long *
 #define ERROR_INVALID_HANDLE 6
 #define ERROR_NOT_ENOUGH_MEMORY 8
 #define ERROR_INVALID_PARAMETER 87
+#define ERROR_INVALID_WINDOW_HANDLE 1400
 
 #define FAIL(code, ret) do { errno = (code); return ret; } while (0)
 
@@ -388,7 +390,29 @@ void *CopyImage(void *image, unsigned type, int cx, int cy, unsigned flags)
 
 /* ------------------------------------------------------------------ user32: window manager */
 
-intptr_t SendMessage(void *hwnd, unsigned msg, intptr_t w, intptr_t l) { return 0; }
+/* Calls the window's procedure, as Windows does; under Mono that is
+   System.Windows.Forms.XplatUI.SendMessage (hwnd, msg, wParam, lParam), reached through Mono's
+   embedding API on the calling thread. */
+intptr_t SendMessage(void *hwnd, unsigned msg, intptr_t w, intptr_t l)
+{
+	static void *method;
+	void *(*invoke)(void *, void *, void **, void **) = dlsym(RTLD_DEFAULT, "mono_runtime_invoke");
+	void *(*unbox)(void *) = dlsym(RTLD_DEFAULT, "mono_object_unbox");
+	void *args[4] = { &hwnd, &msg, &w, &l }, *exc = NULL, *ret;
+	if (!method) {
+		void *(*image_loaded)(const char *) = dlsym(RTLD_DEFAULT, "mono_image_loaded");
+		void *(*class_from_name)(void *, const char *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_from_name");
+		void *(*method_from_name)(void *, const char *, int) = dlsym(RTLD_DEFAULT, "mono_class_get_method_from_name");
+		void *image = image_loaded ? image_loaded("System.Windows.Forms") : NULL;
+		void *klass = image && class_from_name ? class_from_name(image, "System.Windows.Forms", "XplatUI") : NULL;
+		method = klass && method_from_name ? method_from_name(klass, "SendMessage", 4) : NULL;
+	}
+	if (!hwnd || !method || !invoke || !unbox)
+		FAIL(ERROR_INVALID_WINDOW_HANDLE, 0);
+	ret = invoke(method, NULL, args, &exc);
+	errno = 0;
+	return ret && !exc ? *(intptr_t *)unbox(ret) : 0;
+}
 int ShowWindow(void *hwnd, int cmd) { return 0; }
 int IsIconic(void *hwnd) { return 0; }
 int SetWindowText(void *hwnd, const char *text) { return 1; }

@@ -1,5 +1,7 @@
 // The main window behind the licence check (AppFixture): it opens on the last, bound map and each
 // tab shows the rows of the common data set (AppFixture.Data) in its grids and on the map.
+using System;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using GaldaTix.Controls.MapView;
@@ -12,6 +14,10 @@ namespace MapMarket.Tests
 	public class AppTests
 	{
 		AppFixture app;
+
+		[DllImport("libX11.so.6")] static extern IntPtr XOpenDisplay(IntPtr name);
+		[DllImport("libX11.so.6")] static extern int XCloseDisplay(IntPtr display);
+		[DllImport("libXtst.so.6")] static extern int XTestFakeButtonEvent(IntPtr display, uint button, bool press, ulong delay);
 
 		[OneTimeSetUp]
 		public void Open() { app = AppFixture.Open(); }
@@ -49,8 +55,22 @@ namespace MapMarket.Tests
 			Assert.That(app.Column("grdMaps", "Имя файла карты"), Is.EqualTo(new[] { "test.map" }));
 			Assert.That(app.Get<C1FlexGrid>("grdControlPoints")[1, 2], Is.EqualTo(590));
 
-			// Closed and started again, the window comes back as it was left, the work-list restriction too.
+			// A turn of the mouse wheel over the map zooms it in, the grid holding the focus.
 			Assert.That(app.Select("tabPageClients"));
+			app.Get<C1FlexGrid>("grdClients").Focus();
+			Cursor.Position = app.MapView.PointToScreen(new System.Drawing.Point(100, 100));
+			IntPtr display = XOpenDisplay(IntPtr.Zero);
+			XTestFakeButtonEvent(display, 4, true, 0);
+			XTestFakeButtonEvent(display, 4, false, 0);
+			XCloseDisplay(display);
+			for (int i = 0; i < 20 && app.MapView.ZoomFactor.Ratio == 1; i++)
+			{
+				System.Threading.Thread.Sleep(20);
+				AppFixture.Pump();
+			}
+			Assert.That(app.MapView.ZoomFactor.Ratio, Is.GreaterThan(1));
+
+			// Closed and started again, the window comes back as it was left, the work-list restriction too.
 			app.Get<CheckBox>("cbxWorkListRange").Checked = true;
 			app.Form.Size = new System.Drawing.Size(900, 700);
 			var old = app.Form;
