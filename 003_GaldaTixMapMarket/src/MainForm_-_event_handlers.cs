@@ -912,6 +912,7 @@ namespace GaldaTix.MapMarket
                 track.TextColor = MapMarketSettings.TrackTextColor;
                 track.Font = MapMarketSettings.TrackTextFont;
                 track.SplitInterval = MapMarketSettings.TrackSplitInterval;
+                track.Width = MapMarketSettings.TrackWidth;
             }
 
             mapView.EndUpdate();

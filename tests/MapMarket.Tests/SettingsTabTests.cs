@@ -148,24 +148,30 @@ namespace MapMarket.Tests
 		[Test]
 		public void General_GridEditIsSavedAndTakesEffect()
 		{
-			Open("tabPageSettingsApplication");
+			// The agents' order tracks are on the map.
+			Open("tabPageAgentsClientsBase");
+			var tracks = Field<System.Collections.Generic.Dictionary<int, MapViewTrack>>("_agentsOrderTrackVisibility").Values;
+			Assert.That(app.Select("tabPageSettingsApplication"));
 			var grid = app.Get<PropertyGrid>("propertyGridSettings");
 			GridItem item = grid.SelectedGridItem;
 			while (item.Parent != null) item = item.Parent;
 			Func<string, GridItem> find = label => item.GridItems.Cast<GridItem>().SelectMany(c => c.GridItems.Cast<GridItem>()).First(g => g.Label == label);
-			GridItem quality = find("Качественное отображение карты"), select = find("Цвет текста выделеного"), font = find("Шрифт");
+			GridItem quality = find("Качественное отображение карты"), select = find("Цвет текста выделеного"), font = find("Шрифт"), width = find("Толщина линии");
 			Assert.That(Map.BestQualityDraw);
 
 			// The grid writes through the property's descriptor, as on an edit.
 			quality.PropertyDescriptor.SetValue(grid.SelectedObject, false);
 			select.PropertyDescriptor.SetValue(grid.SelectedObject, Color.Green);
 			font.PropertyDescriptor.SetValue(grid.SelectedObject, new Font(FontFamily.GenericSansSerif, 8.25f));
+			width.PropertyDescriptor.SetValue(grid.SelectedObject, 5);
 			Assert.That(Map.BestQualityDraw, Is.False);
+			Assert.That(tracks.Select(t => t.Width), Is.EqualTo(new[] { 5, 5 }));
 			Assert.That(Field<MapViewClientItemCommonPropertiesProxy>("_clientsPropertiesProxy").Properties.SelectedBrush.Color, Is.EqualTo(Color.Green));
 			Settings.Default.Reload();
 			Assert.That(Settings.Default.MapViewBesqQualityDraw, Is.False);
 			Assert.That(Settings.Default.ClientItemSelectColor, Is.EqualTo(Color.Green));
 			Assert.That(Settings.Default.ClientItemFont.SizeInPoints, Is.EqualTo(8.25f));
+			Assert.That(Settings.Default.TrackWidth, Is.EqualTo(5));
 		}
 
 		[Test]
