@@ -29,9 +29,11 @@ namespace MapMarket.Tests
 			Directory.CreateDirectory(f.dir);
 			// Integrated security goes through GSSAPI NTLM (gss-ntlmssp), which reads its credentials from
 			// NTLM_USER_FILE at each login (set here is early enough); the server takes the user from the
-			// NTLM message. One file for every fixture of the run, so it is never deleted under a login.
-			string ntlm = Path.Combine(Path.GetTempPath(), "mapmarket-ntlm-" + Environment.UserName);
-			File.WriteAllText(ntlm, "MARKET:" + Environment.UserName + ":password\n");
+			// NTLM message. One file for every fixture of the run, written only when it differs, so it is never
+			// emptied under a login (a live re-reading of an earlier window may log in at any time).
+			string ntlm = Path.Combine(Path.GetTempPath(), "mapmarket-ntlm-" + Environment.UserName), user = "MARKET:" + Environment.UserName + ":password\n";
+			if (!File.Exists(ntlm) || File.ReadAllText(ntlm) != user)
+				File.WriteAllText(ntlm, user);
 			Environment.SetEnvironmentVariable("NTLM_USER_FILE", ntlm);
 
 			string server = Path.Combine(Path.GetDirectoryName(typeof(ServerFixture).Assembly.Location), "SqlServer", "MarketServer.dll");
