@@ -1222,12 +1222,11 @@ namespace GaldaTix.Controls.MapView
                     // free for toggle selection.
                     if (Control.ModifierKeys == Keys.None && CanDragItem)
                     {
-                        // The drag area is centred on X but stretches upward from the press point
-                        // by its full height.
+                        // The drag area is centred on the press point.
                         Size dragSize = SystemInformation.DragSize;
                         _draggingRect = new Rectangle(new Point(
                             e.X - dragSize.Width / 2,
-                            e.Y - dragSize.Height), dragSize);
+                            e.Y - dragSize.Height / 2), dragSize);
                         _dragHitTestResult = t;
                     }
                 }
@@ -1410,9 +1409,8 @@ namespace GaldaTix.Controls.MapView
                     if (Control.ModifierKeys == Keys.None && CanDragItem && _draggingRect != Rectangle.Empty && !_draggingRect.Contains(e.Location))
                     {
                         Point pt = e.Location;
-                        // A drag is raised only when the cursor leaves the drag area past its
-                        // right or bottom edge.
-                        if (pt.X > _draggingRect.Right || e.Location.Y > _draggingRect.Bottom)
+                        // A drag is raised when the cursor leaves the drag area on any side.
+                        if (!_draggingRect.Contains(pt))
                         {
                             // Returns at once after the drag event, since its handler may remove
                             // the item or change this control's state.

@@ -390,16 +390,20 @@ namespace MapMarket.Tests
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			ClickDay(DayRow("Среда"), 0, MouseButtons.Left);
-			// A press on Альфа moved away starts its drag (the map had dragging off on this tab).
+			// A press on Альфа moved away, up-left or down-right, starts its drag (the map had dragging off on this tab).
 			FieldInfo detected = typeof(MapView).GetField("_dragDropDetected", Any);
 			object handler = detected.GetValue(Map);
 			MapViewItem dragged = null;
 			detected.SetValue(Map, new EventHandler<MapViewDragDropDetectedEventArgs>((s, e) => dragged = e.Item));
 			Point a = ItemPoint(Client(1));
-			foreach (string m in new[] { "Down", "Move", "Up" })
-				Mouse(m, MouseButtons.Left, m == "Down" ? a : new Point(a.X + 20, a.Y + 20));
+			foreach (int d in new[] { -20, 20 })
+			{
+				dragged = null;
+				foreach (string m in new[] { "Down", "Move", "Up" })
+					Mouse(m, MouseButtons.Left, m == "Down" ? a : new Point(a.X + d, a.Y + d));
+				Assert.That(dragged, Is.SameAs(Client(1)), "moved by " + d);
+			}
 			detected.SetValue(Map, handler);
-			Assert.That(dragged, Is.SameAs(Client(1)));
 			// Альфа (Monday) dropped on Бета (Wednesday) gets the days chosen from both.
 			ChooseDays("Выберете день недели для посещения:", "понедельник среда");
 			Drop(1, ItemPoint(Client(2)));
