@@ -73,6 +73,7 @@ namespace GaldaTix.Controls.MapView
         private bool textColorIndepended;
         private float width;
         private Pen cachedPen;
+        private DashStyle dashStyle;
         private CustomLineCap trackLineCapStart;
         private CustomLineCap trackLineCapEnd;
         private bool pointsChanged;
@@ -420,11 +421,11 @@ namespace GaldaTix.Controls.MapView
             }
             set
             {
-                // This edits the cached pen directly. A Color, Width or LineCap change disposes
-                // that pen, and the new one starts with the default dash style.
+                // This edits the cached pen directly and keeps the style for the pen made again
+                // after a Color, Width or LineCap change.
                 if (TrackPen.DashStyle == value)
                     return;
-                TrackPen.DashStyle = value;
+                TrackPen.DashStyle = dashStyle = value;
             }
         }
 
@@ -445,6 +446,7 @@ namespace GaldaTix.Controls.MapView
                 cachedPen = new Pen(Color)
                 {
                     Width = Width,
+                    DashStyle = dashStyle,
                 };
                 if (trackLineCapStart == null)
                 {

@@ -222,6 +222,9 @@ namespace MapMarket.Tests
 			// The agent's GPS fixes at its orders' times: a dashed track and a marker per order.
 			Func<MapViewTrack> track = () => Field<Dictionary<int, MapViewTrack>>("_agentsCommitedOrderTrackVisibility")[1];
 			Assert.That(track().Visible && track().TrackPenDashStyle == System.Drawing.Drawing2D.DashStyle.Dash);
+			// Still dashed after «Толщина линии» is changed (the track's pen is made again).
+			MapMarketSettings.Instance.TrackWidth++;
+			Assert.That(track().Width == MapMarketSettings.Instance.TrackWidth && track().TrackPenDashStyle == System.Drawing.Drawing2D.DashStyle.Dash);
 			Assert.That(Map.Items.OfType<MapViewCommitedOrderItem>().Select(i => i.Visible), Is.EqualTo(new[] { true, true }));
 			box.Checked = false;
 			Assert.That(track().Visible, Is.False);
