@@ -2037,8 +2037,8 @@ namespace GaldaTix.Controls.MapView
 
         /// <summary>
         /// Draws three rings and the 1-based number for each active control point that is in view.
-        /// The label moves to the upper left when it would not fit inside the client area at the
-        /// lower right.
+        /// The label moves to the upper left when it would not fit inside the view, less its scroll
+        /// bars, at the lower right.
         /// </summary>
         private void DrawBinding(Graphics g)
         {
@@ -2060,7 +2060,7 @@ namespace GaldaTix.Controls.MapView
                     string cp = (i + 1).ToString();
                     SizeF size = g.MeasureString(cp, Font);
                     RectangleF vrect = new RectangleF(p.X + 12, p.Y + 12, size.Width, size.Height);
-                    if (RectangleF.Intersect(vrect, ClientRectangle) != vrect)
+                    if (RectangleF.Intersect(vrect, new Rectangle(Point.Empty, ViewSize)) != vrect)
                     {
                         p.X -= 12 + (int)size.Width;
                         p.Y -= 12 + (int)size.Height;

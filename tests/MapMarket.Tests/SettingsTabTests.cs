@@ -295,6 +295,20 @@ namespace MapMarket.Tests
 			On(Points, "KeyPress", new KeyPressEventArgs(' '));
 			Assert.That(Map.ControlPoints[4], Is.EqualTo(new ControlPoint(new Point(300, 250), new GeoPoint(30.3m, 59.75m), true)));
 			Assert.That(app.Get<Button>("btnBind").Enabled);
+			// Just above the scroll bar, the point's number (red) shows at its upper left, not under the bar.
+			Map.ZoomFactor = new PaintDotNet.ScaleFactor(5, 1);
+			Map.TopLeftOffset = new Point(1350, 1265 - Map.ClientSize.Height + SystemInformation.HorizontalScrollBarHeight);
+			Point cp = Map.MapToClient(new Point(300, 250));
+			Map.Refresh();
+			using (var shot = new Bitmap(12, 18))
+			{
+				using (var g = Graphics.FromImage(shot))
+					g.CopyFromScreen(Map.PointToScreen(cp - new Size(24, 30)), Point.Empty, shot.Size);
+				// Off the outer ring (radius 18).
+				Assert.That(Enumerable.Range(0, 12 * 18).Where(i => Math.Pow(i % 12 - 24, 2) + Math.Pow(i / 12 - 30, 2) > 400)
+					.Select(i => shot.GetPixel(i % 12, i / 12)).Any(c => c.R > 200 && c.G < 80 && c.B < 80), "number at " + cp);
+			}
+			Map.ZoomFactor = PaintDotNet.ScaleFactor.OneToOne;
 
 			// Leaving asks; No stays on the page, Yes binds and leaves.
 			app.Messages.Clear();
