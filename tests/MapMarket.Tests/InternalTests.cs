@@ -55,11 +55,18 @@ namespace MapMarket.Tests
 		{
 			using (var host = new Form())
 			{
-				var input = new RangeDatesInput { DynamicRaiseDateTimeChangeEvent = true, StartDate = new DateTime(2024, 3, 5), EndDate = new DateTime(2024, 3, 5) };
+				// Laid out as the main window's designer does: its designed size, then the form's font scaling.
+				var input = new RangeDatesInput { DynamicRaiseDateTimeChangeEvent = true, StartDate = new DateTime(2024, 3, 5), EndDate = new DateTime(2024, 3, 5), Size = new Size(213, 26) };
 				int changes = 0;
 				input.DatesChange += (s, e) => changes++;
+				host.SuspendLayout();
 				host.Controls.Add(input);
+				host.AutoScaleDimensions = new SizeF(6F, 13F);
+				host.AutoScaleMode = AutoScaleMode.Font;
+				host.ResumeLayout(false);
 				host.Show();
+				// The «...» button lies whole inside the control (under Mono it lay beyond its right edge, cut to a strip without text).
+				Assert.That(input.ClientRectangle.Contains(Find<Button>(input, b => b.Text == "...").Bounds));
 				Drive(() =>
 				{
 					var form = Open<RangeDatesInputForm>();

@@ -177,6 +177,19 @@ namespace GaldaTix.Controls
 			e.Handled = true;
 		}
 
+		/// <summary>
+		/// Under Mono the control scales its children when created, and the form, which sets its
+		/// designed size afterwards, scales only its location: the scaled «...» button lay beyond
+		/// the right edge. The size is scaled with the location.
+		/// </summary>
+		protected override void ScaleControl(SizeF factor, BoundsSpecified specified)
+		{
+			if (Type.GetType("Mono.Runtime") != null && specified == BoundsSpecified.Location) {
+				specified = BoundsSpecified.All;
+			}
+			base.ScaleControl(factor, specified);
+		}
+
 		protected override void Dispose(bool disposing)
 		{
 			if (disposing && (components != null)) {
