@@ -146,6 +146,10 @@ namespace MapMarket.Tests
 			var editor = (UITypeEditor)TypeDescriptor.GetProperties(typeof(Settings))["WorkDay"].GetEditor(typeof(UITypeEditor));
 			var host = new DropDownHost("WorkDay", form =>
 			{
+				// Both pickers lie whole in the control (under Mono they were cut at the right, without their up-down buttons).
+				var control = Find<TimeRangeControl>(form, c => true);
+				foreach (string name in new[] { "timePickerStart", "timePickerEnd" })
+					Assert.That(control.ClientRectangle.Contains(Picker(form, name).Bounds), name);
 				Picker(form, "timePickerEnd").Value = Picker(form, "timePickerEnd").Value.Date.AddHours(18.5);
 				Picker(form, "timePickerStart").Value = Picker(form, "timePickerStart").Value.Date.AddHours(9);
 			});

@@ -89,6 +89,20 @@ namespace GaldaTix.Internal
 		}
 
 
+		/// <summary>
+		/// Under Mono the size limits are not scaled with the bounds, so the scaled pickers were cut
+		/// at the right, without their up-down buttons.
+		/// </summary>
+		protected override void ScaleControl(System.Drawing.SizeF factor, BoundsSpecified specified)
+		{
+			if(Type.GetType("Mono.Runtime") != null && (specified & BoundsSpecified.Size) != 0)
+			{
+				MaximumSize = new System.Drawing.Size((int)Math.Round(MaximumSize.Width * factor.Width), (int)Math.Round(MaximumSize.Height * factor.Height));
+				MinimumSize = new System.Drawing.Size((int)Math.Round(MinimumSize.Width * factor.Width), (int)Math.Round(MinimumSize.Height * factor.Height));
+			}
+			base.ScaleControl(factor, specified);
+		}
+
 		#region Component Designer generated code
 
 		protected override void Dispose(bool disposing)
