@@ -101,6 +101,19 @@ namespace MapMarket.Tests
 				Assert.AreEqual(10, strip.Height);
 				Assert.AreEqual(new[] { 75, 75, 75 }, new[] { black.Width, white.Width, white.Left });
 			}
+			// Laid out as the main window's designer does, anchored under a list, then font-scaled: the strip
+			// keeps its 2-pixel gap to the right edge (under Mono it stopped some 70 pixels short).
+			using (var host = new Form { ClientSize = new Size(443, 100) })
+			{
+				var strip = new SelectDeselect { Location = new Point(3, 85), Size = new Size(438, 10), Anchor = AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right };
+				host.SuspendLayout();
+				host.Controls.Add(strip);
+				host.AutoScaleDimensions = new SizeF(6F, 13F);
+				host.AutoScaleMode = AutoScaleMode.Font;
+				host.ResumeLayout(false);
+				host.Show();
+				Assert.That(host.ClientSize.Width - strip.Right, Is.InRange(1, 3));
+			}
 		}
 
 		/// <summary>The property grid's side of a drop-down editor: the editor's control is shown in a form, edit changes it, then it closes.</summary>

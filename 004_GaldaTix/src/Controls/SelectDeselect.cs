@@ -33,6 +33,18 @@ namespace GaldaTix.Controls
 			btnWhite.Location = new Point(btnBlack.Location.X + w, btnWhite.Location.Y);
 		}
 
+		/// <summary>
+		/// Under Mono the form scales only the location of a control that scaled itself when created
+		/// (before the form set its designed size), so the anchored strip stopped short of the right
+		/// edge. The size is scaled with the location.
+		/// </summary>
+		protected override void ScaleControl(SizeF factor, BoundsSpecified specified)
+		{
+			if(Type.GetType("Mono.Runtime") != null && specified == BoundsSpecified.Location)
+				specified = BoundsSpecified.All;
+			base.ScaleControl(factor, specified);
+		}
+
 		public event EventHandler<SelectDeselectButtonClickEventAgrs> ButtonClick;
 
 		private void btnBlack_Click(object sender, EventArgs e)
