@@ -211,19 +211,24 @@ namespace C1.Win.C1FlexGrid
 			var props = ItemProperties();
 			if (AutoGenerateColumns)
 			{
-				// design-time columns (named, not yet bound) lend their settings to the generated ones
-				var old = new Dictionary<string, Column>(StringComparer.OrdinalIgnoreCase);
+				// design-time columns (named, not yet bound) lend their places and settings to the generated ones,
+				// also after a source without fields yet (a BindingSource still initializing); other fields follow
 				for (int i = cols.Fixed; i < cols.List.Count; i++)
 				{
 					Column c = cols.List[i];
-					if (c.Prop == null && c.Name != null && !old.ContainsKey(c.Name)) old[c.Name] = c;
+					if (c.Prop == null && c.Name != null && Designed(c.Name) == null) designed.Add(c);
 				}
 				cols.List.RemoveRange(cols.Fixed, cols.List.Count - cols.Fixed);
+				var ordered = new List<PropertyDescriptor>();
+				foreach (Column d in designed)
+					if (props.Find(d.Name, true) != null) ordered.Add(props.Find(d.Name, true));
 				foreach (PropertyDescriptor pd in props)
+					if (!ordered.Contains(pd)) ordered.Add(pd);
+				foreach (PropertyDescriptor pd in ordered)
 				{
 					var c = new Column(this) { Name = pd.Name, caption = pd.DisplayName, DataType = Unwrap(pd.PropertyType), Prop = pd };
-					Column o;
-					if (old.TryGetValue(pd.Name, out o))
+					Column o = Designed(pd.Name);
+					if (o != null)
 					{
 						if (o.WidthSet) c.Width = o.Width;
 						c.Visible = o.Visible;
@@ -241,6 +246,9 @@ namespace C1.Win.C1FlexGrid
 			}
 			ColsChanged();
 		}
+
+		readonly List<Column> designed = new List<Column>();
+		Column Designed(string name) { return designed.Find(d => string.Equals(d.Name, name, StringComparison.OrdinalIgnoreCase)); }
 
 		static Type Unwrap(Type t) { return Nullable.GetUnderlyingType(t) ?? t; }
 

@@ -196,6 +196,10 @@ namespace MapMarket.Tests
 			Assert.AreEqual("Свободно", Tree[1, 0]);
 			Assert.AreEqual(1500f - 120f, Convert.ToSingle(Tree[1, 3]));
 			Assert.AreEqual("Всего", Docs[1, 1]);
+			// The designed columns: the number first (it shows «Всего»), 60 wide, the codes hidden.
+			Assert.AreEqual("№ док", Docs.Cols[1].Name);
+			Assert.AreEqual(60, Docs.Cols[1].Width);
+			Assert.IsFalse(Docs.Cols["Код документа"].Visible || Docs.Cols["Код партнера"].Visible);
 			Assert.AreEqual("М-4 Р-1 П-2 В-3", DocNumbers());
 			Assert.AreEqual(650.0, Convert.ToDouble(Docs[1, "Вес"]));
 			Assert.AreEqual(1, Item("Дельта").TransportData.TransportCount, "the sheet's client is coloured by its vehicle");
