@@ -301,18 +301,16 @@ namespace GaldaTix.MapMarket {
         #region Math Helpers
 
         /// <summary>
-        /// Perpendicular distance from center to the infinite line through start and end, not to
-        /// the segment. For start (0,0), end (10,0) and center (5,3) the result is 3. Equal start
-        /// and end divide by zero.
+        /// Distance from center to the segment from start to end: past an end, to that end. For
+        /// start (0,0), end (10,0) and center (5,3) the result is 3, for center (13,4) it is 5.
+        /// Equal start and end divide by zero.
         /// </summary>
         private static int Distance(Point start, Point end, Point center) {
 
             int h = end.X - start.X;
             int v = end.Y - start.Y;
-            return (int)(Math.Abs(
-                    h * (start.Y - center.Y)
-                    - (start.X - center.X) * v)
-                / Math.Sqrt(h * h + v * v));
+            double t = Math.Max(0, Math.Min(1, ((double)(center.X - start.X) * h + (double)(center.Y - start.Y) * v) / (h * h + v * v)));
+            return (int)Math.Sqrt(Math.Pow(start.X + t * h - center.X, 2) + Math.Pow(start.Y + t * v - center.Y, 2));
         }
 
         #endregion

@@ -496,6 +496,10 @@ namespace MapMarket.Tests
 			// Disbanding the sheet with Delete ends the mode, which held its rows.
 			Choose("Задать очередность развоза");
 			RightClick(TreeRow("МЛ-5"));
+			// Дельта dropped off the route, 100 px past the warehouse on the line of Альфа and the warehouse, leaves the order.
+			Point off = Map.PointToScreen(Map.MapToClient(new Point(10, 55)));
+			Call("mapView_DragDrop", Map, new DragEventArgs(new DataObject(Item("Дельта")), 0, off.X, off.Y, DragDropEffects.Move, DragDropEffects.Move));
+			Assert.AreEqual(0, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 6"));
 			Key(Keys.Delete);
 			Assert.IsFalse((bool)typeof(MainForm).GetField("_sequenceMode", Any).GetValue(app.Form));
 		}
