@@ -826,8 +826,17 @@ namespace C1.Win.C1FlexGrid
 			int r = RowAt(pt.Y), c = ColAt(pt.X);
 			HitTestTypeEnum type = HitTestTypeEnum.None;
 			if (r >= 0 && c >= 0)
-				type = r < rows.Fixed ? HitTestTypeEnum.ColumnHeader : c < cols.Fixed ? HitTestTypeEnum.RowHeader : HitTestTypeEnum.Cell;
+				type = r < rows.Fixed ? HitTestTypeEnum.ColumnHeader : c < cols.Fixed ? HitTestTypeEnum.RowHeader :
+					OnTreeButton(r, c, pt.X) ? HitTestTypeEnum.OutlineTree : HitTestTypeEnum.Cell;
 			return new HitTestInfo(r, c, type, pt);
+		}
+
+		/// <summary>Whether x is on the collapse/expand button of the node row r's tree cell.</summary>
+		bool OnTreeButton(int r, int c, int x)
+		{
+			Row rw = rows[r];
+			int gx = ColX(c) + 2 + rw.level * tree.Indent;
+			return c == tree.Column && rw.isNode && HasDescendants(rw) && x >= gx - 2 && x <= gx + 10;
 		}
 
 		int RowAt(int y)
@@ -1477,14 +1486,10 @@ namespace C1.Win.C1FlexGrid
 				return;
 			}
 			Row rw = rows[r];
-			if (c == tree.Column && rw.isNode && HasDescendants(rw))
+			if (OnTreeButton(r, c, e.X))
 			{
-				int gx = ColX(c) + 2 + rw.level * tree.Indent;
-				if (e.X >= gx - 2 && e.X <= gx + 10)
-				{
-					SetCollapsed(rw, !rw.collapsed, true);
-					return;
-				}
+				SetCollapsed(rw, !rw.collapsed, true);
+				return;
 			}
 			if (selectionMode == SelectionModeEnum.ListBox)
 			{

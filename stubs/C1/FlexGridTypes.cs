@@ -29,7 +29,7 @@ namespace C1.Win.C1FlexGrid
 	public enum DropModeEnum { None, Manual }
 	[Flags] public enum EditFlags { None = 0 }
 	public enum FocusRectEnum { None, Solid, Raised }
-	public enum HitTestTypeEnum { None, Cell, ColumnHeader, RowHeader }
+	public enum HitTestTypeEnum { None, Cell, ColumnHeader, RowHeader, OutlineTree }
 	public enum NodeTypeEnum { Parent, FirstChild, LastChild }
 	[Flags] public enum ScrollFlags { None = 0, AlwaysVisible = 1 }
 	public enum SelectionModeEnum { Cell, CellRange, Row, RowRange, Column, ListBox }

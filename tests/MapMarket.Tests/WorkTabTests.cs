@@ -418,6 +418,13 @@ namespace MapMarket.Tests
 			Assert.IsTrue(tree.Rows[TreeRow("А123ВС")].Node.Collapsed);
 			Key(Keys.Add);
 			Assert.IsTrue(tree.Rows[TreeRow("А123ВС")].Node.Expanded);
+			// A press on the node's button collapses it, and another expands it.
+			Rectangle button = tree.GetCellRect(TreeRow("А123ВС"), 0);
+			for (int i = 0; i < 2; i++)
+			{
+				typeof(Control).GetMethod("OnMouseDown", Any).Invoke(tree, new object[] { new MouseEventArgs(MouseButtons.Left, 1, button.X + 6, button.Y + 8, 0) });
+				Assert.AreEqual(i == 0, tree.Rows[TreeRow("А123ВС")].Node.Collapsed);
+			}
 			tree.Select(TreeRow("П-2"), 1);
 			Key(Keys.Delete);
 			Assert.AreEqual("Исключить накладную из маршрутного листа", app.Messages.Last());
