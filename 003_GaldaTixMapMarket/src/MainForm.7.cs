@@ -704,6 +704,7 @@ namespace GaldaTix.MapMarket
             InitializeAgentsScheduleOfVisits();
             FillWeekdaysTree();
             FillScheduleAgentsClients();
+            EnableDisableGlobal();
             mapView.EndUpdate();
         }
 

@@ -353,6 +353,8 @@ namespace MapMarket.Tests
 		{
 			// Альфа (a job on Monday) and Дельта (no job yet) are lassoed on Tuesday.
 			Open("tabPageAgentsScheduleOfVisits", "INSERT INTO Договоры ([Код партнера], [Код торгового агента]) VALUES (4, 1);");
+			// The map selects here, so the main menu offers its selection shapes (coming from a tab that does not select).
+			Assert.That(app.Get<ToolStripMenuItem>("mniSelection").Enabled, "«Выделение»");
 			Days.Select(DayRow("Вторник"), 0);
 			Point a = ItemPoint(Client(1)), d = ItemPoint(Client(4));
 			Mouse("Down", MouseButtons.Left, new Point(a.X - 20, a.Y - 20));
