@@ -240,7 +240,7 @@ namespace MarketServer
 		[Procedure("Дерево_по_текущему_фильтру")]
 		static void ДеревоПоТекущемуФильтру(ProcCall c)
 		{
-			ResultSet rows = c.Query("SELECT a.Аналитика, a.[Вид аналитики], a.[Вид поля], a.[Код аналитики], f.Знак, f.Код, f.Наименование, f.Значение1, f.Значение2 " +
+			ResultSet rows = c.Query("SELECT a.Аналитика, a.[Вид аналитики], a.[Вид поля], a.[Код аналитики], f.Знак, f.Код, f.Наименование, f.Значение1, f.Значение2, a.Источник " +
 				"FROM Фильтр f JOIN Аналитики a ON a.[Код аналитики] = f.[Код аналитики] WHERE f.spid = $0 ORDER BY a.Аналитика, f.[Код записи]", c.ArgInt("#0", c.ArgInt("spid", 0)));
 			var rs = new ResultSet();
 			foreach (string n in new[] { "Тип", "Родитель", "Наименование", "Вид аналитики", "Аналитика", "Вид поля", "Код аналитики", "Знак", "Код" })
@@ -258,6 +258,8 @@ namespace MarketServer
 				if ((string)r[2] == "Бит") text = (string)r[6];
 				else if (sign == "[]") text = "с " + r[7] + " по " + r[8];
 				else if (sign == "__" || sign == "##") text = s;
+				else if ((string)r[2] == "Список" && r[9] != null) // the record's name, from the analytic's list
+					text = (sign == "=" ? "" : s + " ") + (c.Scalar("SELECT Наименование FROM (" + r[9] + ") WHERE Код = $0", r[5]) ?? r[5]);
 				else text = (sign == "=" ? "" : s + " ") + (r[6] ?? r[7] ?? r[5].ToString());
 				rs.Rows.Add(new object[] { "elmt", analytic, text, r[1], analytic, r[2], r[3], sign, r[5] });
 			}

@@ -97,6 +97,8 @@ Public Class SavedFilterTests
             tree.Row = tree.FindRow("По партнерам", 0, 0, False, True, False)
             Dim list = Find(Of C1FlexGrid)(dlg, "Список")
             list.Rows(list.FindRow("Бета", 1, 1, False, True, False)).Selected = True
+            ' The current filter names the partner chosen (under its analytic), not its code.
+            Assert.AreEqual("Бета", tree(2, 0))
             ' "Запись фильтра" on "по умолчанию" asks Новая_запись for the new filter's name.
             Using Answer(Of Market_lib.Новая_запись)(
                     Sub(f)
