@@ -258,6 +258,7 @@ namespace MarketServer
 				if ((string)r[2] == "Бит") text = (string)r[6];
 				else if (sign == "[]") text = "с " + r[7] + " по " + r[8];
 				else if (sign == "__" || sign == "##") text = s;
+				else if ((string)r[2] == "Текст") text = (string)(r[6] ?? r[7]); // the list row's text, as the dialog looks it up
 				else if ((string)r[2] == "Список" && r[9] != null) // the record's name, from the analytic's list
 					text = (sign == "=" ? "" : s + " ") + (c.Scalar("SELECT Наименование FROM (" + r[9] + ") WHERE Код = $0", r[5]) ?? r[5]);
 				else text = (sign == "=" ? "" : s + " ") + (r[6] ?? r[7] ?? r[5].ToString());

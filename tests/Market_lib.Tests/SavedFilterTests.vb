@@ -134,6 +134,18 @@ Public Class SavedFilterTests
             dlg.Close()
             Assert.AreEqual(Scalar("SELECT [Код фильтра в форме] FROM Фильтр_в_формах WHERE [Наименование фильтра] = N'Только Бета'"), dlg.CodFilter)
         End Using
+        ' Opened again, a text condition «кроме выделенных» shows its row marked: marking another adds to it.
+        For Each name In {"Альфа", "Бета"}
+            Using owner As New Form, dlg = OpenDialog(owner)
+                If name = "Альфа" Then Find(Of Button)(dlg, "Удалить").PerformClick()
+                Dim tree = Find(Of C1FlexGrid)(dlg, "Дерево"), list = Find(Of C1FlexGrid)(dlg, "Список")
+                tree.Row = tree.FindRow("По наименованию партнера", 0, 0, False, True, False)
+                Assert.AreEqual(name = "Бета", list.Rows(list.FindRow("Альфа", 1, 0, False, True, False)).Selected)
+                list.Rows(list.FindRow(name, 1, 0, False, True, False)).Selected = True
+                Find(Of C1.Win.C1List.C1Combo)(dlg, "Знак").Text = "кроме выделенных"
+            End Using
+        Next
+        Assert.AreEqual("", Partners(db.Spid))
     End Sub
 
     <Test, Timeout(60000)>
