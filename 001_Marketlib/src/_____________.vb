@@ -26,14 +26,18 @@ Public Class Интервалы_дат
         Предыдущие.BackColor = Color.Transparent
     End Sub
     ''' <summary>
-    ''' The form also gets MouseLeave when the pointer moves onto one of its own controls. It stays
-    ''' open only if the handle from Главный.Дескриптор_окна_под_курсором matches a direct child in
+    ''' The form also gets MouseLeave when the pointer moves onto one of its own controls or onto the
+    ''' dropped list of one of its combos. It stays open while a combo of Предыдущие is dropped down,
+    ''' or if the handle from Главный.Дескриптор_окна_под_курсором matches a direct child in
     ''' Me.Controls; otherwise it closes.
     ''' </summary>
     Private Sub Интервалы_дат_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.MouseLeave
         'Если курсор выходит за любой контрол, то проверяем, не сделали ли мы этого случайно (или специально).
         'Если, нет - закрываем.
         'Проверяем - открыт ли выпадающий список (только combo-контролы).
+        For Each ctrl In Предыдущие.Controls
+            If TypeOf ctrl Is C1Combo AndAlso CType(ctrl, C1Combo).DroppedDown Then Exit Sub
+        Next
         Dim h As Integer = Главный.Дескриптор_окна_под_курсором()
         For Each ctrl In Me.Controls
             If h = ctrl.Handle Then Exit Sub

@@ -43,6 +43,16 @@ Public Class IntervalsTests
                     Next
                 Next
                 Assert.IsTrue(dlg.Visible, "open")
+                ' Nor does it close with the pointer on the dropped list of previous days.
+                Dim days = CType(dlg.Controls.Find("дни", True)(0), C1.Win.C1List.C1Combo)
+                days.DroppedDown = True
+                Cursor.Position = days.PointToScreen(New Drawing.Point(30, days.Height + 40))
+                For i = 1 To 10
+                    Threading.Thread.Sleep(20)
+                    Application.DoEvents()
+                Next
+                Assert.IsTrue(dlg.Visible, "open over the list")
+                days.DroppedDown = False
                 CType(dlg.Controls.Find(preset, True)(0), RadioButton).Checked = True
                 Application.DoEvents()
             End Using
