@@ -1353,14 +1353,14 @@ Public Class Работа_с_фильтром
 
     ''' <summary>
     ''' Не_обновлять stops the date Validating handlers while the interval dialog fills both dates.
-    ''' They are then checked and written once.
+    ''' They are then checked and written once (not while a field is left empty, no period chosen).
     ''' </summary>
     Private Sub Работа_с_интервалами_дат_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Работа_с_интервалами_дат.Click
         Не_обновлять = True
         Dim frm As New Интервалы_дат(Me)
         frm.ShowDialog()
         Не_обновлять = False
-        Проверка_Дат()
+        If IsDate(НачальнаяДата.Text) AndAlso IsDate(КонечнаяДата.Text) Then Проверка_Дат()
     End Sub
 
     ''' <summary>

@@ -15,7 +15,7 @@ Public Class SavedFilterTests
     Public Sub Start()
         server = MapMarket.Tests.ServerFixture.Start(
             "INSERT INTO Партнеры ([Код партнера], [Наименование партнера], Адрес, longitude, latitude) VALUES (1, N'Альфа', N'Невский 1', 30.1, 59.9), (2, N'Бета', N'Лиговский 5', 30.2, 59.8);" &
-            "INSERT INTO Аналитики VALUES (16, N'По адресу', N'Партнеры', N'Контекст', N'Адрес', NULL); INSERT INTO [Аналитики в формах] VALUES (N'" & ClientForm & "', 16);")
+            "INSERT INTO Аналитики VALUES (16, N'По адресу', N'Партнеры', N'Контекст', N'Адрес', NULL); INSERT INTO [Аналитики в формах] VALUES (N'" & ClientForm & "', 16), (N'" & ClientForm & "', 8);")
         db = server.OpenMarketDB()
     End Sub
 
@@ -146,6 +146,15 @@ Public Class SavedFilterTests
             End Using
         Next
         Assert.AreEqual("", Partners(db.Spid))
+        ' The date intervals closed with no period chosen leave a date condition unwritten.
+        Using owner As New Form, dlg = OpenDialog(owner)
+            Dim tree = Find(Of C1FlexGrid)(dlg, "Дерево")
+            tree.Row = tree.FindRow("По дате документа", 0, 0, False, True, False)
+            Using Answer(Of Market_lib.Интервалы_дат)(Sub(f) f.Close())
+                Find(Of Button)(dlg, "Работа_с_интервалами_дат").PerformClick()
+            End Using
+            Assert.AreEqual(0, Scalar("SELECT COUNT(*) FROM Фильтр WHERE [Код аналитики] = 8"))
+        End Using
     End Sub
 
     <Test, Timeout(60000)>
