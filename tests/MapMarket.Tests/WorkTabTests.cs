@@ -519,6 +519,10 @@ namespace MapMarket.Tests
 			tree.Select(TreeRow("МЛ-5"), 1);
 			AppFixture.Pump();
 			Assert.AreEqual("<b>Пунктов разгрузки: </b>1   <b>Упаковок: </b>2", Info.lblPackAndUnloadCount.Text);
+			// Its spaces take room: it is wider than without them (it showed «Пунктов разгрузки:1Упаковок:2»).
+			int width = Info.lblPackAndUnloadCount.Width;
+			Info.lblPackAndUnloadCount.Text = Info.lblPackAndUnloadCount.Text.Replace(": ", ":").Replace("   ", "");
+			Assert.GreaterOrEqual(width - Info.lblPackAndUnloadCount.Width, 15);
 			// Closed by the user, the window comes back on the next choice, still without the counts
 			// (the setting is off), and with no position kept over the map's top-right corner.
 			app.Form.Location = new Point(100, 80);
