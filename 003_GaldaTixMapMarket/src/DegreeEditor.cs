@@ -215,6 +215,9 @@ namespace GaldaTix.MapMarket {
             // cell value is ignored.
             if (char.IsNumber(this.currentPendingKey)) {
                 this.txtDegrees.Text = this.currentPendingKey.ToString();
+                // The caret follows the digit, so the next key typed does not replace it (a text box
+                // entered without a selection of its own selects all its text).
+                this.txtDegrees.SelectionStart = 1;
             } else if (this.owner[this.Row, this.Col] != null) {
                 // The cell value is unboxed as float, so the cell must hold a float; OnLeave
                 // writes a double back.

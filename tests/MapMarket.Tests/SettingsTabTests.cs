@@ -268,6 +268,12 @@ namespace MapMarket.Tests
 			Assert.That(((TextBox)typeof(DegreeEditor).GetField("txtDegrees", Any).GetValue(editor)).Text, Is.EqualTo("30"));
 			typeof(DegreeEditor).GetMethod("DegreeEditor_KeyDown", Any).Invoke(editor, new object[] { editor, new KeyEventArgs(Keys.Escape) });
 			Assert.That(!editor.Visible && !app.Get<Button>("btnBind").Enabled);
+			// A digit typed on a longitude opens the degree editor with it, and the next digit typed follows it (it replaced it).
+			var degrees = (TextBox)typeof(DegreeEditor).GetField("txtDegrees", Any).GetValue(editor);
+			On(Points, "KeyPress", new KeyPressEventArgs('3'));
+			typeof(TextBox).GetMethod("WndProc", Any).Invoke(degrees, new object[] { Message.Create(degrees.Handle, 0x102 /* WM_CHAR */, (IntPtr)'1', IntPtr.Zero) });
+			Assert.That(editor.Visible && degrees.Text == "31", degrees.Text);
+			typeof(DegreeEditor).GetMethod("DegreeEditor_KeyDown", Any).Invoke(editor, new object[] { editor, new KeyEventArgs(Keys.Escape) });
 
 			// Point 5: its column, a click on the map, degrees typed in the editor, ticked active.
 			Points.Select(1, 5);
