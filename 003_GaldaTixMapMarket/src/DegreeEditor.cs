@@ -506,12 +506,26 @@ namespace GaldaTix.MapMarket {
         }
 
         /// <summary>
+        /// Under Mono the direction list moves its choice on Up, Down, Page Up and Page Down before
+        /// its KeyDown is raised, so these keys, which end the edit, wrote the other direction; the
+        /// editor takes them first.
+        /// </summary>
+        protected override bool ProcessKeyPreview(ref Message m) {
+            var e = new KeyEventArgs((Keys)m.WParam.ToInt32() | ModifierKeys);
+            if (m.Msg == 0x100 && this.cbxDirection.Focused && (e.KeyCode == Keys.Up || e.KeyCode == Keys.Down || e.KeyCode == Keys.Prior || e.KeyCode == Keys.Next)) {
+                this.DegreeEditor_KeyDown(this.cbxDirection, e);
+                return e.Handled;
+            }
+            return base.ProcessKeyPreview(ref m);
+        }
+
+        /// <summary>
         /// Проверяет, раскрыт ли комбо бокс.
         /// </summary>
         /// <returns><c>True</c> - если открыт; иначе <c>false</c>.</returns>
         private bool IsComboBoxOpen() {
-            // A nonzero reply to this native combo box message means the drop-down list is open.
-            return User32.SendMessage(this.cbxDirection.Handle, 343u, IntPtr.Zero, IntPtr.Zero) != IntPtr.Zero;
+            // Asked of the control: under Mono the combo box answers no native message.
+            return this.cbxDirection.DroppedDown;
         }
 
         /// <summary>

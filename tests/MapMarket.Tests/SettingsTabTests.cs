@@ -297,6 +297,18 @@ namespace MapMarket.Tests
 				Assert.That(editor.Visible, Is.EqualTo(cell.Min == "75"));
 				Assert.That(Points[4, 5], Is.Not.EqualTo(56.25));
 			}
+			// On the direction list (E) Down moves in the list while it is open, and ends the edit keeping E when it is closed.
+			Call("grdControlPoints_StartEdit", Points, new RowColEventArgs(3, 5));
+			var direction = (ComboBox)typeof(DegreeEditor).GetField("cbxDirection", Any).GetValue(editor);
+			direction.Focus();
+			foreach (bool open in new[] { true, false })
+			{
+				direction.DroppedDown = open;
+				direction.SelectedIndex = 0;
+				typeof(ComboBox).GetMethod("WndProc", Any).Invoke(direction, new object[] { Message.Create(direction.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)Keys.Down, IntPtr.Zero) });
+				Assert.That(editor.Visible == open && direction.SelectedIndex == (open ? 1 : 0), "list open: " + open);
+			}
+			Assert.That(Points[3, 5], Is.EqualTo(30.3f));
 			Points.Select(5, 5);
 			On(Points, "KeyPress", new KeyPressEventArgs(' '));
 			Assert.That(Map.ControlPoints[4], Is.EqualTo(new ControlPoint(new Point(300, 250), new GeoPoint(30.3m, 59.75m), true)));
