@@ -75,6 +75,10 @@ namespace GaldaTix.MapMarket {
             this.MaxDate = dateTime.Date + dayWorkTime.Last.ToTimeSpan();
             this.Visible = true;
             this.Select();
+            // Under Mono a picker entered selects none of its fields, so keys and the up-down
+            // buttons changed nothing; Right selects the hours, as the focus does under Windows.
+            if (Type.GetType("Mono.Runtime") != null)
+                this.OnKeyDown(new KeyEventArgs(Keys.Right));
         }
 
         public void UpdatePosition() {

@@ -473,6 +473,10 @@ namespace MapMarket.Tests
 			var editor = Field<VisitTimeEditor>("visitTimeEditor");
 			ClickDay(DayRow("Альфа"), Days.Cols["Время"].Index, MouseButtons.Left, 2);
 			Assert.That(editor.Visible && editor.MinDate == editor.Value.Date + MapMarketSettings.Instance.AgentWorkTime.First.ToTimeSpan());
+			// Up raises the hours at once (under Mono the editor had no field chosen, so keys changed nothing).
+			DateTime opened = editor.Value;
+			Invoke(typeof(VisitTimeEditor), editor, "OnKeyDown", new KeyEventArgs(Keys.Up));
+			Assert.That(editor.Value, Is.EqualTo(opened.AddHours(1)));
 			editor.Value = editor.Value.Date.AddHours(10.25);
 			Invoke(typeof(VisitTimeEditor), editor, "OnKeyDown", new KeyEventArgs(Keys.Return));
 			AppFixture.Pump();
