@@ -51,8 +51,11 @@ namespace GaldaTix.MapMarket {
 
         /// <param name="defaultYes">false makes "No" the default button (deletions).</param>
         public static DialogResult ShowYesNo(bool defaultYes, string questionFormat, params object[] args) {
-            return MessageBox.Show(string.Format(questionFormat, args), Application.ProductName, MessageBoxButtons.YesNo,
+            DialogResult result = MessageBox.Show(string.Format(questionFormat, args), Application.ProductName, MessageBoxButtons.YesNo,
                 MessageBoxIcon.Question, defaultYes ? MessageBoxDefaultButton.Button1 : MessageBoxDefaultButton.Button2);
+            // Under Mono Escape closes the box with Cancel (Windows lets a Yes/No box answer only
+            // Yes or No), which callers testing for No took as Yes: it answers No.
+            return result == DialogResult.Cancel ? DialogResult.No : result;
         }
     }
 }

@@ -438,6 +438,13 @@ namespace MapMarket.Tests
 			Open("tabPageAgentsScheduleOfVisits", AlfaAlsoWednesday);
 			// A right click below the rows shows nothing.
 			Invoke(typeof(C1FlexGrid), Days, "OnMouseClick", new MouseEventArgs(MouseButtons.Right, 1, 30, Days.ClientSize.Height - 3, 0));
+			// Escape, which under Mono closes the question with Cancel, deletes nothing.
+			app.Reply = DialogResult.Cancel;
+			Choose("Удалить все посещения");
+			ClickDay(DayRow("Среда"), 0, MouseButtons.Right);
+			Assert.That(Schedule(), Is.EqualTo("Понедельник: Альфа, Среда: Альфа Бета"));
+			app.Messages.Clear();
+			app.Reply = DialogResult.Yes;
 			Choose("Удалить все посещения");
 			ClickDay(DayRow("Среда"), 0, MouseButtons.Right);
 			Assert.That(app.Messages, Is.EqualTo(new[] { "Удалить все посещения из 'Среда'?" }));
