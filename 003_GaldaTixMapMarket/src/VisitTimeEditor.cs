@@ -111,6 +111,16 @@ namespace GaldaTix.MapMarket {
             }
         }
 
+        protected override void WndProc(ref Message m) {
+            // Under Mono a field stepped or typed past the working hours (MinDate, MaxDate) threw;
+            // the Windows control keeps the time.
+            try {
+                base.WndProc(ref m);
+            }
+            catch (ArgumentOutOfRangeException) {
+            }
+        }
+
         protected override void OnLeave(EventArgs e) {
             base.OnLeave(e);
             // Leaving hides the editor without raising EndEdit.

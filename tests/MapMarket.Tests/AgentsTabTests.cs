@@ -480,8 +480,11 @@ namespace MapMarket.Tests
 			var editor = Field<VisitTimeEditor>("visitTimeEditor");
 			ClickDay(DayRow("Альфа"), Days.Cols["Время"].Index, MouseButtons.Left, 2);
 			Assert.That(editor.Visible && editor.MinDate == editor.Value.Date + MapMarketSettings.Instance.AgentWorkTime.First.ToTimeSpan());
-			// Up raises the hours at once (under Mono the editor had no field chosen, so keys changed nothing).
+			// Up raises the hours at once (under Mono the editor had no field chosen, so keys changed nothing);
+			// Down before the working day keeps the time (Mono's picker threw).
 			DateTime opened = editor.Value;
+			typeof(VisitTimeEditor).GetMethod("WndProc", Any).Invoke(editor, new object[] { Message.Create(editor.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)Keys.Down, IntPtr.Zero) });
+			Assert.That(editor.Value, Is.EqualTo(opened));
 			Invoke(typeof(VisitTimeEditor), editor, "OnKeyDown", new KeyEventArgs(Keys.Up));
 			Assert.That(editor.Value, Is.EqualTo(opened.AddHours(1)));
 			editor.Value = editor.Value.Date.AddHours(10.25);
