@@ -363,6 +363,35 @@ namespace MapMarket.Tests
 				}
 			}
 
+			[Test, Timeout(60000)]
+			public void RestoringDefaults_AsksAndEscapeKeepsTheFields()
+			{
+				Func<string> fields = () => string.Join(",", db.Fill("SELECT [Код поля] FROM [Поля_в_настраиваемых_отчетах] WHERE [Код отчета]=2 ORDER BY Очередность").Rows.Cast<System.Data.DataRow>().Select(r => r[0]));
+				using (var form = new НастройкаПолейСпискаДокументовForm(db.Connection, "Документы"))
+				{
+					form.Show();
+					C1FlexGrid reports = Grid(form, "gridReports");
+					Click(reports, RowOf(reports, "Наименование отчета", "Мой"), 0);
+					string before = fields();
+					Action<DialogResult> restore = answer =>
+					{
+						Drive(() =>
+						{
+							Form box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal && f.Visible);
+							if (box == null) return false;
+							box.DialogResult = answer;
+							return true;
+						});
+						Find<Button>(form, b => b.Name == "btnDefaultSettings").PerformClick();
+					};
+					// Escape, which under Mono closes the question with Cancel, keeps the report's fields.
+					restore(DialogResult.Cancel);
+					Assert.AreEqual(before, fields());
+					restore(DialogResult.Yes);
+					Assert.AreEqual("1,2", fields());
+				}
+			}
+
 			[Test]
 			public void FilterClear_RemovesTheNamedAnalyticsOnlyThenEverything()
 			{

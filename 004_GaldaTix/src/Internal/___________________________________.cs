@@ -432,7 +432,7 @@ namespace GaldaTix.Internal
 		private void btnDefaultSettings_Click(object sender, EventArgs e)
 		{
 			if (MessageBox.Show(this, "Восстановить настройку полей отчета по умолчанию ?", "",
-				MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.No)
+				MessageBoxButtons.YesNo, MessageBoxIcon.Question) != DialogResult.Yes)
 			{
 				return;
 			}
