@@ -58,17 +58,26 @@ namespace MapMarket.Tests
 			// A turn of the mouse wheel over the map zooms it in, the grid holding the focus.
 			Assert.That(app.Select("tabPageClients"));
 			app.Get<C1FlexGrid>("grdClients").Focus();
-			Cursor.Position = app.MapView.PointToScreen(new System.Drawing.Point(100, 100));
-			IntPtr display = XOpenDisplay(IntPtr.Zero);
-			XTestFakeButtonEvent(display, 4, true, 0);
-			XTestFakeButtonEvent(display, 4, false, 0);
-			XCloseDisplay(display);
-			for (int i = 0; i < 20 && app.MapView.ZoomFactor.Ratio == 1; i++)
+			Action<Control, uint> turn = (over, button) =>
 			{
-				System.Threading.Thread.Sleep(20);
-				AppFixture.Pump();
-			}
+				Cursor.Position = over.PointToScreen(new System.Drawing.Point(100, 100));
+				IntPtr display = XOpenDisplay(IntPtr.Zero);
+				XTestFakeButtonEvent(display, button, true, 0);
+				XTestFakeButtonEvent(display, button, false, 0);
+				XCloseDisplay(display);
+				for (int i = 0; i < 20 && !over.Focused; i++)
+				{
+					System.Threading.Thread.Sleep(20);
+					AppFixture.Pump();
+				}
+			};
+			turn(app.MapView, 4);
 			Assert.That(app.MapView.ZoomFactor.Ratio, Is.GreaterThan(1));
+			// Turned over the grid, the map holding the focus, the wheel goes to the grid, not to the map (under
+			// Mono the message holds the point in the grid's client area, which was taken for the screen's).
+			double zoom = app.MapView.ZoomFactor.Ratio;
+			turn(app.Get<C1FlexGrid>("grdClients"), 5);
+			Assert.That(app.Get<C1FlexGrid>("grdClients").Focused && app.MapView.ZoomFactor.Ratio == zoom);
 
 			// Closed and started again, the window comes back as it was left, the work-list restriction too.
 			app.Get<CheckBox>("cbxWorkListRange").Checked = true;

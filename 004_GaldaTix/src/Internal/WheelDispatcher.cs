@@ -34,6 +34,10 @@ namespace GaldaTix.Internal
 				// primary one.
 				pos.x				= (Int16)( (int)(long)m.LParam & 0xFFFF );
 				pos.y				= (Int16)( (((int)(long)m.LParam) & (-65536)) >> 16 );
+				// Under Mono lParam holds the point in the client area of the window under the
+				// pointer, so the pointer's screen position is taken.
+				if(Type.GetType("Mono.Runtime") != null)
+					pos = new POINT { x = Cursor.Position.X, y = Cursor.Position.Y };
 				m.HWnd				= WindowFromPoint(pos);
 
 				Control dispatcher = Control.FromHandle(m.HWnd);
