@@ -82,6 +82,9 @@ namespace GaldaTix.MapMarket {
                 Error = ErrorCp;
                 return null;
             }
+            // Fields 8 and 11 name the hemispheres: S and W make fields 6-7 and 9-10 negative.
+            if(items[8].Trim() == "S") lon = -lon;
+            if(items[11].Trim() == "W") lat = -lat;
             // A point counts as set only when its latitude or longitude is not zero.
             return new ControlPoint(new Point(x, y), new GeoPoint(lat, lon), lat != 0 || (lon != 0));
         }

@@ -358,6 +358,10 @@ namespace MapMarket.Tests
 			app.Messages.Clear();
 			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
 			Assert.That(app.Messages, Is.EqualTo(new[] { "Текущие точки привязки будут потеряны.\nЗагрузить точки привязки?", "Ошибка привязки!" }));
+			// Southern latitudes and western longitudes (S, W) are negative.
+			File.WriteAllLines(ozi, lines.Select(l => l.Replace(",N,", ",S,").Replace(",E,", ",W,")));
+			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
+			Assert.That(Map.ControlPoints[3].LongLat, Is.EqualTo(new GeoPoint(-30.5m, -59.6m)));
 			File.WriteAllLines(ozi, lines);
 			app.Messages.Clear();
 			WithDialogs(app.Get<Button>("btnLoadOziMap").PerformClick, FileName(ozi));
