@@ -26,6 +26,7 @@ namespace GaldaTix.Controls.MapView
         internal class MapFileCreator : IDisposable
         {
             private bool disposed;
+            private readonly Stream srcStream;
             private readonly Image srcBitmap;
             private readonly Stream dstStream;
             private readonly BinaryWriter binWriter;
@@ -41,7 +42,8 @@ namespace GaldaTix.Controls.MapView
             {
                 // The whole source image is decoded up front. Width, Height and every tile are cut
                 // from this one in-memory image.
-                srcBitmap = ImageFast.FromStream(new MemoryMappedFile(imageFileName), progressHandler, userState);
+                srcStream = new MemoryMappedFile(imageFileName);
+                srcBitmap = ImageFast.FromStream(srcStream, progressHandler, userState);
 
                 // FileMode.Create truncates any existing file. FileShare.Read lets readers open
                 // the file while it is still being written.
@@ -278,7 +280,7 @@ namespace GaldaTix.Controls.MapView
             }
 
             /// <summary>
-            /// Only the stream and the source image are disposed. binWriter wraps dstStream, so it
+            /// Only the streams and the source image are disposed. binWriter wraps dstStream, so it
             /// needs no separate close.
             /// </summary>
             private void DisposeCore()
@@ -291,6 +293,9 @@ namespace GaldaTix.Controls.MapView
 
                 if (srcBitmap != null)
                     srcBitmap.Dispose();
+
+                if (srcStream != null)
+                    srcStream.Dispose();
 
                 disposed = true;
             }

@@ -153,6 +153,10 @@ namespace MapMarket.Tests
 					foreach (var p in new[] { new Point(10, 10), new Point(300, 200), new Point(590, 510), new Point(270, 400), new Point(599, 300), new Point(300, 519) })
 						Assert.That(Shows(drawn, p, p), p.ToString());
 			}
+			// The image is left free when its map is made: a second map is made from it at once.
+			string image = Path.Combine(dir, "map.png"), again = Path.Combine(dir, "again.mmf");
+			MapFile.FromFile(image, again, null, null).Dispose();
+			MapFile.FromFile(image, again, null, null).Dispose();
 		}
 
 		[Test]

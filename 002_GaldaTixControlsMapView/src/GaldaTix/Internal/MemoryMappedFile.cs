@@ -77,7 +77,7 @@ namespace GaldaTix.Internal
         );
 
 
-        public MemoryMappedFile(string fileName) : this(File.Open(fileName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read))
+        public MemoryMappedFile(string fileName) : this(File.Open(fileName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read), false)
         {
         }
 
