@@ -438,7 +438,15 @@ namespace GaldaTix.Controls.MapView
         {
             fileStream = File.Open(fileName, FileMode.Open, FileAccess.ReadWrite, FileShare.Read);
 
-            ReadHeader();
+            try
+            {
+                ReadHeader();
+            }
+            catch
+            {
+                fileStream.Dispose();
+                throw;
+            }
 
             FileName = fileName;
         }

@@ -157,6 +157,10 @@ namespace MapMarket.Tests
 			string image = Path.Combine(dir, "map.png"), again = Path.Combine(dir, "again.mmf");
 			MapFile.FromFile(image, again, null, null).Dispose();
 			MapFile.FromFile(image, again, null, null).Dispose();
+			// A file refused as no map file is left free too: a map is made over it.
+			File.WriteAllText(again, "no map");
+			Assert.Throws<MapFileException>(() => new MapFile(again));
+			MapFile.FromFile(image, again, null, null).Dispose();
 		}
 
 		[Test]
