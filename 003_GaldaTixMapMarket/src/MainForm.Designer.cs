@@ -447,6 +447,8 @@ namespace GaldaTix.MapMarket
                         }) != null)
                     )
                     {
+                        if (map != null)
+                            map.Dispose();
                         continue;
                     }
                     maps.Add(new MapInfo(idx, map, true));

@@ -392,7 +392,11 @@ namespace MapMarket.Tests
 		{
 			Open("tabPageSettingsMap");
 			SharperMap();
+			// An unbound map beside is left out of the list and free to be opened.
+			string plain = Path.Combine(Path.GetDirectoryName(app.MapPath), "plain.map");
+			MapFile.FromFile(Image(Path.ChangeExtension(plain, ".png"), 300, 200), plain, null, null).Dispose();
 			app.Get<Button>("btnRefreshMapList").PerformClick();
+			new MapFile(plain).Dispose();
 			Assert.That(app.Column("grdMaps", "Имя файла карты"), Is.EquivalentTo(new[] { "test.map", "sharp.map" }));
 			int sharp = Array.IndexOf(app.Column("grdMaps", "Имя файла карты"), "sharp.map") + 1;
 
