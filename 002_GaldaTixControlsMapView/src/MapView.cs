@@ -664,9 +664,9 @@ namespace GaldaTix.Controls.MapView
                             // The cursor comes from the table filled in LoadCursors, so this needs
                             // OnCreateControl to have run first.
                             Cursor = _cpCursors[value];
-                            // A point already in view is only repainted; otherwise the view is
-                            // centred on it, which may throw when the point lies outside the map.
-                            if (IsSeeImagePoint(_bindingCP[_selectedCP].XY))
+                            // A point already in view, or lying outside the map, is only
+                            // repainted; otherwise the view is centred on it.
+                            if (IsSeeImagePoint(_bindingCP[_selectedCP].XY) || !new Rectangle(Point.Empty, Map.ImageSize).Contains(_bindingCP[_selectedCP].XY))
                             {
                                 Redraw();
                             }

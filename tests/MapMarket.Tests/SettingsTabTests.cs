@@ -349,8 +349,8 @@ namespace MapMarket.Tests
 				Enumerable.Range(1, 30).Select(i =>
 				{
 					int[] p = i == 1 ? new[] { 100, 100, 30, 6, 59, 54 } : i == 2 ? new[] { 500, 100, 30, 30, 59, 54 } :
-						i == 3 ? new[] { 100, 400, 30, 6, 59, 36 } : i == 4 ? new[] { 500, 400, 30, 30, 59, 36 } : new int[6];
-					return string.Format(System.Globalization.CultureInfo.InvariantCulture, "Point{0:00},xy,{1,5},{2,5},in, deg,{5,4},{6,8:0.0000},N,{3,4},{4,8:0.0000},E, grid,   ,           ,           ,N", i, p[0], p[1], p[2], p[3], p[4], p[5]);
+						i == 3 ? new[] { 100, 400, 30, 6, 59, 36 } : i == 4 ? new[] { 500, 400, 30, 30, 59, 36 } : i == 5 ? new[] { 100, 600, 30, 6, 59, 24 } : new int[6];
+					return string.Format(System.Globalization.CultureInfo.InvariantCulture, "Point{0:00},xy,{1,5},{2,5},{7}, deg,{5,4},{6,8:0.0000},N,{3,4},{4,8:0.0000},E, grid,   ,           ,           ,N", i, p[0], p[1], p[2], p[3], p[4], p[5], i == 5 ? "ex" : "in");
 				})).ToArray();
 			File.WriteAllLines(ozi, lines.Select(l => l.Replace("  500,", "  100,")));
 			app.Get<Button>("allowBindingButton").PerformClick();
@@ -369,6 +369,9 @@ namespace MapMarket.Tests
 			Assert.That(Map.ControlPoints[3], Is.EqualTo(new ControlPoint(new Point(500, 400), new GeoPoint(30.5m, 59.6m), true)));
 			Assert.That(Points[3, 4], Is.EqualTo(30.5f));
 			Assert.That(Map.Map.PointToGeoPoint(new Point(300, 250)), Is.EqualTo(new GeoPoint(30.3m, 59.75m)));
+			// A point off the image (OziExplorer's «ex») is taken, and choosing its column throws nothing.
+			Points.Select(1, 5);
+			Assert.That(Map.ControlPoints[Map.SelectedIndexControlPoint], Is.EqualTo(new ControlPoint(new Point(100, 600), new GeoPoint(30.1m, 59.4m), true)));
 
 			// Not an OziExplorer file.
 			File.WriteAllText(ozi, "hello");
