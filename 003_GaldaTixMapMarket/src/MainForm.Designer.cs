@@ -399,6 +399,10 @@ namespace GaldaTix.MapMarket
                 {
                     maps.Add(new MapInfo(idx++, map, mapsList[i].Active));
                 }
+                else if (map != null)
+                {
+                    map.Dispose();
+                }
             }
 
             if (maps.Count == 0)

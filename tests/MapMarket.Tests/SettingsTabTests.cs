@@ -411,6 +411,19 @@ namespace MapMarket.Tests
 			Assert.That(MapName, Is.EqualTo("sharp.map"));
 			Assert.That(Points[1, 2], Is.EqualTo(600), "the grid shows the loaded map's points");
 			Assert.That(Field<bool>("_disableMapSwitch"), "an inactive map does not switch");
+
+			// A listed map whose binding then failed (no active point) opens again, unbound, at the next start.
+			app.Get<Button>("allowBindingButton").PerformClick();
+			for (int c = 1; c <= 4; c++)
+			{
+				Points.Select(1, c);
+				Map.SelectedControlPoint.Active = false;
+			}
+			Call("BindControlPointsFromGrid");
+			app.Messages.Clear();
+			app.Reopen();
+			Assert.That(app.Messages, Is.Empty);
+			Assert.That(MapName == "sharp.map" && !Map.Map.CanTransform);
 		}
 
 		[Test]
