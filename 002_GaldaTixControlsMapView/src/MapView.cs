@@ -476,12 +476,17 @@ namespace GaldaTix.Controls.MapView
                 // Moves the cached pixels by the old offset minus the new one before the scroll
                 // position changes; if the order is reversed, TopLeftOffset already returns the
                 // new value and the shift becomes zero.
+                bool bothWays = TopLeftOffset.X != value.X && TopLeftOffset.Y != value.Y;
                 if (!ReferenceEquals(_cacheDc, null))
                 {
                     ShiftCacheBitmap(new Size(TopLeftOffset.X - value.X, TopLeftOffset.Y - value.Y));
                 }
 
                 AutoScrollPosition = value;
+                // Under Mono a scroll both ways repaints only the corner the two uncovered strips
+                // share, so the rest of them would keep the old picture.
+                if (bothWays)
+                    Invalidate();
             }
         }
 

@@ -207,6 +207,13 @@ namespace MapMarket.Tests
 			shot = Shot(view);
 			foreach (var p in probes)
 				Assert.That(Shows(shot, p, view.ClientToMap(p)), "scrolled " + p);
+			// Scrolled both ways from a drawn view, the strips along both edges show the map (Mono repainted their shared corner only).
+			view.TopLeftOffset = new Point(100, 150);
+			view.Update();
+			shot = Shot(view);
+			for (int i = 10; i < 300; i += 10)
+				foreach (var p in new[] { new Point(i, 20), new Point(20, i * 2 / 3) })
+					Assert.That(Shows(shot, p, view.ClientToMap(p)), "scrolled both ways " + p);
 			// Scrolled to the end, the map's last column and row are in view, not under the scroll bars.
 			view.TopLeftOffset = new Point(10000, 10000);
 			Point last = view.MapToClient(new Point(599, 519));
