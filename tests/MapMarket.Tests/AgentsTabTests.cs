@@ -253,6 +253,12 @@ namespace MapMarket.Tests
 			panel.ValueChanged += delegate { raised++; };
 			panel.Value = AppFixture.Today.AddHours(11);
 			Assert.That(raised, Is.EqualTo(1));
+			// A press on the slider's channel right of the thumb moves the time a step (a second) on.
+			DateTime at = panel.Value;
+			foreach (string m in new[] { "OnMouseDown", "OnMouseUp" })
+				Invoke(typeof(Control), slider, m, new MouseEventArgs(MouseButtons.Left, 1, slider.Width - 20, slider.Height / 2, 0));
+			Assert.That(panel.Value - at, Is.EqualTo(TimeSpan.FromSeconds(1)).Within(TimeSpan.FromMilliseconds(100)));
+			Assert.That(raised, Is.EqualTo(2));
 		}
 
 		[Test]

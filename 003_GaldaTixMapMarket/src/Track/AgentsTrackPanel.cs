@@ -424,8 +424,8 @@ namespace GaldaTix.MapMarket.Track
         timeline.Minimum = 0;
         timeline.Maximum = (int)valueCoeff;
         // Because the step was just derived from valueCoeff, this works out to about one position
-        // per small change.
-        timeline.SmallChange = (int)(stepTime.Ticks * valueCoeff / (maxTime.Ticks - minTime.Ticks));
+        // per small change (a hair under one, so it is rounded, not cut to none).
+        timeline.SmallChange = (int)Math.Round(stepTime.Ticks * valueCoeff / (maxTime.Ticks - minTime.Ticks));
         timeline.LargeChange = timeline.SmallChange;
         RecalcWidths();
         SetValue();
