@@ -644,6 +644,9 @@ namespace GaldaTix.MapMarket {
 				mm.ShowImageMargin = false;
 				mm.ShowItemToolTips = false;
 				mm.Items.AddRange(items);
+				// Under Mono a control keeps the mouse until its MouseClick handler returns, and
+				// the menu got its clicks in that control's coordinates, so it picked another item.
+				owner.Capture = false;
 				mm.Capture = true;
 				mm.Show(owner, point);
 				// Pumps messages until the menu closes, so callers can read flags set by item

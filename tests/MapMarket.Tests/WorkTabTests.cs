@@ -6,6 +6,7 @@ using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using C1.Win.C1FlexGrid;
 using GaldaTix.Controls.MapView;
@@ -119,8 +120,23 @@ namespace MapMarket.Tests
 			return data;
 		}
 
-		/// <summary>Clicks the item with this text in the next pop-up menu shown (and closes it).</summary>
-		static void Choose(string text)
+		[DllImport("libX11.so.6")] static extern IntPtr XOpenDisplay(IntPtr name);
+		[DllImport("libX11.so.6")] static extern int XCloseDisplay(IntPtr display);
+		[DllImport("libXtst.so.6")] static extern int XTestFakeMotionEvent(IntPtr display, int screen, int x, int y, ulong delay);
+		[DllImport("libXtst.so.6")] static extern int XTestFakeButtonEvent(IntPtr display, uint button, bool press, ulong delay);
+
+		/// <summary>A real click of a mouse button (1 left, 3 right) at a point of the screen.</summary>
+		static void XClick(Point screen, uint button)
+		{
+			IntPtr display = XOpenDisplay(IntPtr.Zero);
+			XTestFakeMotionEvent(display, -1, screen.X, screen.Y, 0);
+			XTestFakeButtonEvent(display, button, true, 0);
+			XTestFakeButtonEvent(display, button, false, 0);
+			XCloseDisplay(display);
+		}
+
+		/// <summary>Clicks the item with this text in the next pop-up menu shown (and closes it), or with the real mouse.</summary>
+		static void Choose(string text, bool realMouse = false)
 		{
 			var t = new Timer { Interval = 50 };
 			t.Tick += delegate
@@ -131,6 +147,11 @@ namespace MapMarket.Tests
 					t.Dispose();
 					ToolStripItem item = cms.Items.Cast<ToolStripItem>().FirstOrDefault(i => i.Text == text);
 					Assert.IsNotNull(item, "pop-up item " + text);
+					if (realMouse)
+					{
+						XClick(cms.PointToScreen(new Point(item.Bounds.X + item.Bounds.Width / 2, item.Bounds.Y + item.Bounds.Height / 2)), 1);
+						return;
+					}
 					item.PerformClick();
 					cms.Close();
 					return;
@@ -469,9 +490,14 @@ namespace MapMarket.Tests
 			ExpandAll();
 			Choose("МЛ-5");
 			Drop(Docs, DocRow("Р-1"), 1, tree, TreeRow("А123ВС"));
-			Choose("Задать очередность развоза");
-			RightClick(TreeRow("МЛ-5"));
+			// With the real mouse (under Mono the menu of a right-clicked row got its clicks in the tree's coordinates: «Отмена»).
+			Choose("Задать очередность развоза", true);
+			Rectangle sheet = Tree.GetCellRect(TreeRow("МЛ-5"), 1);
+			XClick(Tree.PointToScreen(new Point(sheet.X + 5, sheet.Y + 5)), 3);
+			for (DateTime until = DateTime.Now.AddSeconds(3); DateTime.Now < until && !(bool)typeof(MainForm).GetField("_sequenceMode", Any).GetValue(app.Form); )
+				AppFixture.Pump();
 			var form = (SequenceModeForm)typeof(MainForm).GetField("sequenceModeForm", Any).GetValue(app.Form);
+			Assert.IsNotNull(form, "the order mode started");
 			var end = (Button)form.Controls.Find("endButton", true)[0];
 			Assert.IsTrue(form.ClientRectangle.Contains(end.Bounds), "the window shows its buttons whole");
 			Assert.IsFalse(Item("Бета").Visible, "items off the sheet are hidden");
