@@ -1413,18 +1413,13 @@ namespace GaldaTix.Controls.MapView
                 {
                     if (Control.ModifierKeys == Keys.None && CanDragItem && _draggingRect != Rectangle.Empty && !_draggingRect.Contains(e.Location))
                     {
-                        Point pt = e.Location;
-                        // A drag is raised when the cursor leaves the drag area on any side.
-                        if (!_draggingRect.Contains(pt))
-                        {
-                            // Returns at once after the drag event, since its handler may remove
-                            // the item or change this control's state.
-                            RaiseDragDropDetected();
-                            // If this DragDrop does perform a Move, then our Item may have
-                            // been deleted (i.e. layer.Remove(renderLayer)). 
-                            // In that case we also should not execute any more code in this method.
-                            return;
-                        }
+                        // A drag is raised when the cursor leaves the drag area on any side. Returns at once
+                        // after the drag event, since its handler may remove the item or change this control's state.
+                        RaiseDragDropDetected();
+                        // If this DragDrop does perform a Move, then our Item may have
+                        // been deleted (i.e. layer.Remove(renderLayer)). 
+                        // In that case we also should not execute any more code in this method.
+                        return;
                     }
                     // Используем пользовательский способ выделения
                     if (CanSelectItem)

@@ -50,6 +50,17 @@ namespace MapMarket.Tests
 			return null;
 		}
 
+		/// <summary>Shows the control in host as a designer lays it out: added at its designed size, then font-scaled.</summary>
+		static void ScaleAsDesigned(Form host, Control control)
+		{
+			host.SuspendLayout();
+			host.Controls.Add(control);
+			host.AutoScaleDimensions = new SizeF(6F, 13F);
+			host.AutoScaleMode = AutoScaleMode.Font;
+			host.ResumeLayout(false);
+			host.Show();
+		}
+
 		[Test, Timeout(30000)]
 		public void RangeDatesInput_TakesTheRangeChosenInItsForm()
 		{
@@ -59,12 +70,7 @@ namespace MapMarket.Tests
 				var input = new RangeDatesInput { DynamicRaiseDateTimeChangeEvent = true, StartDate = new DateTime(2024, 3, 5), EndDate = new DateTime(2024, 3, 5), Size = new Size(213, 26) };
 				int changes = 0;
 				input.DatesChange += (s, e) => changes++;
-				host.SuspendLayout();
-				host.Controls.Add(input);
-				host.AutoScaleDimensions = new SizeF(6F, 13F);
-				host.AutoScaleMode = AutoScaleMode.Font;
-				host.ResumeLayout(false);
-				host.Show();
+				ScaleAsDesigned(host, input);
 				// The «...» button lies whole inside the control (under Mono it lay beyond its right edge, cut to a strip without text).
 				Assert.That(input.ClientRectangle.Contains(Find<Button>(input, b => b.Text == "...").Bounds));
 				Drive(() =>
@@ -106,12 +112,7 @@ namespace MapMarket.Tests
 			using (var host = new Form { ClientSize = new Size(443, 100) })
 			{
 				var strip = new SelectDeselect { Location = new Point(3, 85), Size = new Size(438, 10), Anchor = AnchorStyles.Bottom | AnchorStyles.Left | AnchorStyles.Right };
-				host.SuspendLayout();
-				host.Controls.Add(strip);
-				host.AutoScaleDimensions = new SizeF(6F, 13F);
-				host.AutoScaleMode = AutoScaleMode.Font;
-				host.ResumeLayout(false);
-				host.Show();
+				ScaleAsDesigned(host, strip);
 				Assert.That(host.ClientSize.Width - strip.Right, Is.InRange(1, 3));
 			}
 		}

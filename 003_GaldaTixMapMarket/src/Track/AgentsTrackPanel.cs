@@ -327,7 +327,7 @@ namespace GaldaTix.MapMarket.Track
     }
 
     /// <summary>
-    /// Масштабирование: under Mono the size limits are not scaled with the bounds, so the scaled
+    /// Under Mono the size limits are not scaled with the bounds, so the scaled
     /// value label fell below the 100-pixel maximum height and was cut.
     /// </summary>
     protected override void ScaleControl(SizeF factor, BoundsSpecified specified)
