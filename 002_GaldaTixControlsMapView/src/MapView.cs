@@ -2012,7 +2012,9 @@ namespace GaldaTix.Controls.MapView
                 // The clip origin is passed as the destination offset, so the map draws into the
                 // same client position that the BitBlt below copies from.
                 Map.Draw(_cacheDc, rcMapSrc, new Size(clip.X, clip.Y), (float)ZoomFactor.Ratio);
-                _validCacheBitmap = true;
+                // Only a clip over the whole view leaves the whole cache drawn (under Mono a scroll
+                // bar that goes away first paints the strip it uncovers).
+                _validCacheBitmap = clip.Contains(new Rectangle(Point.Empty, ViewSize));
             }
 
             using (DcHandle graphicsDC = new DcHandle(g))

@@ -200,6 +200,13 @@ namespace MapMarket.Tests
 			shot = Shot(view);
 			foreach (var p in probes)
 				Assert.That(Shows(shot, p, view.ClientToMap(p)), "zoomed out " + p);
+			// Zoomed out until a scroll bar goes away, the view shows the map, not only the strip the bar uncovered.
+			view.ZoomOut();
+			Assert.That(view.HorizontalScroll.Visible, Is.False);
+			shot = Shot(view);
+			foreach (var p in probes)
+				Assert.That(Shows(shot, p, view.ClientToMap(p)), "scroll bar gone " + p);
+			view.ZoomIn();
 
 			view.ZoomIn();
 			view.TopLeftOffset = new Point(140, 190);
