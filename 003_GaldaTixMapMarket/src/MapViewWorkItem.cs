@@ -253,11 +253,12 @@ namespace GaldaTix.MapMarket
         {
             var rectangle = new Rectangle(point, SelectSize);
             // While the item is being dragged, only the outline is drawn, without sectors.
-            if(!isIamDrag && TransportData.TransportCount!=0)
+            if(!isIamDrag && (TransportData.TransportCount!=0 || TransportData.NaklCount!=0))
             {
                 const float FullSize=360F;
-                // A point that also has waybills gets one more equal sector that is left unfilled;
-                // for example 3 vehicles plus waybills gives 4 parts of 90 degrees each.
+                // A point that also has free waybills gets one more equal sector, filled last with
+                // the colour of waybills without transport; for example 3 vehicles plus waybills
+                // gives 4 parts of 90 degrees each, and waybills alone fill the whole circle.
                 Int32 partCount = TransportData.TransportCount + (TransportData.NaklCount==0 ? 0 : 1);
                 float curSize = FullSize / partCount;
                 float curAngle = 0;
@@ -270,6 +271,11 @@ namespace GaldaTix.MapMarket
                     }
 
                     curAngle += curSize;
+                }
+
+                if (TransportData.NaklCount!=0)
+                {
+                    g.FillPie(Common.WithoutTransportBrush, rectangle, curAngle, curSize);
                 }
             }
             g.DrawEllipse(pen, rectangle);

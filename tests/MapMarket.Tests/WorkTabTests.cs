@@ -231,6 +231,27 @@ namespace MapMarket.Tests
 			Assert.IsTrue(app.Select("tabPageWork"));
 			Assert.AreEqual(1, Item("Альфа").TransportData.NaklCount);
 			Assert.AreEqual(120f, Item("Дельта").TransportData.AllocatedWeight);
+			// Free documents show in «Цвет не распределенной накладной» (they were left unfilled): all of Альфа's
+			// circle, the top half of Дельта's with a free Р-7 too (the bottom half its vehicle's); a changed setting changes it.
+			Scalar(FreeDelta);
+			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
+			Func<string, int, int> pixel = (text, dy) =>
+			{
+				Map.Refresh();
+				using (var shot = new Bitmap(1, 1))
+				{
+					using (var g = Graphics.FromImage(shot))
+						g.CopyFromScreen(Map.PointToScreen(ItemPoint(Item(text)) + new Size(0, dy)), Point.Empty, shot.Size);
+					return shot.GetPixel(0, 0).ToArgb();
+				}
+			};
+			Assert.AreEqual(Color.Gray.ToArgb(), pixel("Альфа", -5));
+			Assert.AreEqual(Color.Gray.ToArgb(), pixel("Альфа", 5));
+			Assert.AreEqual(Color.Gray.ToArgb(), pixel("Дельта", -5));
+			Assert.AreEqual(-16744448, pixel("Дельта", 5));
+			MapMarketSettings.Instance.ClientItemWithoutTransportColor = Color.Blue;
+			Assert.AreEqual(Color.Blue.ToArgb(), pixel("Альфа", 5));
+			Assert.AreEqual(Color.Blue.ToArgb(), pixel("Дельта", -5));
 		}
 
 		[Test]
