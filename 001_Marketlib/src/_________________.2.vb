@@ -293,6 +293,10 @@ Public Class Работа_с_фильтром
         Спрятать_все_поля()
         Аналитика = String.Empty
         Requery_Дерево()
+        ' The cursor leaves the row whose panel was hidden, so that a click on that row shows it again.
+        Дерево.Redraw = False
+        Дерево.Row = 0
+        Дерево.Redraw = True
     End Sub
 
     ''' <summary>

@@ -299,9 +299,12 @@ namespace C1.Win.C1List
 		protected override void OnDropDown(EventArgs e)
 		{
 			var ce = new CancelEventArgs();
+			bool empty = Items.Count == 0;
 			if (BeforeOpen != null) BeforeOpen(this, ce);
 			if (ce.Cancel) { BeginInvoke(new MethodInvoker(() => DroppedDown = false)); return; }
 			base.OnDropDown(e);
+			// Under Mono a click on a list still empty raises this without dropping it: filled above, it drops now.
+			if (empty && Items.Count > 0 && !DroppedDown) DroppedDown = true;
 		}
 
 		protected override void OnDrawItem(DrawItemEventArgs e)

@@ -43,14 +43,18 @@ Public Class IntervalsTests
                     Next
                 Next
                 Assert.IsTrue(dlg.Visible, "open")
-                ' Nor does it close with the pointer on the dropped list of previous days.
+                ' Nor does it close with the pointer on the list of previous days, dropped by the first click
+                ' (pressed and released as Mono gives it; the list is still empty until it opens).
                 Dim days = CType(dlg.Controls.Find("дни", True)(0), C1.Win.C1List.C1Combo)
-                days.DroppedDown = True
+                For Each m In {"OnMouseDown", "OnMouseUp"}
+                    GetType(Control).GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(days, {New MouseEventArgs(MouseButtons.Left, 1, 10, 5, 0)})
+                Next
                 Cursor.Position = days.PointToScreen(New Drawing.Point(30, days.Height + 40))
                 For i = 1 To 10
                     Threading.Thread.Sleep(20)
                     Application.DoEvents()
                 Next
+                Assert.IsTrue(days.DroppedDown AndAlso days.ListCount = 10, "dropped down")
                 Assert.IsTrue(dlg.Visible, "open over the list")
                 days.DroppedDown = False
                 CType(dlg.Controls.Find(preset, True)(0), RadioButton).Checked = True

@@ -108,12 +108,17 @@ Public Class SavedFilterTests
                 Find(Of Button)(dlg, "Запись_фильтра").PerformClick()
             End Using
             Assert.AreEqual("Только Бета", saved.Text)
+            ' The tree's cursor is left on the partner's code while saved filters are loaded.
+            Dim codeRow = tree.FindRow("По коду-счетчику партнера", 0, 0, False, True, False)
+            tree.Row = codeRow
             saved.Text = "по умолчанию"
             Assert.AreEqual("1 2", Partners(db.Spid))
             saved.Text = "Только Бета"
             Assert.AreEqual("2", Partners(db.Spid))
             ' A second condition (the partner's code), written, edited and deleted: each reaches the code, not the partner.
-            tree.Row = tree.FindRow("По коду-счетчику партнера", 0, 0, False, True, False)
+            ' Its row, the one the cursor was left on, is clicked again.
+            Assert.AreEqual(codeRow, tree.FindRow("По коду-счетчику партнера", 0, 0, False, True, False))
+            tree.Row = codeRow
             Dim value = Find(Of TextBox)(dlg, "Значение1")
             value.Text = "2"
             dlg.ValidateChildren()
