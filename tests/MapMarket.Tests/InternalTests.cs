@@ -87,6 +87,25 @@ namespace MapMarket.Tests
 				Assert.AreEqual(new DateTime(2024, 3, 1), input.StartDate.Date);
 				Assert.AreEqual(new DateTime(2024, 3, 12), input.EndDate.Date);
 				Assert.AreEqual(1, changes);
+				// Escape puts back the dates the form opened with, Enter keeps the new ones; both close it. The keys go
+				// as Mono gives them in the control's DoEvents loop: to the focused control, not to ProcessDialogKey.
+				foreach (Keys key in new[] { Keys.Escape, Keys.Return })
+				{
+					bool open = false;
+					Drive(() =>
+					{
+						var form = Open<RangeDatesInputForm>();
+						if (form == null || !form.Visible) return false;
+						form.Controls.OfType<MonthCalendar>().First().SetDate(new DateTime(2024, 3, 7));
+						Control focused = form.ActiveControl ?? form;
+						typeof(Control).GetMethod("WndProc", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(focused, new object[] { Message.Create(focused.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)key, IntPtr.Zero) });
+						if (open = form.Visible) form.Close();
+						return true;
+					});
+					Find<Button>(input, b => b.Text == "...").PerformClick();
+					Assert.IsFalse(open, key + " closes the form");
+					Assert.AreEqual(new DateTime(2024, 3, key == Keys.Escape ? 1 : 7), input.StartDate.Date, key.ToString());
+				}
 			}
 		}
 

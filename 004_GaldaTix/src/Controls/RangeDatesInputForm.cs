@@ -114,6 +114,18 @@ namespace GaldaTix.Controls
 		}
 
 		/// <summary>
+		/// Under Mono the DoEvents loop of RangeDatesInput gives keys to the focused control and KeyDown
+		/// (KeyPreview), never to ProcessDialogKey: Escape and Enter are passed on to it from here.
+		/// </summary>
+		protected override void OnKeyDown(KeyEventArgs e)
+		{
+			base.OnKeyDown(e);
+			if (!e.Handled && (e.KeyData == Keys.Escape || e.KeyData == Keys.Return)) {
+				e.Handled = ProcessDialogKey(e.KeyData);
+			}
+		}
+
+		/// <summary>
 		/// Clicking elsewhere ends the choice with the dates as they are.
 		/// </summary>
 		protected override void OnDeactivate(EventArgs e)
