@@ -61,6 +61,13 @@ namespace MapMarket.Tests
 			host.Show();
 		}
 
+		/// <summary>A key as Mono gives it in the control's DoEvents loop: to the focused control, not to ProcessDialogKey.</summary>
+		static void Press(Form form, Keys key)
+		{
+			Control focused = form.ActiveControl ?? form;
+			typeof(Control).GetMethod("WndProc", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(focused, new object[] { Message.Create(focused.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)key, IntPtr.Zero) });
+		}
+
 		[Test, Timeout(30000)]
 		public void RangeDatesInput_TakesTheRangeChosenInItsForm()
 		{
@@ -87,8 +94,7 @@ namespace MapMarket.Tests
 				Assert.AreEqual(new DateTime(2024, 3, 1), input.StartDate.Date);
 				Assert.AreEqual(new DateTime(2024, 3, 12), input.EndDate.Date);
 				Assert.AreEqual(1, changes);
-				// Escape puts back the dates the form opened with, Enter keeps the new ones; both close it. The keys go
-				// as Mono gives them in the control's DoEvents loop: to the focused control, not to ProcessDialogKey.
+				// Escape puts back the dates the form opened with, Enter keeps the new ones; both close it.
 				foreach (Keys key in new[] { Keys.Escape, Keys.Return })
 				{
 					bool open = false;
@@ -97,8 +103,7 @@ namespace MapMarket.Tests
 						var form = Open<RangeDatesInputForm>();
 						if (form == null || !form.Visible) return false;
 						form.Controls.OfType<MonthCalendar>().First().SetDate(new DateTime(2024, 3, 7));
-						Control focused = form.ActiveControl ?? form;
-						typeof(Control).GetMethod("WndProc", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(focused, new object[] { Message.Create(focused.Handle, 0x100 /* WM_KEYDOWN */, (IntPtr)key, IntPtr.Zero) });
+						Press(form, key);
 						if (open = form.Visible) form.Close();
 						return true;
 					});
@@ -106,6 +111,18 @@ namespace MapMarket.Tests
 					Assert.IsFalse(open, key + " closes the form");
 					Assert.AreEqual(new DateTime(2024, 3, key == Keys.Escape ? 1 : 7), input.StartDate.Date, key.ToString());
 				}
+				// Tab goes from the start calendar to the end one (under Mono it went to the focused calendar).
+				Drive(() =>
+				{
+					var form = Open<RangeDatesInputForm>();
+					if (form == null || !form.Visible) return false;
+					foreach (Keys key in new[] { Keys.Tab, Keys.Right, Keys.Return })
+						Press(form, key);
+					return true;
+				});
+				Find<Button>(input, b => b.Text == "...").PerformClick();
+				Assert.AreEqual(new DateTime(2024, 3, 7), input.StartDate.Date);
+				Assert.AreEqual(new DateTime(2024, 3, 13), input.EndDate.Date);
 			}
 		}
 

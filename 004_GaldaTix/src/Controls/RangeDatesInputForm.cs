@@ -115,12 +115,12 @@ namespace GaldaTix.Controls
 
 		/// <summary>
 		/// Under Mono the DoEvents loop of RangeDatesInput gives keys to the focused control and KeyDown
-		/// (KeyPreview), never to ProcessDialogKey: Escape and Enter are passed on to it from here.
+		/// (KeyPreview), never to ProcessDialogKey: Escape, Enter and Tab are passed on to it from here.
 		/// </summary>
 		protected override void OnKeyDown(KeyEventArgs e)
 		{
 			base.OnKeyDown(e);
-			if (!e.Handled && (e.KeyData == Keys.Escape || e.KeyData == Keys.Return)) {
+			if (!e.Handled && (e.KeyData == Keys.Escape || e.KeyData == Keys.Return || e.KeyCode == Keys.Tab)) {
 				e.Handled = ProcessDialogKey(e.KeyData);
 			}
 		}
