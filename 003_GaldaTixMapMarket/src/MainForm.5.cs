@@ -569,37 +569,41 @@ namespace GaldaTix.MapMarket
 		{
 			mapView.BeginUpdate();
 			gridAgentsOrders.Redraw = false;
+			try
+			{
+				gridAgentsOrders.DataMember = null;
+				gridAgentsOrders.DataSource = ActiveAgentCOTable;
 
-			gridAgentsOrders.DataMember = null;
-			gridAgentsOrders.DataSource = ActiveAgentCOTable;
+				// The old agent data is taken off the clients before the dictionary is cleared, so
+				// switching tables does not leave stale colors.
+				ResetAgentDataClientsByMap(_agentsClientsVisibility);
+				_agentsClientsVisibility.Clear();
 
-			// The old agent data is taken off the clients before the dictionary is cleared, so
-			// switching tables does not leave stale colors.
-			ResetAgentDataClientsByMap(_agentsClientsVisibility);
-			_agentsClientsVisibility.Clear();
+				DeleteAgentsOrdersTracks();
+				if (IsShowAgentsGridTypeByOrders)
+					LoadAgentOrderTrack();
+				else
+					LoadAgentContractClientItem();
 
-			DeleteAgentsOrdersTracks();
-			if (IsShowAgentsGridTypeByOrders)
-				LoadAgentOrderTrack();
-			else
-				LoadAgentContractClientItem();
+				gridAgentsOrders.Cols.Fixed = 0;
 
-			gridAgentsOrders.Cols.Fixed = 0;
+				gridAgentsOrders.Cols["Активный"].Move(0);
+				gridAgentsOrders.Cols["Активный"].Width = 30;
 
-			gridAgentsOrders.Cols["Активный"].Move(0);
-			gridAgentsOrders.Cols["Активный"].Width = 30;
+				gridAgentsOrders.Cols["Цвет"].Move(1);
+				gridAgentsOrders.Cols["Цвет"].Width = 60;
 
-			gridAgentsOrders.Cols["Цвет"].Move(1);
-			gridAgentsOrders.Cols["Цвет"].Width = 60;
+				gridAgentsOrders.Cols["ФИО агента"].Move(2);
 
-			gridAgentsOrders.Cols["ФИО агента"].Move(2);
+				gridAgentsOrders.Cols["Код торгового агента"].Visible = false;
 
-			gridAgentsOrders.Cols["Код торгового агента"].Visible = false;
-
-			gridAgentsOrders.Cols["Активный"].Caption = string.Empty;
-
-			gridAgentsOrders.Redraw = true;
-			mapView.EndUpdate();
+				gridAgentsOrders.Cols["Активный"].Caption = string.Empty;
+			}
+			finally
+			{
+				gridAgentsOrders.Redraw = true;
+				mapView.EndUpdate();
+			}
 		}
 
 		void LoadAgentContractClientItem()

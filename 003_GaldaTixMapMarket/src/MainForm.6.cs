@@ -554,17 +554,21 @@ namespace GaldaTix.MapMarket {
             // `BeginUpdate` and `EndUpdate` wrap the loop so all tracks change before the map view
             // repaints.
             mapView.BeginUpdate();
-            foreach (MapViewTrack track in _agentsOrderTrackVisibility.Values) {
-                track.ViewableInterval = new DateTimeInterval(
-                    agentsTrackPanel1.Minimum,
-                    agentsTrackPanel1.Value);
+            try {
+                foreach (MapViewTrack track in _agentsOrderTrackVisibility.Values) {
+                    track.ViewableInterval = new DateTimeInterval(
+                        agentsTrackPanel1.Minimum,
+                        agentsTrackPanel1.Value);
+                }
+                foreach (MapViewTrack track in _agentsCommitedOrderTrackVisibility.Values) {
+                    track.ViewableInterval = new DateTimeInterval(
+                        agentsTrackPanel1.Minimum,
+                        agentsTrackPanel1.Value);
+                }
             }
-            foreach (MapViewTrack track in _agentsCommitedOrderTrackVisibility.Values) {
-                track.ViewableInterval = new DateTimeInterval(
-                    agentsTrackPanel1.Minimum,
-                    agentsTrackPanel1.Value);
+            finally {
+                mapView.EndUpdate();
             }
-            mapView.EndUpdate();
         }
 
         private void EnableDisableAgentsTabControls() {

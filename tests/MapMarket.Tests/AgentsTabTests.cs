@@ -163,6 +163,24 @@ namespace MapMarket.Tests
 			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 4 }));
 			var panel = app.Get<GaldaTix.MapMarket.Track.AgentsTrackPanel>("agentsTrackPanel1");
 			Assert.That(panel.Minimum, Is.EqualTo(AppFixture.Today.AddDays(-1)));
+			// A start after the end throws (the code's own check); good dates then draw the client as before.
+			Func<int> pixel = () =>
+			{
+				Map.Refresh();
+				using (var shot = new Bitmap(1, 1))
+				{
+					using (var g = Graphics.FromImage(shot))
+						g.CopyFromScreen(Map.PointToScreen(ItemPoint(Client(4))), Point.Empty, shot.Size);
+					return shot.GetPixel(0, 0).ToArgb();
+				}
+			};
+			int drawn = pixel();
+			range.StartDate = AppFixture.Today;
+			Assert.Throws<ArgumentException>(() => Call("btnAgentsOrdersRefresh_Click", null, EventArgs.Empty));
+			range.StartDate = AppFixture.Today.AddDays(-1);
+			Call("btnAgentsOrdersRefresh_Click", null, EventArgs.Empty);
+			Assert.That(app.VisibleItems(0), Is.EqualTo(new[] { 4 }));
+			Assert.That(pixel(), Is.EqualTo(drawn));
 		}
 
 		[Test]
