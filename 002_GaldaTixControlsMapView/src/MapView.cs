@@ -2009,9 +2009,9 @@ namespace GaldaTix.Controls.MapView
                 // dragged uses the faster ColorOnColor mode.
                 bool highQuality = _bestQualityDraw && (!_isMoving || ZoomFactor.Ratio >= 1);
                 _cacheDc.SetStretchBltMode(highQuality ? DcHandle.StretchMode.Halftone : DcHandle.StretchMode.ColorOnColor);
-                // The clip origin is passed as the destination offset, so the map draws into the
-                // same client position that the BitBlt below copies from.
-                Map.Draw(_cacheDc, rcMapSrc, new Size(clip.X, clip.Y), (float)ZoomFactor.Ratio);
+                // The source's own client position is passed as the destination offset, so the map
+                // (which starts a pixel before the clip) draws where the view shows it.
+                Map.Draw(_cacheDc, rcMapSrc, new Size(MapToClient(rcMapSrc.Location)), (float)ZoomFactor.Ratio);
                 // Only a clip over the whole view leaves the whole cache drawn (under Mono a scroll
                 // bar that goes away first paints the strip it uncovers).
                 _validCacheBitmap = clip.Contains(new Rectangle(Point.Empty, ViewSize));

@@ -12,6 +12,7 @@ using GaldaTix.Controls.MapView;
 using GaldaTix.Internal;
 using GaldaTix.Internal.Drawing;
 using NUnit.Framework;
+using PaintDotNet;
 
 namespace MapMarket.Tests
 {
@@ -67,10 +68,10 @@ namespace MapMarket.Tests
 				.Invoke(view, new object[] { new MouseEventArgs(button, 1, p.X, p.Y, 0) });
 		}
 
-		// What the window shows, read back from the screen.
-		static Bitmap Shot(MapView view)
+		// What the window shows, read back from the screen (after a full repaint unless told otherwise).
+		static Bitmap Shot(MapView view, bool refresh = true)
 		{
-			view.Refresh();
+			if (refresh) view.Refresh();
 			Application.DoEvents();
 			var shot = new Bitmap(view.ClientSize.Width, view.ClientSize.Height);
 			using (var g = Graphics.FromImage(shot))
@@ -235,6 +236,28 @@ namespace MapMarket.Tests
 				Assert.That(Shows(shot, p, view.ClientToMap(p)), "seam " + p);
 			view.ZoomOut();
 			view.TopLeftOffset = Point.Empty;
+			// A strip painted on its own while the cache is out of date (as after a scroll) matches the whole view repainted.
+			shot = Shot(view);
+			typeof(MapView).GetField("_validCacheBitmap", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(view, false);
+			var strip = new Rectangle(60, 100, 30, 60);
+			view.Invalidate(strip);
+			view.Update();
+			Bitmap part = Shot(view, false);
+			for (int x = strip.Left; x < strip.Right; x++)
+				for (int y = strip.Top; y < strip.Bottom; y++)
+					Assert.That(part.GetPixel(x, y), Is.EqualTo(shot.GetPixel(x, y)), "strip " + new Point(x, y));
+			// At 1:2 the map (300 x 260) is smaller than the view: shrunk and enlarged again, the view shows back colour outside it.
+			view.ZoomFactor = new ScaleFactor(1, 2);
+			foreach (var size in new[] { new Size(320, 280), new Size(250, 200), new Size(320, 280) })
+			{
+				form.ClientSize = size;
+				Application.DoEvents();
+			}
+			shot = Shot(view);
+			Assert.That(Enumerable.Range(0, 320 * 280).Select(i => new Point(i % 320, i / 320)).Where(p => p.X >= 300 || p.Y >= 260)
+				.All(p => shot.GetPixel(p.X, p.Y).ToArgb() == view.BackColor.ToArgb()), "back colour outside the map");
+			form.ClientSize = new Size(320, 240);
+			view.ZoomFactor = new ScaleFactor(1, 1);
 		}
 
 		[Test]
