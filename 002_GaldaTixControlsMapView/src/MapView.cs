@@ -1957,6 +1957,10 @@ namespace GaldaTix.Controls.MapView
             // Converts through the public ClientToMap, which throws when Map is null; the null
             // check above keeps that from happening here.
             Rectangle srcClip = ClientToMap(magicRectangle);
+            // Widened to whole tiles, so each tile is stretched from its own first pixel to the
+            // same client pixels whatever clip paints it.
+            srcClip = Rectangle.FromLTRB(srcClip.Left - srcClip.Left % Map.TileWidth, srcClip.Top - srcClip.Top % Map.TileHeight,
+                (srcClip.Right + Map.TileWidth - 1) / Map.TileWidth * Map.TileWidth, (srcClip.Bottom + Map.TileHeight - 1) / Map.TileHeight * Map.TileHeight);
             DrawMapImage(g, clientClip, srcClip);
             if (_isMoving)
                 return;
@@ -2010,7 +2014,7 @@ namespace GaldaTix.Controls.MapView
                 bool highQuality = _bestQualityDraw && (!_isMoving || ZoomFactor.Ratio >= 1);
                 _cacheDc.SetStretchBltMode(highQuality ? DcHandle.StretchMode.Halftone : DcHandle.StretchMode.ColorOnColor);
                 // The source's own client position is passed as the destination offset, so the map
-                // (which starts a pixel before the clip) draws where the view shows it.
+                // (whose source starts at a tile's edge before the clip) draws where the view shows it.
                 Map.Draw(_cacheDc, rcMapSrc, new Size(MapToClient(rcMapSrc.Location)), (float)ZoomFactor.Ratio);
                 // Only a clip over the whole view leaves the whole cache drawn (under Mono a scroll
                 // bar that goes away first paints the strip it uncovers).

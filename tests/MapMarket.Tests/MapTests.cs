@@ -234,18 +234,33 @@ namespace MapMarket.Tests
 			view.BestQualityDraw = false;
 			foreach (var p in new[] { new Point(243, 110), new Point(244, 110), new Point(100, 193), new Point(100, 194) })
 				Assert.That(Shows(shot, p, view.ClientToMap(p)), "seam " + p);
-			view.ZoomOut();
-			view.TopLeftOffset = Point.Empty;
-			// A strip painted on its own while the cache is out of date (as after a scroll) matches the whole view repainted.
+			// Scrolled to the bottom-right at 3:2 (where the map's first row in view, 371, starts half a client pixel up),
+			// the view's last row and column show the map, not back colour.
+			form.ClientSize = new Size(318, 239);
+			view.TopLeftOffset = new Point(10000, 10000);
 			shot = Shot(view);
-			typeof(MapView).GetField("_validCacheBitmap", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(view, false);
-			var strip = new Rectangle(60, 100, 30, 60);
-			view.Invalidate(strip);
-			view.Update();
-			Bitmap part = Shot(view, false);
-			for (int x = strip.Left; x < strip.Right; x++)
-				for (int y = strip.Top; y < strip.Bottom; y++)
-					Assert.That(part.GetPixel(x, y), Is.EqualTo(shot.GetPixel(x, y)), "strip " + new Point(x, y));
+			var viewSize = (Size)typeof(MapView).GetProperty("ViewSize", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(view);
+			Assert.That(Enumerable.Range(0, viewSize.Width).Select(x => new Point(x, viewSize.Height - 1))
+				.Concat(Enumerable.Range(0, viewSize.Height).Select(y => new Point(viewSize.Width - 1, y)))
+				.All(p => shot.GetPixel(p.X, p.Y).ToArgb() != view.BackColor.ToArgb()), "map to the view's last row and column");
+			form.ClientSize = new Size(320, 240);
+			view.ZoomOut();
+			// A strip painted on its own while the cache is out of date (as after a scroll) matches the whole view repainted,
+			// also where the strip's source starts off a whole client pixel (3:4, 3:2).
+			foreach (var zoom in new[] { new ScaleFactor(1, 1), new ScaleFactor(3, 4), new ScaleFactor(3, 2) })
+			{
+				view.ZoomFactor = zoom;
+				view.TopLeftOffset = new Point(102, 104);
+				shot = Shot(view);
+				typeof(MapView).GetField("_validCacheBitmap", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(view, false);
+				var strip = new Rectangle(60, 100, 30, 60);
+				view.Invalidate(strip);
+				view.Update();
+				Bitmap part = Shot(view, false);
+				for (int x = strip.Left; x < strip.Right; x++)
+					for (int y = strip.Top; y < strip.Bottom; y++)
+						Assert.That(part.GetPixel(x, y), Is.EqualTo(shot.GetPixel(x, y)), zoom.Ratio + " strip " + new Point(x, y));
+			}
 			// At 1:2 the map (300 x 260) is smaller than the view: shrunk and enlarged again, the view shows back colour outside it.
 			view.ZoomFactor = new ScaleFactor(1, 2);
 			foreach (var size in new[] { new Size(320, 280), new Size(250, 200), new Size(320, 280) })
