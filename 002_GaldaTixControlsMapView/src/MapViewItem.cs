@@ -237,7 +237,7 @@ namespace GaldaTix.Controls.MapView
 
 				// DrawBounds is read after _longLat changes but still comes from the unchanged
 				// MapLocation, so it gives the old drawn area for the handler to invalidate.
-				RaiseOnLongLatChange(DrawBounds);
+				RaiseOnLongLatChange(MapView == null ? Rectangle.Empty : DrawBounds);
 			}
 		}
 
