@@ -78,6 +78,12 @@ namespace GaldaTix.Controls.MapView
                     + (61.0 - 58.0 * tan_lat2 + tan_lat2 * tan_lat2 + 600.0 * ep2 - 330.0 * Ellipsoid.EE2)
                         * a4 * a2 / 720.0));
 
+            if (IsSouthOriented)
+            {
+                x = FE - (x - FE);
+                y = FN - (y - FN);
+            }
+
             return new GeoPoint(x, y);
         }
     }
