@@ -128,7 +128,7 @@ namespace GaldaTix.MapMarket
                 return;
             // If the current map is not among the known maps, the grid is left with only its
             // header row.
-            if (Array.Find(_mapInfo, m => m.Map == _currentMap) == null)
+            if (_currentMap != null && Array.Find(_mapInfo, m => m.Map == _currentMap) == null)
                 return;
 
             grdMaps.Redraw = false;

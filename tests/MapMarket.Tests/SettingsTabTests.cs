@@ -234,6 +234,7 @@ namespace MapMarket.Tests
 			Assert.That(Map.Map, Is.Null);
 			Assert.That(MapMarketSettings.Instance.LastMap, Is.Empty);
 			Assert.That(app.Get<Button>("btnBind").Visible && !app.Get<Button>("allowBindingButton").Visible);
+			Assert.That(app.Column("grdMaps", "Имя файла карты"), Is.EqualTo(new[] { "test.map" }), "the closed map stays listed");
 			Assert.That(app.Select("tabPageClients"), Is.False, "no binding, no leaving");
 
 			// Not a map file: the error names it and nothing is loaded.
