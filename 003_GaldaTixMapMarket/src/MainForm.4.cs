@@ -277,7 +277,7 @@ namespace GaldaTix.MapMarket {
             if (grdWorkTransport.Rows.Count > grdWorkTransport.Rows.Fixed) {
                 int row = grdWorkTransport.Selection.r1;
                 Node node = grdWorkTransport.Rows[row].Node;
-                _workTransSelItem = new SelectedItem((int)node.Row[10], row, node != null ? node.Level : 2);
+                _workTransSelItem = new SelectedItem(node != null ? (int)node.Row[10] : 0, row, node != null ? node.Level : 2);
             }
             else {
                 _workTransSelItem = null;
