@@ -29,9 +29,9 @@ namespace GaldaTix.MapMarket
 			ReadOnlyCollection<string> dropWeekDays = dropClient.ScheduleAgentData.CurrentAgentWeekDays;
 			ReadOnlyCollection<string> dragWeekDays = dragClient.ScheduleAgentData.CurrentAgentWeekDays;
 
-			// The result is the union of both clients' days, with the dragged client's days first
-			// and no duplicates.
-			List<string> weekDays = new List<string>(dragWeekDays);
+			// The result is the target client's days that the dragged client does not have yet,
+			// so no day is added twice.
+			List<string> weekDays = new List<string>();
 			foreach (string day in dropWeekDays)
 			{
 				if (dragWeekDays.Contains(day) == false)

@@ -433,8 +433,7 @@ namespace MapMarket.Tests
 				Assert.That(dragged, Is.SameAs(Client(1)), "moved by " + d);
 			}
 			detected.SetValue(Map, handler);
-			// Альфа (Monday) dropped on Бета (Wednesday) gets the days chosen from both.
-			ChooseDays("Выберете день недели для посещения:", "понедельник среда");
+			// Альфа (Monday) dropped on Бета (Wednesday) gets Wednesday, the one day it lacks, without asking.
 			Drop(1, ItemPoint(Client(2)));
 			Assert.That(Schedule(), Is.EqualTo("Понедельник: Альфа, Среда: Альфа Бета"));
 			// Dropped on empty map: Альфа loses the chosen day, Бета its only day (and its job).
