@@ -619,9 +619,13 @@ namespace GaldaTix.MapMarket {
             if (node.Children != 0) {
                 int first = ((RowCol)node.GetNode(NodeTypeEnum.FirstChild).Row).Index;
                 int last = ((RowCol)node.GetNode(NodeTypeEnum.LastChild).Row).Index;
+                while (last + 1 < grdWorkTransport.Rows.Count &&
+                       grdWorkTransport.Rows[last + 1].Node.Level > node.Level) {
+                    last++;
+                }
                 for (int rowIndex = first; rowIndex <= last; rowIndex++) {
-                    // Filters that same row range by node level: 1 for route sheets, 2 for
-                    // documents.
+                    // Filters the node's whole subtree range by node level: 1 for route sheets,
+                    // 2 for documents.
                     if (grdWorkTransport.Rows[rowIndex].Node.Level == level) {
                         yield return grdWorkTransport.Rows[rowIndex];
                     }
