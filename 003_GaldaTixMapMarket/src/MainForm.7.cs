@@ -870,8 +870,8 @@ namespace GaldaTix.MapMarket
             if (IsControlPointChanged)
             {
                 // If the points were changed, any answer other than No binds them, and the tab is
-                // left only if binding succeeds. Answering No keeps the user on this page.
-                e.CanLeave = AskBox.ShowYesNo("Точки привязки изменены. Привязать изображение?") != DialogResult.No && BindControlPointsFromGrid();
+                // left only if binding succeeds. Answering No ignores the changes and leaves.
+                e.CanLeave = AskBox.ShowYesNo("Точки привязки изменены. Привязать изображение?") == DialogResult.No || BindControlPointsFromGrid();
             }
             if (!e.CanLeave)
             {

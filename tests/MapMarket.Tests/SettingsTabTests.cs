@@ -329,12 +329,18 @@ namespace MapMarket.Tests
 			}
 			Map.ZoomFactor = PaintDotNet.ScaleFactor.OneToOne;
 
-			// Leaving asks; No stays on the page, Yes binds and leaves.
+			// Leaving asks; No ignores the changes and leaves, Yes binds and leaves.
 			app.Messages.Clear();
 			app.Reply = DialogResult.No;
-			Assert.That(app.Select("tabPageClients"), Is.False);
+			Assert.That(app.Select("tabPageClients"));
 			Assert.That(app.Messages.Single(), Is.EqualTo("Точки привязки изменены. Привязать изображение?"));
 			app.Reply = DialogResult.Yes;
+			Assert.That(app.Select("tabPageSettingsMap"));
+			app.Get<Button>("allowBindingButton").PerformClick();
+			Points.Select(1, 5);
+			Points.Select(5, 5);
+			On(Points, "KeyPress", new KeyPressEventArgs(' '));
+			On(Points, "KeyPress", new KeyPressEventArgs(' '));
 			Assert.That(app.Select("tabPageClients"));
 			Assert.That(Map.ControlPoints[4], Is.EqualTo(new ControlPoint(new Point(300, 250), new GeoPoint(30.3m, 59.75m), true)));
 			Assert.That(Map.Map.CanTransform);
