@@ -91,7 +91,13 @@ namespace GaldaTix.MapMarket
 			// The splitter is placed so the track panel keeps its height plus a 10-pixel margin.
 			// Zero sizes, as when minimized, are skipped because the distance would be invalid.
 			if(this.splitMapViewAndAgentTrackBar.Size.Width != 0 && this.splitMapViewAndAgentTrackBar.Size.Height != 0)
-				this.splitMapViewAndAgentTrackBar.SplitterDistance = this.splitMapViewAndAgentTrackBar.Size.Height - agentsTrackPanel1.Height - 10;
+			{
+				// A window shorter than the panel and its margin gives a negative distance, which
+				// SplitterDistance refuses; a smaller one than Panel1MinSize it raises to that size.
+				int distance = this.splitMapViewAndAgentTrackBar.Size.Height - agentsTrackPanel1.Height - 10;
+				if(distance >= 0)
+					this.splitMapViewAndAgentTrackBar.SplitterDistance = distance;
+			}
 		}
 
 		private void agentsTrackPanel1_ValueChanged(object sender, EventArgs e)

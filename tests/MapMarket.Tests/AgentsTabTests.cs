@@ -277,6 +277,15 @@ namespace MapMarket.Tests
 				Invoke(typeof(Control), slider, m, new MouseEventArgs(MouseButtons.Left, 1, slider.Width - 20, slider.Height / 2, 0));
 			Assert.That(panel.Value - at, Is.EqualTo(TimeSpan.FromSeconds(1)).Within(TimeSpan.FromMilliseconds(100)));
 			Assert.That(raised, Is.EqualTo(2));
+			// A window too short for the panel and its margin keeps the splitter (the negative distance threw).
+			var split = app.Get<SplitContainer>("splitMapViewAndAgentTrackBar");
+			Size size = app.Form.Size;
+			app.Messages.Clear();
+			app.Form.Height = 120;
+			AppFixture.Pump();
+			Assert.That(split.Height, Is.LessThan(panel.Height + 10));
+			Assert.That(app.Messages, Is.Empty);
+			app.Form.Size = size;
 		}
 
 		[Test]
