@@ -896,7 +896,7 @@ namespace GaldaTix.MapMarket
             this.dockingTabSettings.Dock = System.Windows.Forms.DockStyle.Fill;
             this.dockingTabSettings.Location = new System.Drawing.Point(0, 0);
             this.dockingTabSettings.Name = "dockingTabSettings";
-            this.dockingTabSettings.SelectedIndex = 4;
+            this.dockingTabSettings.SelectedIndex = 3;
             this.dockingTabSettings.SelectedTabBold = true;
             this.dockingTabSettings.Size = new System.Drawing.Size(443, 723);
             this.dockingTabSettings.TabIndex = 1;
