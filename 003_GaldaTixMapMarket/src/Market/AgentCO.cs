@@ -22,10 +22,10 @@ namespace GaldaTix.MapMarket.Market
         }
 
         /// <summary>
-        /// The arrays are stored as passed, not copied. commitedOrderLocation, orderDate and
-        /// indexCommitedClients are read with the same index j, so orderDate and
-        /// indexCommitedClients need at least as many entries as commitedOrderLocation, and every
-        /// index must be valid in idClients.
+        /// The arrays are stored as passed, not copied. commitedOrderLocation and
+        /// indexCommitedClients are read with the same index j, so indexCommitedClients needs at
+        /// least as many entries as commitedOrderLocation, and every index must be valid in
+        /// idClients and orderDate.
         /// </summary>
         internal AgentCO(Agent baseAgent, int[] idClients, DateTime[] orderDate, GeoPoint[] commitedOrderLocation,
             DateTime[] commitedOrderDate, int[] indexCommitedClients) : base(baseAgent.Id)
@@ -54,7 +54,7 @@ namespace GaldaTix.MapMarket.Market
                 // The marker colour is copied once here, so later colour changes are not applied
                 // to existing markers.
                 MapViewItems.Add(new MapViewCommitedOrderItem(this.baseAgent.Цвет, commitedOrderLocation[j], 2,
-                    idClients[indexCommitedClients[j]], orderDate[j]));
+                    idClients[indexCommitedClients[j]], orderDate[indexCommitedClients[j]]));
             }
         }
 
