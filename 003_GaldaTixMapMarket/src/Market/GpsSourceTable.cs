@@ -178,7 +178,8 @@ namespace GaldaTix.MapMarket.Market {
                 ErrorBox.Show(exception, "Не могу загрузить треки");
             }
 
-            // If the load failed before AllItems was first set, AllItems is still null here.
+            // If the load failed before AllItems was first set, it starts as an empty array here.
+            if(data.AllItems == null) data.AllItems = new GpsSource[0];
             FillBindingList();
 
             UpdateGpsSourceDataVisibility();
