@@ -204,6 +204,13 @@ namespace GaldaTix.MapMarket.Market
             idToItem.Clear();
             base.ClearItems();
         }
+
+        protected override void SetItem(int index, T item)
+        {
+            idToItem.Remove(this[index].Id);
+            base.SetItem(index, item);
+            idToItem[item.Id] = item;
+        }
         #region ITypedList implementation
 
         /// <summary>
