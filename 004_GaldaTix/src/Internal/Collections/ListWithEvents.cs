@@ -60,13 +60,14 @@ namespace GaldaTix.Internal.Collections
 
 			// base.InsertItem skips the override, so there is no per-item event and one Added
 			// event covers the batch. index++ keeps the source order.
-			using(IEnumerator<T> @enum = collection.GetEnumerator())
+			List<T> items = new List<T>(collection);
+			using(IEnumerator<T> @enum = items.GetEnumerator())
 				while(@enum.MoveNext())
 					base.InsertItem(index++, @enum.Current);
 
-			// The sequence is enumerated a second time here to build the event's item list. An
+			// The event's item list is the same materialized list that was inserted. An
 			// empty sequence still raises an Added event with no items.
-			RaiseCollectionChanged(ListWithEventsChangeAction.Added, new List<T>(collection));
+			RaiseCollectionChanged(ListWithEventsChangeAction.Added, items);
 		}
 
 		/// <summary>
