@@ -81,12 +81,11 @@ namespace GaldaTix.Internal.Drawing
             if (size == Size.Empty)
                 size = srcBmp.Size;
 
-            // Width and height 0 make CopyImage keep the source dimensions. LR_COPYDELETEORG
-            // deletes the source bitmap on success, so srcBmp's handle is no longer valid after a
-            // successful copy.
+            // Width and height 0 make CopyImage keep the source dimensions. The source bitmap is
+            // left intact, so srcBmp's handle stays valid after the copy.
             IntPtr h = srcBmp.Size == size
-                ? CopyImage(srcBmp.handle, IMAGE_BITMAP, 0, 0, LR_COPYDELETEORG)
-                : CopyImage(srcBmp.handle, IMAGE_BITMAP, size.Width, size.Height, LR_COPYDELETEORG);
+                ? CopyImage(srcBmp.handle, IMAGE_BITMAP, 0, 0, 0)
+                : CopyImage(srcBmp.handle, IMAGE_BITMAP, size.Width, size.Height, 0);
 
             // Fast path: when CopyImage succeeds, the GDI copy below is skipped.
             if (h != IntPtr.Zero)
@@ -118,6 +117,10 @@ namespace GaldaTix.Internal.Drawing
                 // are no longer selected into any DC.
                 Gdi32.SelectObject(destDc.DangerousGetHandle(), destBmpCopyHandle);
                 Gdi32.SelectObject(srcDc.DangerousGetHandle(), srcDcHandle);                   
+
+                // The target bitmap is handed over to the result, so disposal must not delete it.
+                h = destBmp.DangerousGetHandle();
+                destBmp.SetHandleAsInvalid();
             }
 
             // Passes the error on through SetLastError so the caller can read it after getting
