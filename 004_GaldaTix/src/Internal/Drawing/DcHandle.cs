@@ -166,12 +166,28 @@ namespace GaldaTix.Internal.Drawing
                 WinDef.RECT clipRectW = new WinDef.RECT(clipRect);
                 WinDef.RECT updateRectW = new WinDef.RECT();
 
-                bool res = Gdi32.ScrollDC(handle, dx, dy, ref scrollRectW, ref clipRectW,
-                    updateRegion == null ? IntPtr.Zero : updateRegion.GetHrgn(compatibleGraphics), &updateRectW);
-                if (!res)
-                    throw new Win32Exception();
-                if (updateRegion != null) {
-                    updateRect = updateRectW;
+                IntPtr hrgn = updateRegion == null ? IntPtr.Zero : updateRegion.GetHrgn(compatibleGraphics);
+                try
+                {
+                    bool res = Gdi32.ScrollDC(handle, dx, dy, ref scrollRectW, ref clipRectW,
+                        hrgn, &updateRectW);
+                    if (!res)
+                        throw new Win32Exception();
+                    if (updateRegion != null) {
+                        // An infinite region has no HRGN (GetHrgn gives zero), so it stays as it is.
+                        if (hrgn != IntPtr.Zero)
+                            using (Region updated = Region.FromHrgn(hrgn))
+                            {
+                                updateRegion.MakeEmpty();
+                                updateRegion.Union(updated);
+                            }
+                        updateRect = updateRectW;
+                    }
+                }
+                finally
+                {
+                    if (hrgn != IntPtr.Zero)
+                        updateRegion.ReleaseHrgn(hrgn);
                 }
             }   
         }
