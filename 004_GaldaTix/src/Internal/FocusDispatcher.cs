@@ -39,9 +39,10 @@ namespace GaldaTix.Internal
                 //Получить координаты курсора из предоставленных сообщением данных
                 POINT pt = new POINT();
                 // The short casts keep negative coordinates on multi-monitor setups. Client
-                // coordinates are passed to WindowFromPoint, which expects screen coordinates.
+                // coordinates are converted to screen coordinates for WindowFromPoint.
                 pt.x = (short)((int)m.LParam & 0xFFFF);
                 pt.y = (short)(((int)m.LParam & 0xFFFF0000) >> 16);
+                ClientToScreen(m.HWnd, ref pt);
 
                 //Получите окно, расположенное в указанном месте (под курсором мыши)
                 m.HWnd = WindowFromPoint(pt);
@@ -57,15 +58,18 @@ namespace GaldaTix.Internal
                             control.Capture = false;
                     }
                 }
-                // Returning true swallows every WM_MOUSEMOVE, so no control receives mouse-move
-                // messages while the filter is installed.
-                return true;
+                // Returning false lets every WM_MOUSEMOVE continue on to its control while the
+                // filter is installed.
+                return false;
             }
             return false;
         }
 
         [DllImport("user32.dll")]
         static extern IntPtr WindowFromPoint(POINT point);
+
+        [DllImport("user32.dll")]
+        static extern bool ClientToScreen(IntPtr hWnd, ref POINT lpPoint);
 
         [DllImport("user32.dll")]
         static extern int SendMessage(IntPtr hWnd, int msg, IntPtr wparam, IntPtr lparam);
