@@ -38,7 +38,7 @@ namespace GaldaTix.Internal
 
 			// FileShare.Read lets other processes read the log while it is open. Opening fails if
 			// another handle already has the file open for writing.
-			this.file		= new FileStream(fileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read);
+			this.file		= new FileStream(fileName, FileMode.Append, FileAccess.Write, FileShare.Read);
 			this.encoding	= encoding;
 		}
 
@@ -73,6 +73,17 @@ namespace GaldaTix.Internal
 		public override Encoding Encoding
 		{
 			get { return encoding; }
+		}
+
+		/// <summary>
+		/// Releases the file used by this writer.
+		/// </summary>
+		/// <param name="disposing"><b>true</b> to release managed and unmanaged resources.</param>
+		protected override void Dispose(bool disposing)
+		{
+			if(disposing && file != null)
+				file.Dispose();
+			base.Dispose(disposing);
 		}
 	}
 }
