@@ -29,15 +29,6 @@ namespace GaldaTix.Internal
             CreateTable();
         }
 
-        /// <summary>
-        /// The finalizer runs a database command through marketDB, which may already have been
-        /// finalized by then.
-        /// </summary>
-        ~MarketDocumentTempTable()
-        {
-            DisposeCore();
-        }
-
         public string TableName
         {
             get { return this.tableName; }
