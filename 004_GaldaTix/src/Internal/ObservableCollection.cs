@@ -133,7 +133,7 @@ namespace GaldaTix.Internal
         /// Параметр <paramref name="list"/> имеет значение <see langword="null" />.
         /// </exception>
         public ObservableCollection(IList<T> list)
-            : base(list)
+            : base(new List<T>(list))
         {
         }
 
