@@ -61,11 +61,11 @@ namespace GaldaTix.Internal
 
             switch (type)
             {
-                // For longitude 'E' gives -1 and 'W' gives +1, which is not how SignToChar maps
-                // them, so the two do not round-trip for longitude.
+                // For longitude 'W' gives -1 and 'E' gives +1, matching SignToChar, so the two
+                // round-trip for longitude.
                 case DegreesType.Longitude:
-                    if (c == 'E') return -1f;
-                    else if (c == 'W') return 1f;
+                    if (c == 'W') return -1f;
+                    else if (c == 'E') return 1f;
                     else break;
                 case DegreesType.Latitude:
                     if (c == 'S') return -1f;
