@@ -387,6 +387,17 @@ namespace MapMarket.Tests
 			}
 
 			[Test]
+			public void Opens_WithNoReportsOfTheCatalogue_LeavingTheirButtonsOff()
+			{
+				using (var form = new НастройкаПолейСпискаДокументовForm(db.Connection, "Партнеры"))
+				{
+					form.Show();
+					Assert.AreEqual(1, Grid(form, "gridReports").Rows.Count);
+					Assert.IsFalse(Find<Button>(form, b => b.Name == "btnCopyReport").Enabled || Find<Button>(form, b => b.Name == "btnDeleteReport").Enabled);
+				}
+			}
+
+			[Test]
 			public void TickingAField_StoresItAtTheEndOfTheReport()
 			{
 				using (var form = new НастройкаПолейСпискаДокументовForm(db.Connection, "Документы"))

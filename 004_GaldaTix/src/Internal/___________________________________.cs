@@ -87,7 +87,7 @@ namespace GaldaTix.Internal
 			// column set and resets the sizes.
 			SetGridReportsColumnsSize();
 
-			if (gridReports.Rows.Count > 0)
+			if (gridReports.Rows.Count > 1)
 			{
 				// When no saved code matches, for example after the selected report was deleted,
 				// the first data row is selected; row 0 is the fixed header.
@@ -110,7 +110,7 @@ namespace GaldaTix.Internal
 			}
 
 			gridReports.Redraw = true;
-			btnCopyReport.Enabled = btnDeleteReport.Enabled = btnDefaultSettings.Enabled = gridReports.Rows.Count > 0;
+			btnCopyReport.Enabled = btnDeleteReport.Enabled = btnDefaultSettings.Enabled = gridReports.Rows.Count > 1;
 		}
 
 		private void FillGridColumns(bool restoreSelection)
@@ -318,7 +318,7 @@ namespace GaldaTix.Internal
 			else
 			{
 				// The order value is displayed as text; a NULL order leaves the cell blank.
-				t = (Convert.IsDBNull(gridColumns[e.Row, "Очередность"])) ? "" : (string)gridColumns[e.Row, "Очередность"];
+				t = (Convert.IsDBNull(gridColumns[e.Row, "Очередность"])) ? "" : Convert.ToString(gridColumns[e.Row, "Очередность"]);
 			}
 
 			StringFormat fmt = new StringFormat();
