@@ -220,13 +220,13 @@ namespace GaldaTix.Controls.MapView
 		{
 			decimal l = Math.Max(a.Long, b.Long);
 			decimal r = Math.Min(a.Long + a.SizeLong, b.Long + b.SizeLong);
-			decimal b1 = Math.Min(a.Lat, b.Lat);
-			decimal t = Math.Max(a.Lat + a.SizeLat, b.Lat + b.SizeLat);
+			decimal top = Math.Min(a.Lat, b.Lat);
+			decimal bottom = Math.Max(a.Lat + a.SizeLat, b.Lat + b.SizeLat);
 
 			// Rectangles that only touch give a zero-width or zero-height result here, not Empty.
 			// Only disjoint ones return Empty.
-			if (r >= l && t <= b1)
-				return new GeoRectangle(l, b1, r - l, t - b1);
+			if (r >= l && bottom <= top)
+				return new GeoRectangle(l, top, r - l, bottom - top);
 			else
 				return GeoRectangle.Empty;
 		}

@@ -1042,17 +1042,17 @@ namespace GaldaTix.Controls.MapView
 
         private GeoRectangle ImageRectangleToGeoRectangleInt(Rectangle imageRect)
         {
-            var minMax = new double[2];
+            var point = new double[2];
 
-            reverseTransform.GetPoint(imageRect.Left, imageRect.Top, minMax);
+            reverseTransform.GetPoint(imageRect.Left, imageRect.Top, point);
 
-            var left = minMax[0];
-            var top = minMax[1];
+            var left = point[0];
+            var top = point[1];
 
-            reverseTransform.GetPoint(imageRect.Right, imageRect.Bottom, minMax);
+            reverseTransform.GetPoint(imageRect.Right, imageRect.Bottom, point);
 
-            var right = minMax[0];
-            var bottom = minMax[1];
+            var right = point[0];
+            var bottom = point[1];
 
             return GeoRectangle.FromLTRB((decimal)left, (decimal)top, (decimal)right, (decimal)bottom);
         }

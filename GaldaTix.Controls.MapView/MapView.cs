@@ -1114,8 +1114,8 @@ namespace GaldaTix.Controls.MapView
         {
             if (ReferenceEquals(_cacheDc, null))
                 return;
-            IntPtr hardDC = _cacheDc.DangerousGetHandle();
-            using (var graphics = Graphics.FromHdc(hardDC))
+            IntPtr cacheHdc = _cacheDc.DangerousGetHandle();
+            using (var graphics = Graphics.FromHdc(cacheHdc))
             {
                 graphics.Clear(BackColor);
             }
@@ -1614,10 +1614,10 @@ namespace GaldaTix.Controls.MapView
         {
             _validCacheBitmap = false;
             Region scrollOverflowRegion = new Region();
-            Rectangle lololool;
+            Rectangle updateRect;
             // The returned update rectangle and region are not used; the full redraw above covers
             // the uncovered strip.
-            _cacheDc.ScrollDC(shift.Width, shift.Height, ClientRectangle, ClientRectangle, scrollOverflowRegion, out lololool);
+            _cacheDc.ScrollDC(shift.Width, shift.Height, ClientRectangle, ClientRectangle, scrollOverflowRegion, out updateRect);
         }
 
         #endregion Shift Cache Bitmap
@@ -1947,16 +1947,16 @@ namespace GaldaTix.Controls.MapView
             // one pixel when X or Y is above 1, so the map source always gets a whole tile plus a
             // one-pixel margin to draw from. Example: with a 256-pixel tile at 1:2 the area is at
             // least 128 by 128 client pixels.
-            Rectangle magicRectangle = clientClip;
-            magicRectangle.Width = Math.Max(magicRectangle.Width, ZoomFactor.ScaleScalar(Map.TileWidth));
-            magicRectangle.Height = Math.Max(magicRectangle.Height, ZoomFactor.ScaleScalar(Map.TileHeight));
-            if (magicRectangle.X > 1)
-                magicRectangle.X -= 1;
-            if (magicRectangle.Y > 1)
-                magicRectangle.Y -= 1;
+            Rectangle paddedClientClip = clientClip;
+            paddedClientClip.Width = Math.Max(paddedClientClip.Width, ZoomFactor.ScaleScalar(Map.TileWidth));
+            paddedClientClip.Height = Math.Max(paddedClientClip.Height, ZoomFactor.ScaleScalar(Map.TileHeight));
+            if (paddedClientClip.X > 1)
+                paddedClientClip.X -= 1;
+            if (paddedClientClip.Y > 1)
+                paddedClientClip.Y -= 1;
             // Converts through the public ClientToMap, which throws when Map is null; the null
             // check above keeps that from happening here.
-            Rectangle srcClip = ClientToMap(magicRectangle);
+            Rectangle srcClip = ClientToMap(paddedClientClip);
             // Widened to whole tiles, so each tile is stretched from its own first pixel to the
             // same client pixels whatever clip paints it.
             srcClip = Rectangle.FromLTRB(srcClip.Left - srcClip.Left % Map.TileWidth, srcClip.Top - srcClip.Top % Map.TileHeight,

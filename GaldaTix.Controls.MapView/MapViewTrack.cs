@@ -638,23 +638,21 @@ namespace GaldaTix.Controls.MapView
                 geoRect = GeoRectangle.Empty;
                 return;
             }
-            var min = new GeoPoint(Decimal.MaxValue, Decimal.MinValue);
-            var max = new GeoPoint(Decimal.MinValue, Decimal.MaxValue);
+            var leftTop = new GeoPoint(Decimal.MaxValue, Decimal.MinValue);
+            var rightBottom = new GeoPoint(Decimal.MinValue, Decimal.MaxValue);
             for (int i = 0; i < points.Count; i++)
             {
                 var gp = points[i].GeoPoint;
-                if (gp.Long < min.Long)
-                    min.Long = gp.Long;
-                if (gp.Long > max.Long)
-                    max.Long = gp.Long;
-                if (gp.Lat > min.Lat)
-                    min.Lat = gp.Lat;
-                if (gp.Lat < max.Lat)
-                    max.Lat = gp.Lat;
+                if (gp.Long < leftTop.Long)
+                    leftTop.Long = gp.Long;
+                if (gp.Long > rightBottom.Long)
+                    rightBottom.Long = gp.Long;
+                if (gp.Lat > leftTop.Lat)
+                    leftTop.Lat = gp.Lat;
+                if (gp.Lat < rightBottom.Lat)
+                    rightBottom.Lat = gp.Lat;
             }
-            // Here min holds the largest latitude and max the smallest, as the comparisons above
-            // show.
-            geoRect = new GeoRectangle(min, max);
+            geoRect = new GeoRectangle(leftTop, rightBottom);
         }
 
         private void UpdateTrackLength()
@@ -801,8 +799,8 @@ namespace GaldaTix.Controls.MapView
                 {
                     startOffset = i;
                     startTruncated = true;
-                    GeoPoint delLoong = GetDivisionPoint(points[i - 1], points[i], intersectInterval.Minimum);
-                    listViewablePoints.Insert(0, mapView.Map.GeoPointToPoint(delLoong));
+                    GeoPoint windowStartPoint = GetDivisionPoint(points[i - 1], points[i], intersectInterval.Minimum);
+                    listViewablePoints.Insert(0, mapView.Map.GeoPointToPoint(windowStartPoint));
                     extraSubSplitIntervalIndex.Add(0);
                     lastTime = intersectInterval.Minimum;
                 }
@@ -811,9 +809,7 @@ namespace GaldaTix.Controls.MapView
                 else if (i < points.Count)
                 {
                     extraSubSplitIntervalIndex.Add(0);
-                    MapViewTrackPoint tmpPoint;
-                    tmpPoint = points[i];
-                    lastTime = tmpPoint.Time;
+                    lastTime = points[i].Time;
                 }
                 // Consumes the contiguous run of points inside the window, which works because the
                 // points are sorted.
@@ -823,13 +819,10 @@ namespace GaldaTix.Controls.MapView
                     // that of the point being added.
                     if ((lastTime != points[i].Time) && detectInterval)
                     {
-                        MapViewTrackPoint tmpPoint2;
-                        tmpPoint2 = points[i];
-                        if ((tmpPoint2.Time - lastTime) > splitInterval)
+                        if ((points[i].Time - lastTime) > splitInterval)
                             extraSubSplitIntervalIndex.Add(listViewablePoints.Count);
                     }
-                    MapViewTrackPoint tmpPoint3 = points[i];
-                    lastTime = tmpPoint3.Time;
+                    lastTime = points[i].Time;
                     listViewablePoints.Add(mapView.Map.GeoPointToPoint(points[i++].GeoPoint));
                 }
                 // Points remain after the window, so an interpolated point is added at the window
@@ -837,8 +830,8 @@ namespace GaldaTix.Controls.MapView
                 if (i < points.Count)
                 {
                     endTruncated = true;
-                    GeoPoint theTumorPoint = GetDivisionPoint(points[i - 1], points[i], intersectInterval.Maximum);
-                    listViewablePoints.Add(mapView.Map.GeoPointToPoint(theTumorPoint));
+                    GeoPoint windowEndPoint = GetDivisionPoint(points[i - 1], points[i], intersectInterval.Maximum);
+                    listViewablePoints.Add(mapView.Map.GeoPointToPoint(windowEndPoint));
                 }
                 #endregion
             }

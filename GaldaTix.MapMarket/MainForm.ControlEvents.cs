@@ -416,7 +416,7 @@ namespace GaldaTix.MapMarket
 			UpdateTabClientVisibility();
 		}
 
-		private void button1_Click(object sender, EventArgs e)
+		private void btnWarehouseFilter_Click(object sender, EventArgs e)
 		{
 			using (var filterDialog = new Market_lib.Работа_с_фильтром(this, MarketDB.Connection, WarehouseSpid))
 			{

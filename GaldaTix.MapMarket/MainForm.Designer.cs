@@ -70,7 +70,7 @@ namespace GaldaTix.MapMarket
             this.tabPageWarehouse = new C1.Win.C1Command.C1DockingTabPage();
             this.grdWarehouses = new C1.Win.C1FlexGrid.C1FlexGrid();
             this.rSСписокскладовдлякартыBindingSource = new System.Windows.Forms.BindingSource(this.components);
-            this.button1 = new System.Windows.Forms.Button();
+            this.btnWarehouseFilter = new System.Windows.Forms.Button();
             this.tabPageSettings = new C1.Win.C1Command.C1DockingTabPage();
             this.dockingTabSettings = new C1.Win.C1Command.C1DockingTab();
             this.tabPageSettingsApplication = new C1.Win.C1Command.C1DockingTabPage();
@@ -829,7 +829,7 @@ namespace GaldaTix.MapMarket
             // tabPageWarehouse
             // 
             this.tabPageWarehouse.Controls.Add(this.grdWarehouses);
-            this.tabPageWarehouse.Controls.Add(this.button1);
+            this.tabPageWarehouse.Controls.Add(this.btnWarehouseFilter);
             this.tabPageWarehouse.Location = new System.Drawing.Point(6, 24);
             this.tabPageWarehouse.Name = "tabPageWarehouse";
             this.tabPageWarehouse.Size = new System.Drawing.Size(443, 723);
@@ -865,17 +865,17 @@ namespace GaldaTix.MapMarket
             this.rSСписокскладовдлякартыBindingSource.DataMember = "RS_Список_складов_для_карты";
             this.rSСписокскладовдлякартыBindingSource.DataSource = this.marketDataSet;
             // 
-            // button1
+            // btnWarehouseFilter
             // 
-            this.button1.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right)));
-            this.button1.BackColor = System.Drawing.SystemColors.Control;
-            this.button1.Image = global::GaldaTix.MapMarket.Properties.Resources.Фильтр22х22;
-            this.button1.Location = new System.Drawing.Point(406, 3);
-            this.button1.Name = "button1";
-            this.button1.Size = new System.Drawing.Size(34, 31);
-            this.button1.TabIndex = 2;
-            this.button1.UseVisualStyleBackColor = true;
-            this.button1.Click += new System.EventHandler(this.button1_Click);
+            this.btnWarehouseFilter.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right)));
+            this.btnWarehouseFilter.BackColor = System.Drawing.SystemColors.Control;
+            this.btnWarehouseFilter.Image = global::GaldaTix.MapMarket.Properties.Resources.Фильтр22х22;
+            this.btnWarehouseFilter.Location = new System.Drawing.Point(406, 3);
+            this.btnWarehouseFilter.Name = "btnWarehouseFilter";
+            this.btnWarehouseFilter.Size = new System.Drawing.Size(34, 31);
+            this.btnWarehouseFilter.TabIndex = 2;
+            this.btnWarehouseFilter.UseVisualStyleBackColor = true;
+            this.btnWarehouseFilter.Click += new System.EventHandler(this.btnWarehouseFilter_Click);
             // 
             // tabPageSettings
             // 

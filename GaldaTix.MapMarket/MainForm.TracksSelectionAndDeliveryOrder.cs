@@ -155,8 +155,8 @@ namespace GaldaTix.MapMarket {
 				return;
 			}
 			_isInMapViewSelectionHandler = true;
-			bool isOnlyAllocatedItemSelected = false;
-			List<MapViewWorkItem> viewSelectedIds = new List<MapViewWorkItem>();
+			bool anyAllocatedItemSelected = false;
+			List<MapViewWorkItem> selectedWorkItems = new List<MapViewWorkItem>();
 			MapViewClientItem cli;
 			MapViewWarehouseItem wai;
 			MapViewClientItem hcli;
@@ -169,21 +169,21 @@ namespace GaldaTix.MapMarket {
 					// An item counts only if it is the very instance stored for that id among the
 					// unallocated document clients; a different item with the same id is ignored.
 					if (_workDocClientsVisibility.TryGetValue(cli.Id, out hcli) && cli == hcli) {
-						viewSelectedIds.Add(cli);
+						selectedWorkItems.Add(cli);
 					} else if (MapMarketSettings.SelectAllocated && _workTransClientsVisibility.TryGetValue(cli.Id, out hcli) && cli == hcli) {
-						viewSelectedIds.Add(cli);
-						isOnlyAllocatedItemSelected = true;
+						selectedWorkItems.Add(cli);
+						anyAllocatedItemSelected = true;
 					}
 				} else if (wai != null) {
 					if (_workDocWarehousesVisibility.TryGetValue(wai.Id, out hwai) && wai == hwai) {
-						viewSelectedIds.Add(wai);
+						selectedWorkItems.Add(wai);
 					} else if (MapMarketSettings.SelectAllocated && _workTransWarehousesVisibility.TryGetValue(wai.Id, out hwai) && wai == hwai) {
-						viewSelectedIds.Add(wai);
-						isOnlyAllocatedItemSelected = true;
+						selectedWorkItems.Add(wai);
+						anyAllocatedItemSelected = true;
 					}
 				}
 			}
-			if (viewSelectedIds.Count == 0) {
+			if (selectedWorkItems.Count == 0) {
 				mapView.ClearSelection();
 				_isInMapViewSelectionHandler = false;
 				return;
@@ -196,8 +196,8 @@ namespace GaldaTix.MapMarket {
 				_isInMapViewSelectionHandler = false;
 				return;
 			}
-			bool isSelectedNodeMList = false;
-			int nodeMListIndex = -1;
+			bool isTransportSelected = false;
+			int mlistId = -1;
 			bool addedNewMList = false;
 			Node nod = grdWorkTransport.Rows[selection.r1].Node;
 			// Level 0 is a transport, level 1 a route sheet, level 2 a document; a document row is
@@ -206,15 +206,15 @@ namespace GaldaTix.MapMarket {
 				nod = nod.GetNode(NodeTypeEnum.Parent);
 			}
 			if (nod.Level == 0) {
-				isSelectedNodeMList = true;
+				isTransportSelected = true;
 				if (nod.Children == 0) {
 					// -2 marks a transport with no route sheets yet, so a new one is created below
 					// instead of asking the user which one to use.
-					nodeMListIndex = -2;
+					mlistId = -2;
 				} else {
-					nodeMListIndex = AskWhichMList(grdWorkTransport, GetWorkTransportNodeCenter(nod), nod, false);
+					mlistId = AskWhichMList(grdWorkTransport, GetWorkTransportNodeCenter(nod), nod, false);
 					// -1 means the user cancelled the choice of route sheet.
-					if (nodeMListIndex == -1) {
+					if (mlistId == -1) {
 						mapView.ClearSelection();
 						_isInMapViewSelectionHandler = false;
 						return;
@@ -223,7 +223,7 @@ namespace GaldaTix.MapMarket {
 			}
 
 			List<int> ourFilteredNaklIds = new List<int>();
-			foreach (MapViewWorkItem viewSelected in viewSelectedIds) {
+			foreach (MapViewWorkItem viewSelected in selectedWorkItems) {
 				foreach (MarketDataSet.RS_Список_документов_для_картыRow r in marketDataSet.RS_Список_документов_для_карты.Rows) {
 					if (IsDocumentOf(viewSelected, r.Код_партнера, r.Операция)) {
 						ourFilteredNaklIds.Add(r.Код_документа);
@@ -237,7 +237,7 @@ namespace GaldaTix.MapMarket {
 						continue;
 					}
 					ourFilteredNaklIds.Add((int)grdWorkTransport[i, 10]);
-					isOnlyAllocatedItemSelected = true;
+					anyAllocatedItemSelected = true;
 				}
 			}
 
@@ -248,39 +248,39 @@ namespace GaldaTix.MapMarket {
 			}
 
 			Node mlistNode;
-			if (isSelectedNodeMList) {
-				if (nodeMListIndex == -2) {
+			if (isTransportSelected) {
+				if (mlistId == -2) {
 					// Column 10 holds the node's id: the transport id on a level 0 row, the route
 					// sheet id on level 1, the document id on level 2.
-					nodeMListIndex = MListCreate((int)nod.Row[10], ourFilteredNaklIds.ToArray());
+					mlistId = MListCreate((int)nod.Row[10], ourFilteredNaklIds.ToArray());
 					addedNewMList = true;
 				}
 				else {
-					MListAdd(nodeMListIndex, (int)nod.Row[10], ourFilteredNaklIds.ToArray());
+					MListAdd(mlistId, (int)nod.Row[10], ourFilteredNaklIds.ToArray());
 				}
 			}
 			else {
 				mlistNode = nod.GetNode(NodeTypeEnum.Parent);
-				nodeMListIndex = (int)nod.Row[10];
-				MListAdd(nodeMListIndex, (int)mlistNode.Row[10], ourFilteredNaklIds.ToArray());
+				mlistId = (int)nod.Row[10];
+				MListAdd(mlistId, (int)mlistNode.Row[10], ourFilteredNaklIds.ToArray());
 			}
-			if (isOnlyAllocatedItemSelected) {
+			if (anyAllocatedItemSelected) {
 				for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++) {
-					Node ndd = grdWorkTransport.Rows[i].Node;
+					Node sheetNode = grdWorkTransport.Rows[i].Node;
 					// After documents move to the target sheet, any other route sheet left with no
 					// documents outside the moved set is emptied by the move and is deleted.
-					if (ndd.Level != 1 || (int)ndd.Row[10] == nodeMListIndex) {
+					if (sheetNode.Level != 1 || (int)sheetNode.Row[10] == mlistId) {
 						continue;
 					}
-					int[] ourNaklIds = GetNaklsFromMlistNode(ndd);
+					int[] ourNaklIds = GetNaklsFromMlistNode(sheetNode);
 					int[] restNaklIds = SubstactArray(ourFilteredNaklIds.ToArray(), ourNaklIds);
 					if (restNaklIds.Length != 0) {
 						// A sheet that lost only some of its documents is re-summed.
 						if (restNaklIds.Length != ourNaklIds.Length)
-							MListSumm((int)ndd.Row[10], (int)ndd.GetNode(NodeTypeEnum.Parent).Row[10]);
+							MListSumm((int)sheetNode.Row[10], (int)sheetNode.GetNode(NodeTypeEnum.Parent).Row[10]);
 						continue;
 					}
-					MListDelete((int)ndd.Row[10]);
+					MListDelete((int)sheetNode.Row[10]);
 				}
 			}
 			mapView.ClearSelection();
@@ -288,7 +288,7 @@ namespace GaldaTix.MapMarket {
 			// A newly created sheet is selected only after the grids are rebuilt, because the
 			// rebuild replaces the rows.
 			if (addedNewMList) {
-				SelectMListById(nodeMListIndex);
+				SelectMListById(mlistId);
 			}
 			_isInMapViewSelectionHandler = false;
 		}

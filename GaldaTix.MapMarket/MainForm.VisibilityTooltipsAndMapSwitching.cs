@@ -650,21 +650,21 @@ namespace GaldaTix.MapMarket {
         }
 
         private int[] GetNaklsFromTransportNode(Node transport) {
-            var nodes = new List<int>();
+            var naklIds = new List<int>();
             foreach (var row in WTEnumRowInNode(transport, 2)) {
-                nodes.Add((int)row[10]);
+                naklIds.Add((int)row[10]);
             }
-            return nodes.ToArray();
+            return naklIds.ToArray();
         }
 
         private int[] GetNaklsFromMlistNode(Node mlist) {
             // The child count is only a capacity hint. Every row in the child range is collected,
             // whatever its level.
-            var nodes = new List<int>(mlist.Children);
+            var naklIds = new List<int>(mlist.Children);
             foreach (var row in WTEnumRowInNode(mlist)) {
-                nodes.Add((int)row[10]);
+                naklIds.Add((int)row[10]);
             }
-            return nodes.ToArray();
+            return naklIds.ToArray();
         }
 
         // Partner and warehouse codes overlap, so a document belongs to an item only when its
@@ -674,22 +674,22 @@ namespace GaldaTix.MapMarket {
         }
 
         private int[] GetNaklsFromMlistNode(Node mlist, MapViewWorkItem client) {
-            var nodes = new List<int>(mlist.Children);
+            var naklIds = new List<int>(mlist.Children);
             foreach (var row in WTEnumRowInNode(mlist)) {
                 // Only documents of the given partner, by columns 11 and 14, are returned.
                 if (IsDocumentOf(client, (int)row[11], (string)row[14])) {
-                    nodes.Add((int)row[10]);
+                    naklIds.Add((int)row[10]);
                 }
             }
-            return nodes.ToArray();
+            return naklIds.ToArray();
         }
 
         private int[] GetMListFromTransportNode(Node transport) {
-            var nodes = new List<int>(transport.Children);
+            var mlistIds = new List<int>(transport.Children);
             foreach (var row in WTEnumRowInNode(transport, 1)) {
-                nodes.Add((int)row[10]);
+                mlistIds.Add((int)row[10]);
             }
-            return nodes.ToArray();
+            return mlistIds.ToArray();
         }
 
         private void DragInternalTransport(Point dropPoint, int dstRow, DragDropInfo dragInfo) {

@@ -274,7 +274,7 @@ public partial class MainForm : Form
 	private MarketDataSetTableAdapters.RS_Список_складов_для_картыTableAdapter rS_Список_складов_для_картыTableAdapter;
 	private C1FlexGrid grdWarehouses;
 	private BindingSource rSСписокскладовдлякартыBindingSource;
-	private Button button1;
+	private Button btnWarehouseFilter;
 	private C1DockingTabPage tabPageAgentsScheduleOfVisits;
 	private ComboBox cbxScheduleAgents;
 	private Label label9;

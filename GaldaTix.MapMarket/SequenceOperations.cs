@@ -228,16 +228,16 @@ namespace GaldaTix.MapMarket {
         private void RefreshAllData() {
             var sortedSequence = new SortedDictionary<int, List<TSequenceData>>();
             this.currentSequenceNumber = int.MinValue;
-            var korespondence = new List<int>();
+            var usedNumbers = new List<int>();
             foreach(TSequenceData dataItem in this.sequenceData) {
                 // Equal numbers are bumped to the next free value. Two items at 2 become 2 and 3.
                 int number = dataItem.GetMinNumber();
                 if (number != 0) {
-                    while(korespondence.Contains(number)) {
+                    while(usedNumbers.Contains(number)) {
                         number++;
                     }
 
-                    korespondence.Add(number);
+                    usedNumbers.Add(number);
                     dataItem.Number = number;
                     if (dataItem.Number > this.currentSequenceNumber) {
                         this.currentSequenceNumber = dataItem.Number;

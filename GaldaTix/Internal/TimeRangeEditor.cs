@@ -19,8 +19,8 @@ namespace GaldaTix.Internal
 		{
 			// Without the drop-down service there is no host for the editor, so the value comes
 			// back unchanged.
-			IWindowsFormsEditorService doc = (IWindowsFormsEditorService) provider.GetService(typeof(IWindowsFormsEditorService));
-			if(doc == null)
+			IWindowsFormsEditorService editorService = (IWindowsFormsEditorService) provider.GetService(typeof(IWindowsFormsEditorService));
+			if(editorService == null)
 				return value;
 
 			string title = string.Empty;
@@ -37,13 +37,13 @@ namespace GaldaTix.Internal
 				break;
 			}
 
-			using(TimeRangeUI uc = new TimeRangeUI(title, doc))
+			using(TimeRangeUI uc = new TimeRangeUI(title, editorService))
 			{
 				// Unboxing requires a SimpleTimeRange; null or another type throws.
 				uc.Value = (SimpleTimeRange)value;
 				// DropDownControl returns only after the drop-down closes, so the edited value is
 				// read here.
-				doc.DropDownControl(uc);
+				editorService.DropDownControl(uc);
 				value = uc.Value;
 			}
 

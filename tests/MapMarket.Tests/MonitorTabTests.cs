@@ -551,9 +551,9 @@ namespace MapMarket.Tests
 			Assert.That(Cell("grdWarehouses", "Код склада", 2, "Latitude"), Is.EqualTo(item.LongLat.Lat));
 			Choose("grdWarehouses", "Код склада", 2);
 			// Nor an empty warehouse list.
-			Filter("button1", "WarehouseSpid", 7, 99);
+			Filter("btnWarehouseFilter", "WarehouseSpid", 7, 99);
 			Mouse(app.MapView, "OnMouseClick", MouseButtons.Left, p);
-			Filter("button1", "WarehouseSpid", 0, 0);
+			Filter("btnWarehouseFilter", "WarehouseSpid", 0, 0);
 		}
 
 		[Test]
@@ -568,12 +568,12 @@ namespace MapMarket.Tests
 			Assert.That(item.Selected);
 			Centred(item);
 
-			Filter("button1", "WarehouseSpid", 7, 2);
+			Filter("btnWarehouseFilter", "WarehouseSpid", 7, 2);
 			Assert.That(app.Column("grdWarehouses", "Наименование склада"), Is.EqualTo(new[] { "Склад Южный" }));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 2 }));
 			Assert.That(app.Select("tabPageClients") && app.Select("tabPageWarehouse"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 2 }));
-			Filter("button1", "WarehouseSpid", 0, 0);
+			Filter("btnWarehouseFilter", "WarehouseSpid", 0, 0);
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));
 
 			// Binding the map again (a control point ticked off and on) reloads the map's items: the
