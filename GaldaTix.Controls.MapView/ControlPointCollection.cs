@@ -63,8 +63,7 @@ namespace GaldaTix.Controls.MapView
 		public IEnumerator<ControlPoint> GetEnumerator()
 		{
 			// Enumerates a snapshot list, so replacing slots during a loop does not affect it.
-			List<ControlPoint> tmp = new List<ControlPoint>(cps);
-			return tmp.GetEnumerator();
+			return new List<ControlPoint>(cps).GetEnumerator();
 		}
 
 		#endregion

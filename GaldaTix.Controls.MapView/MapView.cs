@@ -449,7 +449,7 @@ namespace GaldaTix.Controls.MapView
                 // AutoScrollPosition is stored as negative values, so both parts are negated to
                 // give a positive pixel offset into the zoomed image.
                 Point aspos = AutoScrollPosition;
-                return new Point(-aspos.X, -AutoScrollPosition.Y);
+                return new Point(-aspos.X, -aspos.Y);
             }
             // Resets any selection in progress, then limits the offset to the range 0 to zoomed
             // size minus client size on each axis. The Max calls run after the Min calls, so a map
@@ -638,8 +638,7 @@ namespace GaldaTix.Controls.MapView
             {
                 if (_workMode != MapViewWorkMode.Binding)
                     return null;
-                ControlPoint t = _bindingCP[_selectedCP];
-                return t;
+                return _bindingCP[_selectedCP];
             }
         }
 

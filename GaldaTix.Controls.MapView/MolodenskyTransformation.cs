@@ -150,10 +150,10 @@ namespace GaldaTix.Controls.MapView
 		*/
 		public override GeoPoint Transform(GeoPoint point)
 		{
-			// Input is decimal degrees; the double cast turns the decimal coordinates into double
+			// Input is decimal degrees; the cast turns the decimal coordinates into double
 			// precision.
-			double lon = (double)(double)point.Long;
-			double lat = (double)(double)point.Lat;
+			double lon = (double)point.Long;
+			double lat = (double)point.Lat;
 			double latInRadians = lat * Math.PI / 180.0;
 			double lonInRadians = lon * Math.PI / 180.0;
 

@@ -685,8 +685,7 @@ namespace GaldaTix.MapMarket {
                 }
             }
 
-            var sinfo = new AgentsScheduleJobsSelectionInfo(grdScheduleWeekdays.TopRow, node.Level, (string)node.Row["Наименование партнера"], nodeWeekDay, selectedClientsRows.ToArray());
-            return sinfo;
+            return new AgentsScheduleJobsSelectionInfo(grdScheduleWeekdays.TopRow, node.Level, (string)node.Row["Наименование партнера"], nodeWeekDay, selectedClientsRows.ToArray());
         }
 
         /// <summary>

@@ -785,7 +785,7 @@ namespace GaldaTix.MapMarket
 
 				// A client is shown only when the dictionary holds this very object, not just
 				// another item with the same id.
-				if (_agentsClientsVisibility.TryGetValue(item.Id, out dstItem) && (object)dstItem == (object)item)
+				if (_agentsClientsVisibility.TryGetValue(item.Id, out dstItem) && dstItem == item)
 					item.Visible = true;
 				else
 					item.Visible = false;

@@ -512,8 +512,7 @@ namespace GaldaTix.MapMarket {
 
 			sequenceMainwarehouseGeoPoint = warehousePt;
 
-			Point ptMainWarehouse = mapView.Map.GeoPointToPoint(warehousePt);
-			return ptMainWarehouse;
+			return mapView.Map.GeoPointToPoint(warehousePt);
 		}
 
 		private РазвозSequenceData[] BuildSequenceInfo(Node mlistNode) {

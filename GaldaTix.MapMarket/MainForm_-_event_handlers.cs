@@ -248,7 +248,7 @@ namespace GaldaTix.MapMarket
                 //Транспорт на МЛ
                 if (dstNode.Row.Equals(mlistNode.GetNode(NodeTypeEnum.Parent).Row)) return;
                 node = dstNode;
-                MListSetTransport((int)(int)mlistNode.Row[10], (int)(int)dstNode.Row[10]);
+                MListSetTransport((int)mlistNode.Row[10], (int)dstNode.Row[10]);
                 for (int i = 0; i < listNakl.Length; i++)
                     MListSetTransport(listNakl[i], (int)dstNode.Row[10]);
             }

@@ -194,8 +194,7 @@ namespace GaldaTix.MapMarket
 	                {
 						if (weekDayList.Contains(weekDayFilter))
 						{
-							List<string> resultWeekDayList = new List<string>() { weekDayFilter };
-							return resultWeekDayList.AsReadOnly();
+							return new List<string>() { weekDayFilter }.AsReadOnly();
 						}
 	                }
 

@@ -55,8 +55,7 @@ namespace GaldaTix.MapMarket
         {
             get
             {
-                TSequenceData d = data;
-                return d.Item.DrawBounds.Size;
+                return data.Item.DrawBounds.Size;
             }
         }
         #endregion

@@ -810,7 +810,7 @@ Public Class Работа_с_фильтром
                         Dim o As Главный.ФильтрАналитикаЗначения = Главный.ФильтрАналитикаПолучитьЗначения(spid, code_анал)
                         ' Without a stored value the sign is ** (содержит) and the text is empty.
                         If o IsNot Nothing Then
-                            Значение.Text = CStr(o.Наименование)
+                            Значение.Text = o.Наименование
                             Установить_Знак(o.Знак)
                         Else
                             Установить_Знак("**")
@@ -878,8 +878,8 @@ Public Class Работа_с_фильтром
                         End With
                         Dim o As Главный.ФильтрАналитикаЗначения = Главный.ФильтрАналитикаПолучитьЗначения(spid, code_анал)
                         If o IsNot Nothing Then
-                            Значение1.Text = CStr(o.Значение1)
-                            Значение2.Text = CStr(o.Значение2)
+                            Значение1.Text = o.Значение1
+                            Значение2.Text = o.Значение2
                             Установить_Знак(o.Знак)
                             ' Only the interval sign [] shows the second number box and changes
                             ' the label to "Значение с:".

@@ -105,8 +105,7 @@ namespace SetupNgen
 				+ framework
 				+ "\\v" + Environment.Version.ToString(3) + "\\";
 			string pathExpanded = Environment.ExpandEnvironmentVariables(path);
-			string pathWithNgen = Path.Combine(pathExpanded, "ngen.exe");
-			return pathWithNgen;
+			return Path.Combine(pathExpanded, "ngen.exe");
 		}
 	}
 }

@@ -532,8 +532,7 @@ namespace GaldaTix.MapMarket.Track
         ? 0 : 1;
       for (int i = 0; i < countDay + missDay; i++)
       {
-        DateTime dt = minTime;
-        dt = dt.AddDays(i);
+        DateTime dt = minTime.AddDays(i);
         DateTime lower = dt.Add(OneDay);
         int stx = DateTimeToLabelX(dt), ltx = DateTimeToLabelX(lower);
         // The date label is drawn only if the day is wide enough for it. The day's start mark is
