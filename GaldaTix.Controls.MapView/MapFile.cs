@@ -629,7 +629,7 @@ namespace GaldaTix.Controls.MapView
         {
             fileStream.Seek(pos, SeekOrigin.Begin);
 
-            for (var i = 0; i < 30; i++)
+            for (var i = 0; i < ControlPointCollection.MaxCount; i++)
             {
                 var X = br.ReadInt32();
                 var Y = br.ReadInt32();
@@ -651,7 +651,7 @@ namespace GaldaTix.Controls.MapView
             forwardTransform = new GeorefSpline2D(2);
             reverseTransform = new GeorefSpline2D(2);
 
-            for (var i = 0; i < 30; i++)
+            for (var i = 0; i < ControlPointCollection.MaxCount; i++)
             {
                 if (controlPoints[i].Active)
                 {
@@ -741,7 +741,7 @@ namespace GaldaTix.Controls.MapView
         {
             fileStream.Seek(pos, SeekOrigin.Begin);
 
-            for (var i = 0; i < 30; i++)
+            for (var i = 0; i < ControlPointCollection.MaxCount; i++)
             {
                 bw.Write(controlPoints[i].XY.X);
                 bw.Write(controlPoints[i].XY.Y);

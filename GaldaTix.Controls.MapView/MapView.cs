@@ -658,7 +658,7 @@ namespace GaldaTix.Controls.MapView
             {
                 if (IsDesignMode())
                     return;
-                if (value >= 0 && value < 30)
+                if (value >= 0 && value < ControlPointCollection.MaxCount)
                 {
                     _selectedCP = value;
                     if (_workMode == MapViewWorkMode.Binding)
@@ -1629,7 +1629,7 @@ namespace GaldaTix.Controls.MapView
         /// </summary>
         private void LoadCursors()
         {
-            _cpCursors = new Cursor[30];
+            _cpCursors = new Cursor[ControlPointCollection.MaxCount];
             Assembly assembly = Assembly.GetExecutingAssembly();
 
             for (int i = 0; i < _cpCursors.Length; i++)
@@ -1657,7 +1657,7 @@ namespace GaldaTix.Controls.MapView
             {
                 // Copies every one of the 30 control point slots; this code depends on both
                 // collections having exactly 30 entries.
-                for (int i = 0; i < 30; i++)
+                for (int i = 0; i < ControlPointCollection.MaxCount; i++)
                     _bindingCP[i] = Map.ControlPoints[i];
                 BuildZoomFactors();
                 AutoScrollMinSize = ZoomedImageSize;
@@ -2049,7 +2049,7 @@ namespace GaldaTix.Controls.MapView
         {
             if (Map == null)
                 return;
-            for (int i = 0; i < 30; i++)
+            for (int i = 0; i < ControlPointCollection.MaxCount; i++)
             {
                 if (IsSeeImagePoint(_bindingCP[i].XY) && _bindingCP[i].Active)
                 {

@@ -112,31 +112,31 @@ namespace GaldaTix.MapMarket
 			// Any other row is a layout error and throws.
 			switch (e.Row)
 			{
-				case 1:
+				case CPRow.X:
 					mapView.SelectedControlPoint.XY = new Point(
 						(int)grdControlPoints[e.Row, e.Col],
 						mapView.SelectedControlPoint.XY.Y);
 					IsControlPointChanged = true;
 					break;
-				case 2:
+				case CPRow.Y:
 					mapView.SelectedControlPoint.XY = new Point(
 						mapView.SelectedControlPoint.XY.X,
 						(int)grdControlPoints[e.Row, e.Col]);
 					IsControlPointChanged = true;
 					break;
-				case 4:
+				case CPRow.Lat:
 					mapView.SelectedControlPoint.LongLat = new GeoPoint(
 						mapView.SelectedControlPoint.LongLat.Long,
 				   		(decimal)(float)grdControlPoints[e.Row, e.Col]);
 					IsControlPointChanged = true;
 					break;
-				case 3:
+				case CPRow.Long:
 					mapView.SelectedControlPoint.LongLat = new GeoPoint(
 						(decimal)(float)grdControlPoints[e.Row, e.Col],
 						mapView.SelectedControlPoint.LongLat.Lat);
 					IsControlPointChanged = true;
 					break;
-				case 5:
+				case CPRow.Active:
 					mapView.SelectedControlPoint.Active = (bool)grdControlPoints[e.Row, e.Col];
 					IsControlPointChanged = true;
 					break;
@@ -150,13 +150,13 @@ namespace GaldaTix.MapMarket
 			// Only the longitude and latitude rows get the degree editor; the built-in editor is
 			// cancelled so the two never open together. A key that started another cell's edit
 			// is not kept for the degree editor's next edit.
-			if (e.Row != 3 && e.Row != 4)
+			if (e.Row != CPRow.Long && e.Row != CPRow.Lat)
 			{
 				_degreeEditor.SetPendingKey((char)0);
 				return;
 			}
 			e.Cancel = true;
-			_degreeEditor.StartEdit(e.Row, e.Col, e.Row == 3 ? DegreeEditorType.Longitude : DegreeEditorType.Latitude);
+			_degreeEditor.StartEdit(e.Row, e.Col, e.Row == CPRow.Long ? DegreeEditorType.Longitude : DegreeEditorType.Latitude);
 		}
 
 		private void grdControlPoints_AfterScroll(object sender, RangeEventArgs e)
@@ -176,7 +176,7 @@ namespace GaldaTix.MapMarket
 
 		private void grdControlPoints_OwnerDrawCell(object sender, OwnerDrawCellEventArgs e)
 		{
-			if ((e.Row != 4 && e.Row != 3) || e.Col < 1) return;
+			if ((e.Row != CPRow.Lat && e.Row != CPRow.Long) || e.Col < 1) return;
 
 			float value;
 			// Only float cells are drawn as degrees; empty or other-typed cells fall back to
@@ -194,7 +194,7 @@ namespace GaldaTix.MapMarket
 			// Background first and border last, so the formatted text sits between them and the
 			// border is not painted over.
 			e.DrawCell(DrawCellFlags.Background);
-			var s = Utils.DegreesToString(e.Row == 3 ? DegreesType.Longitude : DegreesType.Latitude, value);
+			var s = Utils.DegreesToString(e.Row == CPRow.Long ? DegreesType.Longitude : DegreesType.Latitude, value);
 			using (var brush = new SolidBrush(e.Style.ForeColor))
 			{
 				e.Graphics.DrawString(s, e.Style.Font, brush, e.Bounds);

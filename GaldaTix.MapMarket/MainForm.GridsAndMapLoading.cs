@@ -22,13 +22,13 @@ namespace GaldaTix.MapMarket
 
             // grid setup
             grdControlPoints.Rows.Count = 6;
-            grdControlPoints.Cols.Count = 31;
+            grdControlPoints.Cols.Count = ControlPointCollection.MaxCount + 1;
 
-            grdControlPoints[1, 0] = "X";
-            grdControlPoints[2, 0] = "Y";
-            grdControlPoints[4, 0] = "Широта";
-            grdControlPoints[3, 0] = "Долгота";
-            grdControlPoints[5, 0] = "Активна";
+            grdControlPoints[CPRow.X, 0] = "X";
+            grdControlPoints[CPRow.Y, 0] = "Y";
+            grdControlPoints[CPRow.Lat, 0] = "Широта";
+            grdControlPoints[CPRow.Long, 0] = "Долгота";
+            grdControlPoints[CPRow.Active, 0] = "Активна";
 
             int j;
 
@@ -56,12 +56,12 @@ namespace GaldaTix.MapMarket
             CellStyle cg = grdControlPoints.Styles.Add("Градусы");
             cg.DataType = typeof(float);
             // Апдейт типов столбцов таблицы
-            grdControlPoints.Rows[1].Style = cx;
-            grdControlPoints.Rows[2].Style = cx;
-            grdControlPoints.Rows[3].Style = cg;
-            grdControlPoints.Rows[4].Style = cg;
+            grdControlPoints.Rows[CPRow.X].Style = cx;
+            grdControlPoints.Rows[CPRow.Y].Style = cx;
+            grdControlPoints.Rows[CPRow.Long].Style = cg;
+            grdControlPoints.Rows[CPRow.Lat].Style = cg;
 
-            grdControlPoints.Rows[5].DataType = typeof(bool);
+            grdControlPoints.Rows[CPRow.Active].DataType = typeof(bool);
 
 
             grdControlPoints.Redraw = true;

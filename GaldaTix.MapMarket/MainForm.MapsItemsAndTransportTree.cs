@@ -102,15 +102,15 @@ namespace GaldaTix.MapMarket
             grdControlPoints.Redraw = false;
         
             //Заполняем грид координат контрольных точек
-            for (int i = 0; i < 30; i++)
+            for (int i = 0; i < ControlPointCollection.MaxCount; i++)
             {
                 // Grid rows 1 to 30 map to control points 0 to 29, so ControlPoints must hold at
                 // least 30 entries.
-                grdControlPoints[1, i + 1] = mapView.ControlPoints[i].XY.X;
-                grdControlPoints[2, i + 1] = mapView.ControlPoints[i].XY.Y;
-                grdControlPoints[3, i + 1] = mapView.ControlPoints[i].LongLat.Long;
-                grdControlPoints[4, i + 1] = mapView.ControlPoints[i].LongLat.Lat;
-                grdControlPoints[5, i + 1] = mapView.ControlPoints[i].Active; //Состояние контрольной точки
+                grdControlPoints[CPRow.X, i + 1] = mapView.ControlPoints[i].XY.X;
+                grdControlPoints[CPRow.Y, i + 1] = mapView.ControlPoints[i].XY.Y;
+                grdControlPoints[CPRow.Long, i + 1] = mapView.ControlPoints[i].LongLat.Long;
+                grdControlPoints[CPRow.Lat, i + 1] = mapView.ControlPoints[i].LongLat.Lat;
+                grdControlPoints[CPRow.Active, i + 1] = mapView.ControlPoints[i].Active; //Состояние контрольной точки
             }
             IsControlPointChanged = false;
             grdControlPoints.Redraw = true;

@@ -707,8 +707,8 @@ namespace GaldaTix.MapMarket
         /// </summary>
         private void mapView_ControlPointChange(object sender, MapViewControlPointChangeEventArgs e)
         {
-            grdControlPoints[1, e.ControlPointIndex+1] = mapView.ControlPoints[e.ControlPointIndex].XY.X;
-            grdControlPoints[2, e.ControlPointIndex+1] = mapView.ControlPoints[e.ControlPointIndex].XY.Y;
+            grdControlPoints[CPRow.X, e.ControlPointIndex+1] = mapView.ControlPoints[e.ControlPointIndex].XY.X;
+            grdControlPoints[CPRow.Y, e.ControlPointIndex+1] = mapView.ControlPoints[e.ControlPointIndex].XY.Y;
 
             IsControlPointChanged = true;
         }
