@@ -771,7 +771,7 @@ namespace GaldaTix.MapMarket
 
 			// Only level 1 and 2 nodes carry package totals; any other level clears the label so
 			// stale counts never remain.
-			if (node.Level == 1 || node.Level == 2)
+			if (node.Level == WTLevel.MList || node.Level == WTLevel.Nakl)
 			{
 				if (MapMarketSettings.ForceShowTransportInfoOnSelection)
 				{
@@ -789,7 +789,7 @@ namespace GaldaTix.MapMarket
 		{
 			var result = new System.Text.StringBuilder();
 
-			if (node.Level == 1)
+			if (node.Level == WTLevel.MList)
 			{
 				var unload = new Dictionary<string, int>();
 				foreach (Row row in WTEnumRowInNode(node))
@@ -797,13 +797,13 @@ namespace GaldaTix.MapMarket
 					// Keyed by unload point name, so repeated rows for the same point count once;
 					// the last row seen wins its value. Two documents to one point give a count of
 					// 1.
-					unload[(string)row[5]] = (int)row[10];
+					unload[(string)row[WTCol.PointUnloading]] = (int)row[WTCol.Id];
 				}
 				result.Append("<b>Пунктов разгрузки: </b>").Append(unload.Count).Append("   ");
 			}
 			// Column 13 of the node row holds the package total for the node; level-1 nodes also
 			// get the distinct unload point count before it.
-			result.Append("<b>Упаковок: </b>").Append(node.Row[13].ToString());
+			result.Append("<b>Упаковок: </b>").Append(node.Row[WTCol.PackCount].ToString());
 
 			return result.ToString();
 		}

@@ -91,46 +91,46 @@ namespace GaldaTix.MapMarket
             grdWorkTransport.Tree.Column = 0;
             grdWorkTransport.Tree.Style = TreeStyleFlags.Complete;
 
-            grdWorkTransport[0, 1] = "№";
-            grdWorkTransport.Cols[1].DataType = typeof(string);
-            grdWorkTransport[0, 2] = "Марка";
-            grdWorkTransport.Cols[2].DataType = typeof(string);
-            grdWorkTransport[0, 3] = "Вес";
-            grdWorkTransport.Cols[3].DataType = typeof(float);
-            grdWorkTransport[0, 4] = "Объем";
-            grdWorkTransport.Cols[4].DataType = typeof(float);
-            grdWorkTransport[0, 5] = "Пункт разгрузки";
-            grdWorkTransport.Cols[5].DataType = typeof(string);
-            grdWorkTransport[0, 6] = "Цвет";
-            grdWorkTransport.Cols[6].DataType = typeof(int);
-            grdWorkTransport.Cols[6].Visible = false;
-            grdWorkTransport[0, 7] = "Партнер";
-            grdWorkTransport.Cols[7].DataType = typeof(string);
-            grdWorkTransport[0, 8] = "Latitude";
-            grdWorkTransport.Cols[8].DataType = typeof(decimal);
-            grdWorkTransport.Cols[8].Visible = false;
-            grdWorkTransport[0, 9] = "Longitude";
-            grdWorkTransport.Cols[9].DataType = typeof(decimal);
-            grdWorkTransport.Cols[9].Visible = false;
-            grdWorkTransport[0, 10] = "Код";
-            grdWorkTransport.Cols[10].DataType = typeof(int);
-            grdWorkTransport.Cols[10].Visible = false;
-            grdWorkTransport[0, 11] = "Код партнера";
-            grdWorkTransport.Cols[11].DataType = typeof(int);
-            grdWorkTransport.Cols[11].Visible = false;
-            grdWorkTransport[0, 12] = "Дата";
-            grdWorkTransport.Cols[12].DataType = typeof(DateTime);
-            grdWorkTransport[0, 13] = "Кол-во упаковок";
-            grdWorkTransport.Cols[13].DataType = typeof(int);
-            grdWorkTransport.Cols[13].Visible = false;
-            grdWorkTransport[0, 14] = "Название типа операции";
-            grdWorkTransport.Cols[14].DataType = typeof(string);
-            grdWorkTransport.Cols[14].Visible = false;
-            grdWorkTransport[0, 15] = "Главный склад";
-            grdWorkTransport.Cols[15].DataType = typeof(int);
-            grdWorkTransport.Cols[15].Visible = false;
-            grdWorkTransport[0, 16] = "Очередность";
-            grdWorkTransport.Cols[16].DataType = typeof(int);
+            grdWorkTransport[0, WTCol.Number] = "№";
+            grdWorkTransport.Cols[WTCol.Number].DataType = typeof(string);
+            grdWorkTransport[0, WTCol.Marka] = "Марка";
+            grdWorkTransport.Cols[WTCol.Marka].DataType = typeof(string);
+            grdWorkTransport[0, WTCol.Weight] = "Вес";
+            grdWorkTransport.Cols[WTCol.Weight].DataType = typeof(float);
+            grdWorkTransport[0, WTCol.Capacity] = "Объем";
+            grdWorkTransport.Cols[WTCol.Capacity].DataType = typeof(float);
+            grdWorkTransport[0, WTCol.PointUnloading] = "Пункт разгрузки";
+            grdWorkTransport.Cols[WTCol.PointUnloading].DataType = typeof(string);
+            grdWorkTransport[0, WTCol.ColorTrans] = "Цвет";
+            grdWorkTransport.Cols[WTCol.ColorTrans].DataType = typeof(int);
+            grdWorkTransport.Cols[WTCol.ColorTrans].Visible = false;
+            grdWorkTransport[0, WTCol.Client] = "Партнер";
+            grdWorkTransport.Cols[WTCol.Client].DataType = typeof(string);
+            grdWorkTransport[0, WTCol.Latitude] = "Latitude";
+            grdWorkTransport.Cols[WTCol.Latitude].DataType = typeof(decimal);
+            grdWorkTransport.Cols[WTCol.Latitude].Visible = false;
+            grdWorkTransport[0, WTCol.Longitude] = "Longitude";
+            grdWorkTransport.Cols[WTCol.Longitude].DataType = typeof(decimal);
+            grdWorkTransport.Cols[WTCol.Longitude].Visible = false;
+            grdWorkTransport[0, WTCol.Id] = "Код";
+            grdWorkTransport.Cols[WTCol.Id].DataType = typeof(int);
+            grdWorkTransport.Cols[WTCol.Id].Visible = false;
+            grdWorkTransport[0, WTCol.IdClient] = "Код партнера";
+            grdWorkTransport.Cols[WTCol.IdClient].DataType = typeof(int);
+            grdWorkTransport.Cols[WTCol.IdClient].Visible = false;
+            grdWorkTransport[0, WTCol.Date] = "Дата";
+            grdWorkTransport.Cols[WTCol.Date].DataType = typeof(DateTime);
+            grdWorkTransport[0, WTCol.PackCount] = "Кол-во упаковок";
+            grdWorkTransport.Cols[WTCol.PackCount].DataType = typeof(int);
+            grdWorkTransport.Cols[WTCol.PackCount].Visible = false;
+            grdWorkTransport[0, WTCol.TypeOperation] = "Название типа операции";
+            grdWorkTransport.Cols[WTCol.TypeOperation].DataType = typeof(string);
+            grdWorkTransport.Cols[WTCol.TypeOperation].Visible = false;
+            grdWorkTransport[0, WTCol.MainWarehouseId] = "Главный склад";
+            grdWorkTransport.Cols[WTCol.MainWarehouseId].DataType = typeof(int);
+            grdWorkTransport.Cols[WTCol.MainWarehouseId].Visible = false;
+            grdWorkTransport[0, WTCol.Sequence] = "Очередность";
+            grdWorkTransport.Cols[WTCol.Sequence].DataType = typeof(int);
             grdWorkTransport.Cols[16].Visible = true;
         }
 
@@ -205,7 +205,7 @@ namespace GaldaTix.MapMarket
 
         private Node WeekdaysGridAddWeekDay(string weekDayName)
         {
-            Node node = grdScheduleWeekdays.Rows.InsertNode(grdScheduleWeekdays.Rows.Count, 0);
+            Node node = grdScheduleWeekdays.Rows.InsertNode(grdScheduleWeekdays.Rows.Count, SWLevel.Weekday);
             node.Row["День недели"] = weekDayName;
             return node;
         }

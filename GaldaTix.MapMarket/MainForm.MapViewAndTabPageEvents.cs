@@ -611,8 +611,8 @@ namespace GaldaTix.MapMarket
             // The filter is cleared before filters 0 and 3 are added, so filters left from another
             // tab do not stay active.
             mapView.ClearFilter();
-            mapView.AddFilter(0);
-            mapView.AddFilter(3);
+            mapView.AddFilter(MapViewItemFilter.ClientItem);
+            mapView.AddFilter(MapViewItemFilter.WarehouseItem);
             mapView.WorkMode = MapViewWorkMode.Normal;
             mapView.CanSelectItem = true;
             mapView.CanDragItem = true;
@@ -664,8 +664,8 @@ namespace GaldaTix.MapMarket
             InitializeMapViewClientItems();
             mapView.ShowItems = true;
             mapView.ShowTrack = true;
-            mapView.AddFilter(0);
-            mapView.AddFilter(2);
+            mapView.AddFilter(MapViewItemFilter.ClientItem);
+            mapView.AddFilter(MapViewItemFilter.CommitedItem);
             mapView.WorkMode = MapViewWorkMode.Normal;
             mapView.CanSelectItem = false;
             mapView.CanDragItem = false;
@@ -699,7 +699,7 @@ namespace GaldaTix.MapMarket
             mapView.CanSelectItem = true;
             mapView.CanDragItem = true;
             mapView.Cursor = Cursors.Default;
-            mapView.AddFilter(0);
+            mapView.AddFilter(MapViewItemFilter.ClientItem);
             SetScheduleAgentsMapViewClientVisibility(false);
             InitializeAgentsScheduleOfVisits();
             FillWeekdaysTree();
@@ -742,7 +742,7 @@ namespace GaldaTix.MapMarket
                 {
                     // Centres on the first filter 0 item that has coordinates. Items with an empty
                     // GeoPoint are skipped.
-                    if (item.Filter == 0  &&  item.LongLat != GeoPoint.Empty)
+                    if (item.Filter == MapViewItemFilter.ClientItem  &&  item.LongLat != GeoPoint.Empty)
                     {
                         mapView.SetCenterMap(item);
                         break;

@@ -221,7 +221,7 @@ namespace GaldaTix.MapMarket
             for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
             {
                 Node node = grdWorkTransport.Rows[i].Node;
-                if (node == null || node.Level != 0 || (int)node.Row[10] != codeTransport)
+                if (node == null || node.Level != WTLevel.Auto || (int)node.Row[WTCol.Id] != codeTransport)
                     continue;
                 int n = GetMListCount(node);
                 // The user is asked only when the vehicle has route sheets. Answering Yes, or
@@ -273,7 +273,7 @@ namespace GaldaTix.MapMarket
             {
                 int id = (int)row["Код партнера"];
                 MapViewClientItem item = new MapViewClientItem(new GeoPoint((decimal)row["Long"], (decimal)row["Lat"]), id, 
-                    (string)row["Наименование партнера"], _clientsPropertiesProxy, 0) {Visible = false};
+                    (string)row["Наименование партнера"], _clientsPropertiesProxy, MapViewItemFilter.ClientItem) {Visible = false};
 
                 // Dictionary.Add throws if two rows share the same partner code.
                 _clientIdToClientItem.Add(id, item);
@@ -353,22 +353,22 @@ namespace GaldaTix.MapMarket
             {
                 if ((bool)grdTransport[i, "AT"])
                 {
-                    Node node = grdWorkTransport.Rows.InsertNode(grdWorkTransport.Rows.Count, 0);
+                    Node node = grdWorkTransport.Rows.InsertNode(grdWorkTransport.Rows.Count, WTLevel.Auto);
                     int colorArgb = ((Color)grdTransport[i, "Цветовой код"]).ToArgb();
                     // Throws KeyNotFoundException if there is no image for this vehicle colour.
                     node.Image = _autoImages[colorArgb];
                     node.Collapsed = false;
                     // Column 10 holds the id that CanChangeTransportAT, the tree fill and the
                     // collapse state all read as an int.
-                    node.Row[10] = grdTransport[i, "Код транспорта"];
-                    node.Row[1] = grdTransport[i, "Номер транспорта"];
-                    node.Row[2] = grdTransport[i, "Наименование марки автомобиля"];
-                    node.Row[3] = grdTransport[i, "Вес"];
-                    node.Row[4] = grdTransport[i, "Объем"];
-                    node.Row[5] = string.Empty;
-                    node.Row[8] = 0.0;
-                    node.Row[9] = 0.0;
-                    node.Row[6] = colorArgb;
+                    node.Row[WTCol.Id] = grdTransport[i, "Код транспорта"];
+                    node.Row[WTCol.Number] = grdTransport[i, "Номер транспорта"];
+                    node.Row[WTCol.Marka] = grdTransport[i, "Наименование марки автомобиля"];
+                    node.Row[WTCol.Weight] = grdTransport[i, "Вес"];
+                    node.Row[WTCol.Capacity] = grdTransport[i, "Объем"];
+                    node.Row[WTCol.PointUnloading] = string.Empty;
+                    node.Row[WTCol.Latitude] = 0.0;
+                    node.Row[WTCol.Longitude] = 0.0;
+                    node.Row[WTCol.ColorTrans] = colorArgb;
                 }
             }
             grdWorkTransport.Redraw = true;
@@ -383,7 +383,7 @@ namespace GaldaTix.MapMarket
             // current position. Only level 0 vehicle rows remain.
             while (row < grdWorkTransport.Rows.Count)
             {
-                if (grdWorkTransport.Rows[row].IsNode && grdWorkTransport.Rows[row].Node.Level > 0)
+                if (grdWorkTransport.Rows[row].IsNode && grdWorkTransport.Rows[row].Node.Level > WTLevel.Auto)
                     grdWorkTransport.Rows.Remove(row);
                 else
                     row++;
@@ -399,7 +399,7 @@ namespace GaldaTix.MapMarket
             var row = grdScheduleWeekdays.Rows.Fixed;
 
             while (row < grdScheduleWeekdays.Rows.Count)
-                if (grdScheduleWeekdays.Rows[row].IsNode && grdScheduleWeekdays.Rows[row].Node.Level > 0)
+                if (grdScheduleWeekdays.Rows[row].IsNode && grdScheduleWeekdays.Rows[row].Node.Level > SWLevel.Weekday)
                     grdScheduleWeekdays.Rows.Remove(row);
                 else
                     row++;
@@ -450,16 +450,16 @@ namespace GaldaTix.MapMarket
             for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
             {
                 Node node = grdWorkTransport.Rows[i].Node;
-                if (node == null || node.Level != 0)
+                if (node == null || node.Level != WTLevel.Auto)
                     continue;
 
-                node.Row[5] = " ";
+                node.Row[WTCol.PointUnloading] = " ";
 
                 // The casts need the vehicle cells to hold boxed floats, copied from the "Вес" and
                 // "Объем" columns of grdTransport. Any other numeric type throws
                 // InvalidCastException.
-                float nominalWeight = (float)node.Row[3];
-                float nominalCapacity = (float)node.Row[4];
+                float nominalWeight = (float)node.Row[WTCol.Weight];
+                float nominalCapacity = (float)node.Row[WTCol.Capacity];
 
                 bool overload = false;
 
@@ -468,24 +468,24 @@ namespace GaldaTix.MapMarket
 
                 // The table is refilled for every vehicle, so it only holds the route sheets of
                 // the current vehicle within the selected date range.
-                список_маршрутных_листовTableAdapter1.Fill(mlTbl, (int)grdWorkTransport[i, 10], rangeDatesDocuments.StartDate, rangeDatesDocuments.EndDate);
+                список_маршрутных_листовTableAdapter1.Fill(mlTbl, (int)grdWorkTransport[i, WTCol.Id], rangeDatesDocuments.StartDate, rangeDatesDocuments.EndDate);
                 int newRows = 0;
                 for (int mlIndex = 0; mlIndex < mlTbl.Rows.Count; mlIndex++)
                 {
                     // Each route sheet goes right after the vehicle row plus all rows already
                     // inserted for earlier sheets. With two earlier sheets holding 3 and 1
                     // invoices, newRows is 6, so the next sheet lands at i + 7.
-                    Node node2 = grdWorkTransport.Rows.InsertNode(i + newRows + 1, 1);
+                    Node node2 = grdWorkTransport.Rows.InsertNode(i + newRows + 1, WTLevel.MList);
                     node2.Image = Resources.mlist;
                     int row = node2.Row.Index;
-                    grdWorkTransport[row, 10] = mlTbl[mlIndex].Код_документа;
-                    grdWorkTransport[row, 1] = mlTbl[mlIndex].Номер_документа;
-                    grdWorkTransport[row, 3] = mlTbl[mlIndex].Вес;
-                    grdWorkTransport[row, 4] = mlTbl[mlIndex].Объем;
-                    grdWorkTransport[row, 12] = mlTbl[mlIndex].Дата;
-                    grdWorkTransport[row, 5] = " ";
-                    grdWorkTransport[row, 13] = mlTbl[mlIndex]._Кол_во_упаковок;
-                    grdWorkTransport[row, 15] = mlTbl[mlIndex].Главный_склад;
+                    grdWorkTransport[row, WTCol.Id] = mlTbl[mlIndex].Код_документа;
+                    grdWorkTransport[row, WTCol.Number] = mlTbl[mlIndex].Номер_документа;
+                    grdWorkTransport[row, WTCol.Weight] = mlTbl[mlIndex].Вес;
+                    grdWorkTransport[row, WTCol.Capacity] = mlTbl[mlIndex].Объем;
+                    grdWorkTransport[row, WTCol.Date] = mlTbl[mlIndex].Дата;
+                    grdWorkTransport[row, WTCol.PointUnloading] = " ";
+                    grdWorkTransport[row, WTCol.PackCount] = mlTbl[mlIndex]._Кол_во_упаковок;
+                    grdWorkTransport[row, WTCol.MainWarehouseId] = mlTbl[mlIndex].Главный_склад;
 
                     список_накладныхTableAdapter1.Fill(invTbl, mlTbl[mlIndex].Код_документа);
 
@@ -497,23 +497,23 @@ namespace GaldaTix.MapMarket
                     {
                         // Invoices are placed directly under their route sheet row, in the order
                         // the adapter returns them.
-                        Node node3 = grdWorkTransport.Rows.InsertNode(row + 1 + invIndex, 2);
+                        Node node3 = grdWorkTransport.Rows.InsertNode(row + 1 + invIndex, WTLevel.Nakl);
                         node3.Image = Resources.nakl;
                         int row2 = node3.Row.Index;
-                        grdWorkTransport[row2, 10] = invTbl[invIndex].Код_документа;
-                        grdWorkTransport[row2, 1] = invTbl[invIndex].Номер_документа;
-                        grdWorkTransport[row2, 3] = invTbl[invIndex].Вес;
-                        grdWorkTransport[row2, 4] = invTbl[invIndex].Объем;
-                        grdWorkTransport[row2, 5] = invTbl[invIndex].IsПункт_разгрузкиNull() ? " " : invTbl[invIndex].Пункт_разгрузки;
-                        grdWorkTransport[row2, 8] = invTbl[invIndex].Latitude;
-                        grdWorkTransport[row2, 9] = invTbl[invIndex].Longitude;
-                        grdWorkTransport[row2, 7] = invTbl[invIndex].Наименование_партнера;
-                        grdWorkTransport[row2, 11] = invTbl[invIndex].IsКод_партнераNull() ? 0 : invTbl[invIndex].Код_партнера;
-                        grdWorkTransport[row2, 12] = invTbl[invIndex].Дата;
-                        grdWorkTransport[row2, 13] = invTbl[invIndex]._Кол_во_упаковок;
-                        grdWorkTransport[row2, 14] = invTbl[invIndex].Название_типа_операции;
-                        grdWorkTransport[row2, 15] = invTbl[invIndex].Главный_склад;
-                        grdWorkTransport[row2, 16] = invTbl[invIndex].Очередность;
+                        grdWorkTransport[row2, WTCol.Id] = invTbl[invIndex].Код_документа;
+                        grdWorkTransport[row2, WTCol.Number] = invTbl[invIndex].Номер_документа;
+                        grdWorkTransport[row2, WTCol.Weight] = invTbl[invIndex].Вес;
+                        grdWorkTransport[row2, WTCol.Capacity] = invTbl[invIndex].Объем;
+                        grdWorkTransport[row2, WTCol.PointUnloading] = invTbl[invIndex].IsПункт_разгрузкиNull() ? " " : invTbl[invIndex].Пункт_разгрузки;
+                        grdWorkTransport[row2, WTCol.Latitude] = invTbl[invIndex].Latitude;
+                        grdWorkTransport[row2, WTCol.Longitude] = invTbl[invIndex].Longitude;
+                        grdWorkTransport[row2, WTCol.Client] = invTbl[invIndex].Наименование_партнера;
+                        grdWorkTransport[row2, WTCol.IdClient] = invTbl[invIndex].IsКод_партнераNull() ? 0 : invTbl[invIndex].Код_партнера;
+                        grdWorkTransport[row2, WTCol.Date] = invTbl[invIndex].Дата;
+                        grdWorkTransport[row2, WTCol.PackCount] = invTbl[invIndex]._Кол_во_упаковок;
+                        grdWorkTransport[row2, WTCol.TypeOperation] = invTbl[invIndex].Название_типа_операции;
+                        grdWorkTransport[row2, WTCol.MainWarehouseId] = invTbl[invIndex].Главный_склад;
+                        grdWorkTransport[row2, WTCol.Sequence] = invTbl[invIndex].Очередность;
                         MapViewWorkItem workItem = null;
                         if (ValidClientOperations.Contains(invTbl[invIndex].Название_типа_операции))
                         {
@@ -533,7 +533,7 @@ namespace GaldaTix.MapMarket
                         {
                             // The transport code and colour are taken from the parent vehicle row,
                             // columns 10 and 6, which FillWorkTransportGrid set.
-                            workItem.TransportData.AddTransport((int)node.Row[10], Color.FromArgb((int)node.Row[6]));
+                            workItem.TransportData.AddTransport((int)node.Row[WTCol.Id], Color.FromArgb((int)node.Row[WTCol.ColorTrans]));
                             workItem.TransportData.IncreaseAllocated();
                             workItem.TransportData.AddAllocatedWeight((float)invTbl[invIndex].Вес);
                             workItem.TransportData.AddAllocatedCapacity((float)invTbl[invIndex].Объем);
@@ -587,8 +587,8 @@ namespace GaldaTix.MapMarket
             mapView.EndUpdate();
 
             grdWorkTransport[1, 0] = @"Свободно";
-            grdWorkTransport[1, 3] = string.Format(@"{0:#,##0.00}", freeWeight);
-            grdWorkTransport[1, 4] = string.Format(@"{0:#,##0.00}", freeCapacity);
+            grdWorkTransport[1, WTCol.Weight] = string.Format(@"{0:#,##0.00}", freeWeight);
+            grdWorkTransport[1, WTCol.Capacity] = string.Format(@"{0:#,##0.00}", freeCapacity);
 
             // Selects the first row after the fixed rows, which is the totals row.
             if (grdWorkTransport.Rows.Count > grdWorkTransport.Rows.Fixed)
@@ -612,12 +612,12 @@ namespace GaldaTix.MapMarket
             for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
             {
                 Node node = grdWorkTransport.Rows[i].Node;
-                if (node == null || node.Level == 2)
+                if (node == null || node.Level == WTLevel.Nakl)
                     continue;
                 // The key is id plus type, because a transport code and a route sheet document
                 // code can have the same value.
-                _workTransCollapse.Add(new CollapseInfoItem((int)node.Row[10],
-                    (node.Level == 0) ? CollapseItemType.Transport : CollapseItemType.Mlist, node.Collapsed));
+                _workTransCollapse.Add(new CollapseInfoItem((int)node.Row[WTCol.Id],
+                    (node.Level == WTLevel.Auto) ? CollapseItemType.Transport : CollapseItemType.Mlist, node.Collapsed));
             }
         }
 
@@ -629,7 +629,7 @@ namespace GaldaTix.MapMarket
             for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
             {
                 Node node = grdWorkTransport.Rows[i].Node;
-                if (node == null || node.Level == 2)
+                if (node == null || node.Level == WTLevel.Nakl)
                     continue;
 
                 if (FindCollapseState(node, out collapsed))
@@ -643,8 +643,8 @@ namespace GaldaTix.MapMarket
             // A node with no saved state keeps its current collapse state, because the caller only
             // applies a found value.
             collapsed = false;
-            CollapseItemType type = (node.Level == 0) ? CollapseItemType.Transport : CollapseItemType.Mlist;
-            int id = (int)node.Row[10];
+            CollapseItemType type = (node.Level == WTLevel.Auto) ? CollapseItemType.Transport : CollapseItemType.Mlist;
+            int id = (int)node.Row[WTCol.Id];
 
             foreach (CollapseInfoItem item in _workTransCollapse)
                 if (item.Id == id && item.ItemType == type)

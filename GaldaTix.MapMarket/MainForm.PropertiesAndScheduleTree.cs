@@ -29,7 +29,7 @@ namespace GaldaTix.MapMarket {
 
             mapView.BeginUpdate();
             mapView.Items.ForEach(item => {
-                if (item.Filter == 3) {
+                if (item.Filter == MapViewItemFilter.WarehouseItem) {
                     action((MapViewWarehouseItem)item);
                 }
             });
@@ -48,7 +48,7 @@ namespace GaldaTix.MapMarket {
                                             ChangeItemsPropsFlags flags) {
             mapView.BeginUpdate();
             mapView.Items.ForEach(item => {
-                if (item.Filter == 0) {
+                if (item.Filter == MapViewItemFilter.ClientItem) {
                     var clItem = (MapViewClientItem)item;
                     if ((flags & ChangeItemsPropsFlags.Visibility) == ChangeItemsPropsFlags.Visibility) {
                         clItem.Visible = visibility;
@@ -72,7 +72,7 @@ namespace GaldaTix.MapMarket {
                                                ChangeItemsPropsFlags flags) {
             mapView.BeginUpdate();
             mapView.Items.ForEach(item => {
-                if (item.Filter == 3) {
+                if (item.Filter == MapViewItemFilter.WarehouseItem) {
                     var whItem = (MapViewWarehouseItem)item;
                     if ((flags & ChangeItemsPropsFlags.Visibility) == ChangeItemsPropsFlags.Visibility) {
                         whItem.Visible = visibility;
@@ -277,7 +277,7 @@ namespace GaldaTix.MapMarket {
             if (grdWorkTransport.Rows.Count > grdWorkTransport.Rows.Fixed) {
                 int row = grdWorkTransport.Selection.r1;
                 Node node = grdWorkTransport.Rows[row].Node;
-                _workTransSelItem = new SelectedItem(node != null ? (int)node.Row[10] : 0, row, node != null ? node.Level : 2);
+                _workTransSelItem = new SelectedItem(node != null ? (int)node.Row[WTCol.Id] : 0, row, node != null ? node.Level : WTLevel.Nakl);
             }
             else {
                 _workTransSelItem = null;
@@ -311,12 +311,12 @@ namespace GaldaTix.MapMarket {
                     return;
                 }
 
-                if (node.Level == _workTransSelItem.Level && (int)node.Row[10] == _workTransSelItem.Id) {
+                if (node.Level == _workTransSelItem.Level && (int)node.Row[WTCol.Id] == _workTransSelItem.Id) {
                     row = _workTransSelItem.Row;                            // узел пришел на те же позиции в гриде
                 }
                 else {
                     // узлы не на тех же позициях в гриде
-                    row = _workTransSelItem.Level > 0 && _workTransSelItem.Row > 1 ? _workTransSelItem.Row - 1 : _workTransSelItem.Row;
+                    row = _workTransSelItem.Level > WTLevel.Auto && _workTransSelItem.Row > 1 ? _workTransSelItem.Row - 1 : _workTransSelItem.Row;
                 }
             }
             grdWorkTransport.Focus();
@@ -606,7 +606,7 @@ namespace GaldaTix.MapMarket {
                 }
             }
 
-            Node node = grdScheduleWeekdays.Rows.InsertNode(pos + 1, 1);
+            Node node = grdScheduleWeekdays.Rows.InsertNode(pos + 1, SWLevel.Client);
             MapViewClientItem client = GetClientItemById(job.КодПартнера);
             node.Row["Наименование партнера"] = client.Text;
             node.Image = Resources.meet_with_partner;
@@ -670,7 +670,7 @@ namespace GaldaTix.MapMarket {
             Node node = grdScheduleWeekdays.Rows[grdScheduleWeekdays.RowSel].Node;
 
             string nodeWeekDay;
-            if (node.Level == 1) {
+            if (node.Level == SWLevel.Client) {
                 Node parentNodeWeekDay = node.GetNode(NodeTypeEnum.Parent);
                 nodeWeekDay = (string)parentNodeWeekDay.Row["День недели"];
             }
@@ -781,7 +781,7 @@ namespace GaldaTix.MapMarket {
         /// </summary>
         private Node SWGetCurrentWeekDayNode() {
             Node node = grdScheduleWeekdays.Rows[grdScheduleWeekdays.RowSel].Node;
-            if (node.Level == 1) {
+            if (node.Level == SWLevel.Client) {
                 node = node.GetNode(NodeTypeEnum.Parent);
             }
             return node;

@@ -378,7 +378,7 @@ namespace GaldaTix.MapMarket
 			int[] nakls = GetNaklsFromMlistNode(mlist);
 			// Column 10 of a node row holds the document code, and both the target and the source
 			// are read from it.
-			int dstIdNakl = (int)dstNaklNode.Row[10];
+			int dstIdNakl = (int)dstNaklNode.Row[WTCol.Id];
 
 			int dstSeq = GetNaklSequence(dstIdNakl);
 
@@ -401,7 +401,7 @@ namespace GaldaTix.MapMarket
 			}
 
 			// И присваиваем перемещаемому значению старое значение конечного
-			using (var cmd = MarketDB.CreateSqlCommand(String.Format("UPDATE [Документы] WITH (ROWLOCK) SET [Очередность]={0} WHERE [Код документа]={1}", dstSeq, (int)srcNaklNode.Row[10])))
+			using (var cmd = MarketDB.CreateSqlCommand(String.Format("UPDATE [Документы] WITH (ROWLOCK) SET [Очередность]={0} WHERE [Код документа]={1}", dstSeq, (int)srcNaklNode.Row[WTCol.Id])))
 			{
 				cmd.ExecuteNonQuery();
 			}
@@ -411,7 +411,7 @@ namespace GaldaTix.MapMarket
 		{
 			// Код направляющей накладной в перемещаемом маршрутном листе
 			int[] nakls = GetNaklsFromMlistNode(mlist);
-			int dstIdNakl = (int)dstNaklNode.Row[10];
+			int dstIdNakl = (int)dstNaklNode.Row[WTCol.Id];
 
 			// Значение очередности направляющей накладной, в перемещаемом маршрутном листе.
 			int dstSeq = GetNaklSequence(dstIdNakl);
@@ -713,7 +713,7 @@ namespace GaldaTix.MapMarket
 			{
 				// Only items with Filter 0 are cast to MapViewClientItem. Any other item with
 				// Filter 0 would make the cast throw.
-				if (item.Filter == 0)
+				if (item.Filter == MapViewItemFilter.ClientItem)
 				{
 					action.Invoke((MapViewClientItem)item);
 				}

@@ -188,7 +188,7 @@ namespace GaldaTix.MapMarket
 		{
 			if (weekDayNode == null)
 				throw new ArgumentNullException("weekDayNode");
-			if (weekDayNode.Level != 0)
+			if (weekDayNode.Level != SWLevel.Weekday)
 				throw new ArgumentException("Узел не являеться днем недели.", "weekDayNode");
 
 			// Entering the mode twice is ignored so a second form and second set of handlers are
@@ -400,9 +400,9 @@ namespace GaldaTix.MapMarket
 			for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
 			{
 				// Only level-2 nodes of the transport tree carry a warehouse id in column 15.
-				if (grdWorkTransport.Rows[i].Node.Level == 2)
+				if (grdWorkTransport.Rows[i].Node.Level == WTLevel.Nakl)
 				{
-					int warehouseId = (int)grdWorkTransport[i, 15];
+					int warehouseId = (int)grdWorkTransport[i, WTCol.MainWarehouseId];
 					if (_mainWarehousePosMap.ContainsKey(warehouseId) == false)
 					{
 						MapViewWarehouseItem item = GetWarehouseItemById(warehouseId);
@@ -737,7 +737,7 @@ namespace GaldaTix.MapMarket
 			// 2 are also cleared here.
 			foreach (MapViewItem item in new List<MapViewItem>(mapView.Items))
 			{
-				if (item.Filter == 2)
+				if (item.Filter == MapViewItemFilter.CommitedItem)
 					mapView.Items.Remove(item);
 			}
 

@@ -46,7 +46,7 @@ namespace GaldaTix.MapMarket {
 
     private void ScheduleAgentsShowToolTipClient(HitTestInfo hitTest) {
       // Only level-1 rows are read as an AgentScheduleJob from UserData.
-      if (hitTest.Type != HitTestTypeEnum.Cell || grdScheduleWeekdays.Rows[hitTest.Row].Node.Level != 1) return;
+      if (hitTest.Type != HitTestTypeEnum.Cell || grdScheduleWeekdays.Rows[hitTest.Row].Node.Level != SWLevel.Client) return;
       AgentScheduleJob job = (AgentScheduleJob)grdScheduleWeekdays.Rows[hitTest.Row].UserData;
       MapViewClientItem item = GetClientItemById(job.КодПартнера);
       if (item == null) return;
@@ -60,7 +60,7 @@ namespace GaldaTix.MapMarket {
       int dayColIndex = grdScheduleWeekdays.Cols["День недели"].Index;
       // Node is checked for null before its Level is read below.
       if (hitTest.Type != HitTestTypeEnum.Cell || grdScheduleWeekdays.Rows[hitTest.Row].Node == null) return;
-      if (grdScheduleWeekdays.Rows[hitTest.Row].Node.Level == 0 && hitTest.Column == dayColIndex) {
+      if (grdScheduleWeekdays.Rows[hitTest.Row].Node.Level == SWLevel.Weekday && hitTest.Column == dayColIndex) {
         sttMapItem.Hide();
         using (ColorDialogEx colorDialog = new ColorDialogEx()) {
           string dayName = (string)grdScheduleWeekdays[hitTest.Row, hitTest.Column];
@@ -73,7 +73,7 @@ namespace GaldaTix.MapMarket {
           mapView.Invalidate();
         }
       }
-      else if (grdScheduleWeekdays.Rows[hitTest.Row].Node.Level == 1 && hitTest.Column == grdScheduleWeekdays.Cols["Время"].Index) {
+      else if (grdScheduleWeekdays.Rows[hitTest.Row].Node.Level == SWLevel.Client && hitTest.Column == grdScheduleWeekdays.Cols["Время"].Index) {
         sttMapItem.Hide();
         // Visit rows sit at level 1, so the day name comes from their parent weekday row.
         string dayName = (string)grdScheduleWeekdays.Rows[hitTest.Row].Node.GetNode(NodeTypeEnum.Parent).Row["День недели"];
@@ -86,7 +86,7 @@ namespace GaldaTix.MapMarket {
         int dayColIndex = grdScheduleWeekdays.Cols["День недели"].Index;
         // Fixed rows, empty text and every cell except a weekday's day name keep the grid's
         // default drawing.
-        if (grdScheduleWeekdays.Rows[e.Row].Node == null || grdScheduleWeekdays.Rows[e.Row].Node.Level != 0 || 
+        if (grdScheduleWeekdays.Rows[e.Row].Node == null || grdScheduleWeekdays.Rows[e.Row].Node.Level != SWLevel.Weekday || 
             e.Col != dayColIndex || e.Row < grdScheduleWeekdays.Rows.Fixed || String.IsNullOrEmpty(e.Text)) return;
         Color col1 = WeekDay.GetWeekDayColor(e.Text);
         Rectangle rect = e.Bounds;

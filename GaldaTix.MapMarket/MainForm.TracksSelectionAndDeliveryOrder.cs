@@ -202,10 +202,10 @@ namespace GaldaTix.MapMarket {
 			Node nod = grdWorkTransport.Rows[selection.r1].Node;
 			// Level 0 is a transport, level 1 a route sheet, level 2 a document; a document row is
 			// lifted to its route sheet so both behave the same.
-			if (nod.Level == 2) {
+			if (nod.Level == WTLevel.Nakl) {
 				nod = nod.GetNode(NodeTypeEnum.Parent);
 			}
-			if (nod.Level == 0) {
+			if (nod.Level == WTLevel.Auto) {
 				isTransportSelected = true;
 				if (nod.Children == 0) {
 					// -2 marks a transport with no route sheets yet, so a new one is created below
@@ -232,11 +232,11 @@ namespace GaldaTix.MapMarket {
 				// Documents already on any route sheet (level 2 rows) for the same partner are
 				// gathered too, so an allocated client is moved whole.
 				for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++) {
-					if (grdWorkTransport.Rows[i].Node.Level != 2
-						|| !IsDocumentOf(viewSelected, (int)grdWorkTransport[i, 11], (string)grdWorkTransport[i, 14])) {
+					if (grdWorkTransport.Rows[i].Node.Level != WTLevel.Nakl
+						|| !IsDocumentOf(viewSelected, (int)grdWorkTransport[i, WTCol.IdClient], (string)grdWorkTransport[i, WTCol.TypeOperation])) {
 						continue;
 					}
-					ourFilteredNaklIds.Add((int)grdWorkTransport[i, 10]);
+					ourFilteredNaklIds.Add((int)grdWorkTransport[i, WTCol.Id]);
 					anyAllocatedItemSelected = true;
 				}
 			}
@@ -252,24 +252,24 @@ namespace GaldaTix.MapMarket {
 				if (mlistId == -2) {
 					// Column 10 holds the node's id: the transport id on a level 0 row, the route
 					// sheet id on level 1, the document id on level 2.
-					mlistId = MListCreate((int)nod.Row[10], ourFilteredNaklIds.ToArray());
+					mlistId = MListCreate((int)nod.Row[WTCol.Id], ourFilteredNaklIds.ToArray());
 					addedNewMList = true;
 				}
 				else {
-					MListAdd(mlistId, (int)nod.Row[10], ourFilteredNaklIds.ToArray());
+					MListAdd(mlistId, (int)nod.Row[WTCol.Id], ourFilteredNaklIds.ToArray());
 				}
 			}
 			else {
 				mlistNode = nod.GetNode(NodeTypeEnum.Parent);
-				mlistId = (int)nod.Row[10];
-				MListAdd(mlistId, (int)mlistNode.Row[10], ourFilteredNaklIds.ToArray());
+				mlistId = (int)nod.Row[WTCol.Id];
+				MListAdd(mlistId, (int)mlistNode.Row[WTCol.Id], ourFilteredNaklIds.ToArray());
 			}
 			if (anyAllocatedItemSelected) {
 				for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++) {
 					Node sheetNode = grdWorkTransport.Rows[i].Node;
 					// After documents move to the target sheet, any other route sheet left with no
 					// documents outside the moved set is emptied by the move and is deleted.
-					if (sheetNode.Level != 1 || (int)sheetNode.Row[10] == mlistId) {
+					if (sheetNode.Level != WTLevel.MList || (int)sheetNode.Row[WTCol.Id] == mlistId) {
 						continue;
 					}
 					int[] ourNaklIds = GetNaklsFromMlistNode(sheetNode);
@@ -277,10 +277,10 @@ namespace GaldaTix.MapMarket {
 					if (restNaklIds.Length != 0) {
 						// A sheet that lost only some of its documents is re-summed.
 						if (restNaklIds.Length != ourNaklIds.Length)
-							MListSumm((int)sheetNode.Row[10], (int)sheetNode.GetNode(NodeTypeEnum.Parent).Row[10]);
+							MListSumm((int)sheetNode.Row[WTCol.Id], (int)sheetNode.GetNode(NodeTypeEnum.Parent).Row[WTCol.Id]);
 						continue;
 					}
-					MListDelete((int)sheetNode.Row[10]);
+					MListDelete((int)sheetNode.Row[WTCol.Id]);
 				}
 			}
 			mapView.ClearSelection();
@@ -309,21 +309,21 @@ namespace GaldaTix.MapMarket {
 			if (selection.r1 > 0) {
 				Node hitNode = grdWorkTransport.Rows[selection.r1].Node;
 				if (hitNode != null) {
-					if (hitNode.Level == 2) {
+					if (hitNode.Level == WTLevel.Nakl) {
 						hitNode = hitNode.GetNode(NodeTypeEnum.Parent);
 					}
 					// If a route sheet is current, its load (column 3 weight, column 4 volume) is
 					// the starting sum; the limits are then read from the transport row in the
 					// same columns.
-					if (hitNode.Level == 1) {
-						sum += (float)hitNode.Row[3];
-						sumc += (float)hitNode.Row[4];
+					if (hitNode.Level == WTLevel.MList) {
+						sum += (float)hitNode.Row[WTCol.Weight];
+						sumc += (float)hitNode.Row[WTCol.Capacity];
 					}
-					if (hitNode.Level != 0) {
+					if (hitNode.Level != WTLevel.Auto) {
 						hitNode = hitNode.GetNode(NodeTypeEnum.Parent);
 					}
-					mlmax = (float)hitNode.Row[3];
-					mlmaxc = (float)hitNode.Row[4];
+					mlmax = (float)hitNode.Row[WTCol.Weight];
+					mlmaxc = (float)hitNode.Row[WTCol.Capacity];
 				}
 			}
 
@@ -377,7 +377,7 @@ namespace GaldaTix.MapMarket {
 			}
 
 			using (SaveFileDialog dlg = new SaveFileDialog()) {
-				dlg.FileName = String.Format("Маршрутный лист {0} {1}.rt2", mlistNode.Row[1], ((DateTime)mlistNode.Row[12]).ToString("ddMMyyy"));
+				dlg.FileName = String.Format("Маршрутный лист {0} {1}.rt2", mlistNode.Row[WTCol.Number], ((DateTime)mlistNode.Row[WTCol.Date]).ToString("ddMMyyy"));
 				dlg.Title = "Введи имя файла для сохранения маршрута";
 				dlg.Filter = "Ozi route|*.rt2";
 				dlg.AddExtension = true;
@@ -397,7 +397,7 @@ namespace GaldaTix.MapMarket {
 				return null;
 			}
 
-			string routeName = (string)mlistNode.Row[1];
+			string routeName = (string)mlistNode.Row[WTCol.Number];
 
 			List<MapViewWorkItem> unique = new List<MapViewWorkItem>();
 
@@ -414,7 +414,7 @@ namespace GaldaTix.MapMarket {
 
 			MapViewWorkItem item;
 
-			foreach (Row nakl in WTEnumRowInNode(mlistNode, 2)) {
+			foreach (Row nakl in WTEnumRowInNode(mlistNode, WTLevel.Nakl)) {
 				// Column 16 is the delivery order; 0 means unset, and then no file is written at
 				// all.
 				if ((int)nakl[16] == 0) {
@@ -497,7 +497,7 @@ namespace GaldaTix.MapMarket {
 
 		private Point InitMainWarehouse(Node mlistNode) {
 			// Column 15 of a route sheet row is the source warehouse id.
-			sequenceIdMainWarehouse = (int)mlistNode.Row[15];
+			sequenceIdMainWarehouse = (int)mlistNode.Row[WTCol.MainWarehouseId];
 			sequenceNameMainWareHouse = GetWarehouseItemById(sequenceIdMainWarehouse).Text;
 			GeoPoint warehousePt;
 			if (!_mainWarehousePosMap.TryGetValue(sequenceIdMainWarehouse, out warehousePt)) {
@@ -521,7 +521,7 @@ namespace GaldaTix.MapMarket {
 			Dictionary<MapViewWorkItem /*Клиент или склад*/, List<Row> /*Нагрузочные*/> nakls = new Dictionary<MapViewWorkItem, List<Row>>();
 			MapViewWorkItem item;
 			List<Row> nakl;
-			foreach (Row r in WTEnumRowInNode(mlistNode, 2)) {
+			foreach (Row r in WTEnumRowInNode(mlistNode, WTLevel.Nakl)) {
 				item = null;
 				if (ValidClientOperations.Contains((string)r[14])) {
 					item = GetClientItemById((int)r[11]);
@@ -721,11 +721,11 @@ namespace GaldaTix.MapMarket {
 			if (hitTest.Row < selection.TopRow || hitTest.Row > selection.BottomRow) {
 				grdScheduleWeekdays.Select(hitTest.Row, 0, hitTest.Row, grdScheduleWeekdays.Cols.Count - 1, false);
 			}
-			if (hitNode.Level == 0) {
+			if (hitNode.Level == SWLevel.Weekday) {
 				ScheduleAgentsShowContextMenuForWeekday(hitRow, hitNode, e);
 				return;
 			}
-			if (hitNode.Level == 1) {
+			if (hitNode.Level == SWLevel.Client) {
 				ScheduleAgentsShowContextMenuForClient(hitRow, hitNode, e);
 			}
 		}

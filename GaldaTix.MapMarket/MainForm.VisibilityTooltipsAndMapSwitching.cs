@@ -242,7 +242,7 @@ namespace GaldaTix.MapMarket {
                      row < grdWorkTransport.Rows.Count;
                      row++) {
                     Node node = grdWorkTransport.Rows[row].Node;
-                    if (node != null && node.Level == 1) {
+                    if (node != null && node.Level == WTLevel.MList) {
                         // Totals restart for each route sheet, so each sheet gets its own table in
                         // the tooltip.
                         weight = 0;
@@ -253,16 +253,16 @@ namespace GaldaTix.MapMarket {
                                 Row subRow in WTEnumRowInNode(node)) {
                                 // In document rows, column 11 is the partner id, 3 the weight, 4
                                 // the volume and 1 the document number.
-                                if (IsDocumentOf(item, (int)subRow[11], (string)subRow[14])) {
-                                    weight += (float)subRow[3];
-                                    capacity += (float)subRow[4];
-                                    numbers.Add((string)subRow[1]);
+                                if (IsDocumentOf(item, (int)subRow[WTCol.IdClient], (string)subRow[WTCol.TypeOperation])) {
+                                    weight += (float)subRow[WTCol.Weight];
+                                    capacity += (float)subRow[WTCol.Capacity];
+                                    numbers.Add((string)subRow[WTCol.Number]);
                                 }
                             }
                         }
                         if (numbers.Count != 0) {
                             sb.Append("<table>");
-                            sb.Append("<tr><td><b>Маршрутный лист </b></td><td align='right'>").Append(node.Row[1]).Append("</td></tr>");
+                            sb.Append("<tr><td><b>Маршрутный лист </b></td><td align='right'>").Append(node.Row[WTCol.Number]).Append("</td></tr>");
                             sb.Append("<tr><td><b>Вес </b></td><td align='right'>").AppendFormat("{0:#,##0.00}", weight).Append("</td></tr>");
                             sb.Append("<tr><td><b>Объем </b></td><td align='right'>").AppendFormat("{0:#,##0.00}", capacity).Append("</td></tr>");
                             sb.Append("</table>");
@@ -311,7 +311,7 @@ namespace GaldaTix.MapMarket {
                  row++) {
                 Node node = grdWorkTransport.Rows[row].Node;
                 if (node != null &&
-                    node.Level == 1 && (int)node.Row[10] == mlistId) {
+                    node.Level == WTLevel.MList && (int)node.Row[WTCol.Id] == mlistId) {
                     // Expanding and then collapsing leaves the route sheet collapsed whatever its
                     // earlier state. Redraw is off around this so the grid does not repaint in
                     // between.
@@ -352,7 +352,7 @@ namespace GaldaTix.MapMarket {
                 Node node = grdWorkTransport.Rows[row].Node;
                 // Column 10 holds the id of whatever the row represents at its level, so the level
                 // check keeps a vehicle id from matching a route sheet id.
-                if (node != null && node.Level == 0 && (int)node.Row[10] == idTransport) {
+                if (node != null && node.Level == WTLevel.Auto && (int)node.Row[WTCol.Id] == idTransport) {
                     return node;
                 }
             }
@@ -364,7 +364,7 @@ namespace GaldaTix.MapMarket {
                      row < grdWorkTransport.Rows.Count;
                      row++) {
                 Node node = grdWorkTransport.Rows[row].Node;
-                if (node != null && node.Level == 1 && (int)node.Row[10] == idMlist) {
+                if (node != null && node.Level == WTLevel.MList && (int)node.Row[WTCol.Id] == idMlist) {
                     return node;
                 }
             }
@@ -642,17 +642,17 @@ namespace GaldaTix.MapMarket {
         }
 
         private int GetMListCount(Node transport) {
-            return WTCountRowInNode(transport, 1);
+            return WTCountRowInNode(transport, WTLevel.MList);
         }
 
         private int GetNaklCount(Node mlist) {
-            return WTCountRowInNode(mlist, 2);
+            return WTCountRowInNode(mlist, WTLevel.Nakl);
         }
 
         private int[] GetNaklsFromTransportNode(Node transport) {
             var naklIds = new List<int>();
-            foreach (var row in WTEnumRowInNode(transport, 2)) {
-                naklIds.Add((int)row[10]);
+            foreach (var row in WTEnumRowInNode(transport, WTLevel.Nakl)) {
+                naklIds.Add((int)row[WTCol.Id]);
             }
             return naklIds.ToArray();
         }
@@ -662,7 +662,7 @@ namespace GaldaTix.MapMarket {
             // whatever its level.
             var naklIds = new List<int>(mlist.Children);
             foreach (var row in WTEnumRowInNode(mlist)) {
-                naklIds.Add((int)row[10]);
+                naklIds.Add((int)row[WTCol.Id]);
             }
             return naklIds.ToArray();
         }
@@ -677,8 +677,8 @@ namespace GaldaTix.MapMarket {
             var naklIds = new List<int>(mlist.Children);
             foreach (var row in WTEnumRowInNode(mlist)) {
                 // Only documents of the given partner, by columns 11 and 14, are returned.
-                if (IsDocumentOf(client, (int)row[11], (string)row[14])) {
-                    naklIds.Add((int)row[10]);
+                if (IsDocumentOf(client, (int)row[WTCol.IdClient], (string)row[WTCol.TypeOperation])) {
+                    naklIds.Add((int)row[WTCol.Id]);
                 }
             }
             return naklIds.ToArray();
@@ -686,8 +686,8 @@ namespace GaldaTix.MapMarket {
 
         private int[] GetMListFromTransportNode(Node transport) {
             var mlistIds = new List<int>(transport.Children);
-            foreach (var row in WTEnumRowInNode(transport, 1)) {
-                mlistIds.Add((int)row[10]);
+            foreach (var row in WTEnumRowInNode(transport, WTLevel.MList)) {
+                mlistIds.Add((int)row[WTCol.Id]);
             }
             return mlistIds.ToArray();
         }
@@ -699,13 +699,13 @@ namespace GaldaTix.MapMarket {
             // Grid levels: 0 is a vehicle, 1 a route sheet, 2 a document. A drag from any other
             // level does nothing.
             switch (src.Level) {
-                case 0:
+                case WTLevel.Auto:
                     DragInternalTransportSrcAuto(dropPoint, src, dst);
                     break;
-                case 1:
+                case WTLevel.MList:
                     DragInternalTransportSrcMList(dropPoint, src, dst);
                     break;
-                case 2:
+                case WTLevel.Nakl:
                     DragInternalTransportSrcNakl(dropPoint, src, dst);
                     break;
             }

@@ -44,7 +44,7 @@ namespace GaldaTix.MapMarket
 					// represents.
 					switch(nd.Level)
 					{
-						case 0:
+						case WTLevel.Auto:
 							// Asking is skipped when the transport has no route sheets, so nothing
 							// is deleted and nothing is refreshed.
 							if(GetMListCount(nd) == 0 || AskDeleteMlist(false) != DialogResult.Yes)
@@ -53,25 +53,25 @@ namespace GaldaTix.MapMarket
 							for(int i = 0; i < idMLists.Length; i ++)
 								MListDelete(idMLists[i]);
 							break;
-						case 1:
+						case WTLevel.MList:
 							if(AskDeleteMlist(true) != DialogResult.Yes)
 								return;
-							MListDelete((int)nd.Row[10]);
+							MListDelete((int)nd.Row[WTCol.Id]);
 							break;
-						case 2:
+						case WTLevel.Nakl:
 							if(AskUnloadNakl(true) != DialogResult.Yes)
 								return;
 							Node nodeMList = nd.GetNode(NodeTypeEnum.Parent);
 							// Removing the only document of a sheet deletes the whole sheet
 							// instead, so no empty sheet is left behind.
 							if(nodeMList.Children == 1)
-								MListDelete((int)nodeMList.Row[10]);
+								MListDelete((int)nodeMList.Row[WTCol.Id]);
 							else
 							{
 								Node nodeStore = nodeMList.GetNode(NodeTypeEnum.Parent);
 								// The transport id is taken from the sheet's parent node, two
 								// levels above the document row.
-								MListFromDelete((int)nodeMList.Row[10], (int)nodeStore.Row[10], (int)nd.Row[10]);
+								MListFromDelete((int)nodeMList.Row[WTCol.Id], (int)nodeStore.Row[WTCol.Id], (int)nd.Row[WTCol.Id]);
 							}
 							break;
 					}
@@ -136,15 +136,15 @@ namespace GaldaTix.MapMarket
 			// across all columns.
 			if(r < sel.TopRow || r > sel.BottomRow)
 				grdWorkTransport.Select(r, 0, r, grdWorkTransport.Cols.Count - 1, false);
-			if(grdWorkTransport.Rows[r].Node.Level == 2)
+			if(grdWorkTransport.Rows[r].Node.Level == WTLevel.Nakl)
 			{
 				Node nd = grdWorkTransport.Rows[r].Node;
 				// For a document row, column 11 is the link id into the map items and column 14 is
 				// the operation code. The operation code decides whether the link is a client or a
 				// warehouse.
-				int idLink = (int)nd.Row[11];
+				int idLink = (int)nd.Row[WTCol.IdClient];
 				MapViewWorkItem item = null;
-				if(ValidClientOperations.Contains((string)nd.Row[14]))
+				if(ValidClientOperations.Contains((string)nd.Row[WTCol.TypeOperation]))
 				{
 					MapViewClientItem _item;
 					if(_workTransClientsVisibility.TryGetValue(idLink, out _item))
@@ -165,9 +165,9 @@ namespace GaldaTix.MapMarket
 			e.Cancel = true;
 			switch(this.grdWorkTransport.Rows[r].Node.Level)
 			{
-				case 0: _dragType = DragTypeEnum.Auto; break;
-				case 1: _dragType = DragTypeEnum.MList; break;
-				case 2: _dragType = DragTypeEnum.Nakl; break;
+				case WTLevel.Auto: _dragType = DragTypeEnum.Auto; break;
+				case WTLevel.MList: _dragType = DragTypeEnum.MList; break;
+				case WTLevel.Nakl: _dragType = DragTypeEnum.Nakl; break;
 				// Levels outside 0..2 would mean the tree was built with an unexpected depth.
 				default: throw new InvalidProgramException("grdWorkTransport.Rows[row].Node.Level, valid range is [0,2]");
 			}
@@ -191,7 +191,7 @@ namespace GaldaTix.MapMarket
 				return;
 			Node nd = grdWorkTransport.Rows[ht.Row].Node;
 			// The menu applies only to route-sheet rows (level 1).
-			if(ht.Type != HitTestTypeEnum.Cell || nd.Level != 1)
+			if(ht.Type != HitTestTypeEnum.Cell || nd.Level != WTLevel.MList)
 				return;
 
 			CellRange sel = grdWorkTransport.Selection;
@@ -379,21 +379,21 @@ namespace GaldaTix.MapMarket
 				bool toUpdate = false;
 				switch(refNode.Level)
 				{
-					case 0:
+					case WTLevel.Auto:
 						// The confirmation wording is singular when the transport has exactly one
 						// route sheet.
 						if(GetMListCount(refNode) != 0 &&
 							AskDeleteMlist(GetMListCount(refNode) == 1 ? true : false) == DialogResult.Yes)
 						{
-							foreach(Row row in WTEnumRowInNode(refNode, 1))
-								MListDelete((int)row[10]);
+							foreach(Row row in WTEnumRowInNode(refNode, WTLevel.MList))
+								MListDelete((int)row[WTCol.Id]);
 							toUpdate = true;
 						}
 						break;
-					case 1:
+					case WTLevel.MList:
 						if(AskDeleteMlist(true) == DialogResult.Yes)
 						{
-							int idMList = (int)refNode.Row[10];
+							int idMList = (int)refNode.Row[WTCol.Id];
 							MListDelete(idMList);
 							toUpdate = true;
 						}
@@ -401,9 +401,9 @@ namespace GaldaTix.MapMarket
 					default:
 					{
 						Node nodeMList = refNode.GetNode(NodeTypeEnum.Parent);
-						int idMList = (int)nodeMList.Row[10];
-						int idStore = (int)nodeMList.GetNode(NodeTypeEnum.Parent).Row[10];
-						MListFromDelete(idMList, idStore, (int)refNode.Row[10]);
+						int idMList = (int)nodeMList.Row[WTCol.Id];
+						int idStore = (int)nodeMList.GetNode(NodeTypeEnum.Parent).Row[WTCol.Id];
+						MListFromDelete(idMList, idStore, (int)refNode.Row[WTCol.Id]);
 						// The document is unloaded first. If it was the sheet's only document, the
 						// now-empty sheet is deleted.
 						if(nodeMList.Children == 1)

@@ -39,18 +39,18 @@ namespace GaldaTix.MapMarket
             if (listMlist.Length == 0) return;
 
             // Если дропают на накладную, то заменяем на транспорт, где она (потом на маршрутный садим)
-            if (dstNode.Level == 2) dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
+            if (dstNode.Level == WTLevel.Nakl) dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
 
             // Если дропают на маршрутный лист, то заменяем на транспорт, где он 
-            if (dstNode.Level == 1) dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
+            if (dstNode.Level == WTLevel.MList) dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
 
             // Column 10 holds the row's own code at every level: vehicle code on level 0, route
             // sheet code on level 1, document code on level 2.
-            int codTransport = (int)dstNode.Row[10];
+            int codTransport = (int)dstNode.Row[WTCol.Id];
 
             for (int i = 0; i < listMlist.Length; i++)
                 MListSetTransport(listMlist[i], codTransport);
-            foreach (Row row in WTEnumRowInNode(transportNode, 1))
+            foreach (Row row in WTEnumRowInNode(transportNode, WTLevel.MList))
                 foreach (int codNakl in GetNaklsFromMlistNode(row.Node))
                     MListSetTransport(codNakl, codTransport);
 
@@ -71,7 +71,7 @@ namespace GaldaTix.MapMarket
             // The capacity comes from the child count. The list is then filled with the grid row
             // indexes of the level 1 rows under the vehicle.
             List<int> childRowIndex = new List<int>(transport.Children);
-            foreach (Row row in WTEnumRowInNode(transport, 1))
+            foreach (Row row in WTEnumRowInNode(transport, WTLevel.MList))
                 childRowIndex.Add(row.Index);
 
             // With exactly one sheet and no "new" option there is nothing to choose, so no menu is
@@ -139,7 +139,7 @@ namespace GaldaTix.MapMarket
             // Turns the chosen row index into the sheet code in column 10. Cancel (-1) and "new"
             // (-2) pass through unchanged.
             if (codMList != -1 && codMList != -2)
-                codMList = (int)grdWorkTransport[codMList, 10];
+                codMList = (int)grdWorkTransport[codMList, WTCol.Id];
 
             return codMList;
         }
@@ -243,19 +243,19 @@ namespace GaldaTix.MapMarket
 
             Node node = null;
 
-            if (dstNode.Level == 0)
+            if (dstNode.Level == WTLevel.Auto)
             {
                 //Транспорт на МЛ
                 if (dstNode.Row.Equals(mlistNode.GetNode(NodeTypeEnum.Parent).Row)) return;
                 node = dstNode;
-                MListSetTransport((int)mlistNode.Row[10], (int)dstNode.Row[10]);
+                MListSetTransport((int)mlistNode.Row[WTCol.Id], (int)dstNode.Row[WTCol.Id]);
                 for (int i = 0; i < listNakl.Length; i++)
-                    MListSetTransport(listNakl[i], (int)dstNode.Row[10]);
+                    MListSetTransport(listNakl[i], (int)dstNode.Row[WTCol.Id]);
             }
-            else if (dstNode.Level == 1 || dstNode.Level == 2)
+            else if (dstNode.Level == WTLevel.MList || dstNode.Level == WTLevel.Nakl)
             {
                 // Если на накладную, то находим маршрутный лист
-                if (dstNode.Level == 2) dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
+                if (dstNode.Level == WTLevel.Nakl) dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
 
                 // Dropping a sheet onto itself, or onto one of its own documents, is ignored.
                 if (dstNode.Row.Equals(mlistNode.Row)) return;
@@ -263,15 +263,15 @@ namespace GaldaTix.MapMarket
 
                 node = dstNode.GetNode(NodeTypeEnum.Parent);
 
-                int dstSheet = (int)dstNode.GetNode(NodeTypeEnum.Parent).Row[10];
+                int dstSheet = (int)dstNode.GetNode(NodeTypeEnum.Parent).Row[WTCol.Id];
 
                 // Documents are added one call at a time, in their current order.
                 for (int i = 0; i < listNakl.Length; i++)
-                    MListAdd((int)dstNode.Row[10], dstSheet, new int[] { listNakl[i] });
+                    MListAdd((int)dstNode.Row[WTCol.Id], dstSheet, new int[] { listNakl[i] });
 
                 // The source sheet is deleted only after all its documents have been added to the
                 // target.
-                MListDelete((int)mlistNode.Row[10]);
+                MListDelete((int)mlistNode.Row[WTCol.Id]);
             }
 
             UpdateWorkTabGrids(UpdateWorkTabGridsFlags.Transport, true);
@@ -290,10 +290,10 @@ namespace GaldaTix.MapMarket
         /// </summary>
         private void DragInternalTransportSrcNakl(Point dropPoint, Node naklNode, Node dstNode)
         {
-            int codNakl = (int)naklNode.Row[10];
+            int codNakl = (int)naklNode.Row[WTCol.Id];
 
             Node srcMlist = naklNode.GetNode(NodeTypeEnum.Parent);
-            int srcCodMlist = (int)srcMlist.Row[10];
+            int srcCodMlist = (int)srcMlist.Row[WTCol.Id];
 
             Node node = null;
             int newMlist = -1;
@@ -303,13 +303,13 @@ namespace GaldaTix.MapMarket
             // Drop 1
             switch (dstNode.Level)
             {
-                case 0:
+                case WTLevel.Auto:
                     // A vehicle with no sheets gets a new sheet holding just this document, with
                     // no prompt.
                     if (dstNode.Children == 0)
                     {
                         // Создать новый МЛ в этом транспорте
-                        MListCreate((int)dstNode.Row[10], new int[] { codNakl });
+                        MListCreate((int)dstNode.Row[WTCol.Id], new int[] { codNakl });
                     }
                     else
                     {
@@ -318,7 +318,7 @@ namespace GaldaTix.MapMarket
                         if (newMlist == -1) return;
 
                         if (newMlist == -2) // Новый -> MListCreate
-                            newMlist = MListCreate((int)dstNode.Row[10], new int[] { codNakl });
+                            newMlist = MListCreate((int)dstNode.Row[WTCol.Id], new int[] { codNakl });
 
 
                         else
@@ -329,17 +329,17 @@ namespace GaldaTix.MapMarket
                             // ignored and nothing is moved.
                             if (Array.Exists(listMList, item => item == srcCodMlist)) return;
 
-                            MListAdd(newMlist, (int)dstNode.Row[10], new int[] { codNakl });
+                            MListAdd(newMlist, (int)dstNode.Row[WTCol.Id], new int[] { codNakl });
                         }
 
                     }
                     break;
 
-                case 1:
-                case 2:
+                case WTLevel.MList:
+                case WTLevel.Nakl:
                     // Если на накладную, то Накладное - замещаем ее
                     Node dstTmp = null;
-                    if (dstNode.Level == 2)
+                    if (dstNode.Level == WTLevel.Nakl)
                     {
                         dstTmp = dstNode;
                         dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
@@ -359,9 +359,9 @@ namespace GaldaTix.MapMarket
                         // searched for below.
                         node = dstNode; // Только иначе будем делать выборку в таблице
 
-                        int dstSheet = (int)dstNode.GetNode(NodeTypeEnum.Parent).Row[10];
+                        int dstSheet = (int)dstNode.GetNode(NodeTypeEnum.Parent).Row[WTCol.Id];
 
-                        newMlist = (int)dstNode.Row[10];
+                        newMlist = (int)dstNode.Row[WTCol.Id];
                         MListAdd(newMlist, dstSheet, new int[] { codNakl });
                     }
                     break;
@@ -371,7 +371,7 @@ namespace GaldaTix.MapMarket
             if (srcMlist.Children == 1 && !dstNode.Row.Equals(srcMlist.Row))
                 MListDelete(srcCodMlist);
             else
-                MListSumm(srcCodMlist, (int)srcMlist.GetNode(NodeTypeEnum.Parent).Row[10]);
+                MListSumm(srcCodMlist, (int)srcMlist.GetNode(NodeTypeEnum.Parent).Row[WTCol.Id]);
 
             UpdateWorkTabGrids(UpdateWorkTabGridsFlags.Transport, true);
 
@@ -383,7 +383,7 @@ namespace GaldaTix.MapMarket
                 // or target sheet code is found by scanning.
                 if (newMlist != -1)
                     for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
-                        if (grdWorkTransport.Rows[i].Node.Level == 1 && (int)grdWorkTransport[i, 10] == newMlist)
+                        if (grdWorkTransport.Rows[i].Node.Level == WTLevel.MList && (int)grdWorkTransport[i, WTCol.Id] == newMlist)
                         {
                             grdWorkTransport.Select(i, 1, true);
                             break;
@@ -416,9 +416,9 @@ namespace GaldaTix.MapMarket
             Node node             = null;    //Вернем работаем с гридом
             switch (dstNode.Level)
             {
-                case 0:
+                case WTLevel.Auto:
                     // Транспорт
-                    int codTransport = (int)dstNode.Row[10];
+                    int codTransport = (int)dstNode.Row[WTCol.Id];
 
                     // 1) Расположить да или нет
 
@@ -442,13 +442,13 @@ namespace GaldaTix.MapMarket
                     }
                     break;
 
-                case 1:
-                case 2:
+                case WTLevel.MList:
+                case WTLevel.Nakl:
                     // Маршрутный лист или накладная
                     Node dstNodeTmp = null;
 
                     // Если на накладную, то Маршрутный, нужны будут позже обе
-                    if (dstNode.Level == 2)
+                    if (dstNode.Level == WTLevel.Nakl)
                     {
                         dstNodeTmp = dstNode;
                         dstNode = dstNode.GetNode(NodeTypeEnum.Parent);
@@ -461,8 +461,8 @@ namespace GaldaTix.MapMarket
                     // This holds the vehicle code from the parent row, although the name says
                     // sequence. It is passed as MListAdd's second argument, like the vehicle code
                     // in the other callers.
-                    int lastSequence = (int)dstNode.GetNode(NodeTypeEnum.Parent).Row[10];
-                    newMlistId = (int)dstNode.Row[10];
+                    int lastSequence = (int)dstNode.GetNode(NodeTypeEnum.Parent).Row[WTCol.Id];
+                    newMlistId = (int)dstNode.Row[WTCol.Id];
 
                     // A failed add aborts before any reordering or refresh.
                     if (!MListAdd(newMlistId, lastSequence, listNaklId))
@@ -487,7 +487,7 @@ namespace GaldaTix.MapMarket
             {
                 //Теоретически должны - т.е. в транспорт относим точно
                 for (int i = grdWorkTransport.Rows.Fixed; i < grdWorkTransport.Rows.Count; i++)
-                    if (grdWorkTransport.Rows[i].Node.Level == 1 && (int)grdWorkTransport[i, 10] == newMlistId)
+                    if (grdWorkTransport.Rows[i].Node.Level == WTLevel.MList && (int)grdWorkTransport[i, WTCol.Id] == newMlistId)
                     {
                         grdWorkTransport.Select(i, 1, true);
                         break;

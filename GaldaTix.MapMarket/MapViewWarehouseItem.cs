@@ -20,7 +20,7 @@ namespace GaldaTix.MapMarket
         /// <param name="text">Текст.</param>
         /// <param name="propProxy">Прокси общих параметров отображения.</param>
         public MapViewWarehouseItem(GeoPoint longLat, Int32 id, String text, MapViewClientItemCommonPropertiesProxy propProxy)
-            : base(longLat, id, text, propProxy, 3)
+            : base(longLat, id, text, propProxy, MapViewItemFilter.WarehouseItem)
         {
         }
         #endregion

@@ -53,7 +53,7 @@ namespace GaldaTix.MapMarket.Market
             {
                 // The marker colour is copied once here, so later colour changes are not applied
                 // to existing markers.
-                MapViewItems.Add(new MapViewCommitedOrderItem(this.baseAgent.Цвет, commitedOrderLocation[j], 2,
+                MapViewItems.Add(new MapViewCommitedOrderItem(this.baseAgent.Цвет, commitedOrderLocation[j], MapViewItemFilter.CommitedItem,
                     idClients[indexCommitedClients[j]], orderDate[indexCommitedClients[j]]));
             }
         }

@@ -119,7 +119,7 @@ namespace GaldaTix.MapMarket.Market {
         private void UpdateMapViewItemFilter() {
             mapView.ClearFilter();
             // Filter 0 is used for tracks and 1 for observe.
-            mapView.AddFilter(dataType == GpsSourceDataType.Tracks ? 0 : 1);
+            mapView.AddFilter(dataType == GpsSourceDataType.Tracks ? MapViewItemFilter.ClientItem : MapViewItemFilter.GpsItem);
         }
 
         private void ReloadMapViewTransportData() {
