@@ -679,7 +679,7 @@ Public Class Работа_с_фильтром
             Dim rw As C1.Win.C1FlexGrid.Row = .Rows(.Row)
             If Not rw.IsNode Then Exit Sub
             ' Double-click toggles only root nodes.
-            If .Item(.Row, 1) <> "root" Then Exit Sub
+            If .Item(.Row, Дерево_Тип) <> "root" Then Exit Sub
 
             Dim node As C1.Win.C1FlexGrid.Node = rw.Node
             node.Collapsed = Not node.Collapsed
@@ -1084,7 +1084,7 @@ Public Class Работа_с_фильтром
             .Redraw = False
             ' RemoveNode drops row 0 together with its children, so the old conditions go before
             ' the new ones are read.
-            If .Item(0, 0) = "Текущий фильтр" Then
+            If .Item(0, Дерево_Наименование) = "Текущий фильтр" Then
                 Dim node As C1.Win.C1FlexGrid.Node
                 node = .Rows(0).Node
                 node.RemoveNode()
@@ -1115,26 +1115,26 @@ Public Class Работа_с_фильтром
                 If idx < 0 Then Continue While
                 ' Columns 1 to 7 follow the Дерево_ constants. Types other than cur_fltr, fltr and
                 ' elmt get only column 1 filled.
-                .Item(idx, 1) = dr.Item("Тип")
+                .Item(idx, Дерево_Тип) = dr.Item("Тип")
                 Select Case dr.Item("Тип")
                     Case "cur_fltr"
-                        .Item(idx, 2) = String.Empty   'Вид аналитики
-                        .Item(idx, 3) = String.Empty   'Аналитика  
-                        .Item(idx, 4) = String.Empty   'Вид поля 
-                        .Item(idx, 5) = 0            'Код анал
+                        .Item(idx, Дерево_Вид_аналитики) = String.Empty   'Вид аналитики
+                        .Item(idx, Дерево_Аналитика) = String.Empty   'Аналитика  
+                        .Item(idx, Дерево_Вид_поля) = String.Empty   'Вид поля 
+                        .Item(idx, Дерево_Код_аналитики) = 0            'Код анал
                     Case "fltr"
-                        .Item(idx, 2) = dr.Item("Вид аналитики")
-                        .Item(idx, 3) = dr.Item("Аналитика")
-                        .Item(idx, 4) = dr.Item("Вид поля")
-                        .Item(idx, 5) = dr.Item("Код аналитики")
-                        If .Item(idx, 3) = Аналитика Then .Rows(idx).Style = .Styles("My_Select")
+                        .Item(idx, Дерево_Вид_аналитики) = dr.Item("Вид аналитики")
+                        .Item(idx, Дерево_Аналитика) = dr.Item("Аналитика")
+                        .Item(idx, Дерево_Вид_поля) = dr.Item("Вид поля")
+                        .Item(idx, Дерево_Код_аналитики) = dr.Item("Код аналитики")
+                        If .Item(idx, Дерево_Аналитика) = Аналитика Then .Rows(idx).Style = .Styles("My_Select")
                     Case "elmt"
-                        .Item(idx, 2) = dr.Item("Вид аналитики")
-                        .Item(idx, 3) = dr.Item("Аналитика")
-                        .Item(idx, 4) = dr.Item("Вид поля")
-                        .Item(idx, 5) = dr.Item("Код аналитики")
-                        .Item(idx, 6) = dr.Item("Знак")
-                        .Item(idx, 7) = dr.Item("Код")
+                        .Item(idx, Дерево_Вид_аналитики) = dr.Item("Вид аналитики")
+                        .Item(idx, Дерево_Аналитика) = dr.Item("Аналитика")
+                        .Item(idx, Дерево_Вид_поля) = dr.Item("Вид поля")
+                        .Item(idx, Дерево_Код_аналитики) = dr.Item("Код аналитики")
+                        .Item(idx, Дерево_Знак) = dr.Item("Знак")
+                        .Item(idx, Дерево_Код) = dr.Item("Код")
                     Case Else
                 End Select
             End While
@@ -1160,7 +1160,7 @@ Public Class Работа_с_фильтром
             For lastRow = .Rows.Count - 1 To 1 Step -1
                 Select Case .Rows(lastRow).Item(Дерево_Тип)
                     Case "fltr", "anlt"
-                        If .Item(lastRow, 3) = Аналитика Then
+                        If .Item(lastRow, Дерево_Аналитика) = Аналитика Then
                             .Rows(lastRow).Style = .Styles("My_Select")
                             .Row = lastRow
                         Else
