@@ -1,6 +1,6 @@
 // Jobs of the «Агенты» tab run through MainForm's own handlers against the server stand-in:
-// «Клиентская база» (A0-A8: agents by orders / contracts, filter, colours, GPS confirmations, time
-// slider, tooltips) and «Расписание посещений» (S0-S10: weekly visit schedule of an agent).
+// «Клиентская база» (agents by orders / contracts, filter, colours, GPS confirmations, time
+// slider, tooltips) and «Расписание посещений» (weekly visit schedule of an agent).
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -113,7 +113,7 @@ namespace MapMarket.Tests
 		// ---- «Клиентская база» ----
 
 		[Test]
-		public void A0_OpenShowsAgentsWithTheirOrderedClientsAndTracks()
+		public void OpenShowsAgentsWithTheirOrderedClientsAndTracks()
 		{
 			Open("tabPageAgentsClientsBase");
 			Assert.That(app.Column("gridAgentsOrders", "ФИО агента"), Is.EqualTo(new[] { "Иванов И.И.", "Петров П.П." }));
@@ -133,7 +133,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A1_SwitchToContractsAndBack()
+		public void SwitchToContractsAndBack()
 		{
 			Open("tabPageAgentsClientsBase");
 			var type = app.Get<ComboBox>("cbxAgentOrdersGridType");
@@ -151,7 +151,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A2_ReloadForAnotherDateRange()
+		public void ReloadForAnotherDateRange()
 		{
 			// Yesterday agent 2 took an order from partner 4.
 			Open("tabPageAgentsClientsBase", "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Дата создания], [Код типа операции], [Код партнера], [Главный склад], [Код торгового агента], Вес, Объем) " +
@@ -184,7 +184,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A3_FilterTheAgentsWithTheMarketFilter()
+		public void FilterTheAgentsWithTheMarketFilter()
 		{
 			Open("tabPageAgentsClientsBase");
 			OnForm(f => f.GetType().Name == "Работа_с_фильтром", f =>
@@ -202,7 +202,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A4_ShowOnlyChosenAgents_SelectDeselectAll()
+		public void ShowOnlyChosenAgents_SelectDeselectAll()
 		{
 			Open("tabPageAgentsClientsBase");
 			Over(Agents, 2, 0);
@@ -219,7 +219,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A5_ChangeAnAgentsColour()
+		public void ChangeAnAgentsColour()
 		{
 			// Абрамов has a contract but no orders: the two views list Петров at different rows.
 			Open("tabPageAgentsClientsBase", "INSERT INTO [Торговые агенты] VALUES (3, N'Абрамов А.А.', N'Абрамов', N'А', N'А', -16711936, NULL); INSERT INTO Договоры ([Код партнера], [Код торгового агента]) VALUES (4, 3);");
@@ -231,7 +231,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A6_ShowGpsConfirmationsOfOrders()
+		public void ShowGpsConfirmationsOfOrders()
 		{
 			Open("tabPageAgentsClientsBase");
 			var box = app.Get<CheckBox>("cbxShowCommitedOrders");
@@ -251,7 +251,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A7_ReplayTheDayOnTheSlider()
+		public void ReplayTheDayOnTheSlider()
 		{
 			Open("tabPageAgentsClientsBase");
 			var panel = app.Get<GaldaTix.MapMarket.Track.AgentsTrackPanel>("agentsTrackPanel1");
@@ -289,7 +289,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void A8_TooltipsNameTheClientAndTheConfirmedOrder()
+		public void TooltipsNameTheClientAndTheConfirmedOrder()
 		{
 			// Agent 1 confirmed its 11:00 order from Бета at a fix off the client.
 			Open("tabPageAgentsClientsBase", "INSERT INTO [Координаты коммуникаторов] ([Время записи], Latitude, Longitude, Смещение, [Код торгового агента], [Код транспорта]) " +
@@ -345,7 +345,7 @@ namespace MapMarket.Tests
 		const string AlfaAlsoWednesday = "UPDATE CRM_Расписания SET Ср = 1 WHERE [Код расписания] = 1;";
 
 		[Test]
-		public void S0_S1_OpenAndChooseTheAgent()
+		public void OpenAndChooseTheAgent()
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			// The test user's agent: visits on Monday and Wednesday, the agent's contract clients.
@@ -367,7 +367,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S2_ReloadAgentsAndSchedules()
+		public void ReloadAgentsAndSchedules()
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			Scalar("UPDATE CRM_Расписания SET Пт = 1 WHERE [Код расписания] = 2; INSERT INTO Договоры ([Код партнера], [Код торгового агента]) VALUES (4, 1)");
@@ -382,7 +382,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S3_AddVisitsOfAWeekdayBySelectingClientsOnTheMap()
+		public void AddVisitsOfAWeekdayBySelectingClientsOnTheMap()
 		{
 			// Альфа (a job on Monday) and Дельта (no job yet) are lassoed on Tuesday.
 			Open("tabPageAgentsScheduleOfVisits", "INSERT INTO Договоры ([Код партнера], [Код торгового агента]) VALUES (4, 1);");
@@ -424,7 +424,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S4_CopyAndRemoveVisitDaysByDraggingAClient()
+		public void CopyAndRemoveVisitDaysByDraggingAClient()
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			ClickDay(DayRow("Среда"), 0, MouseButtons.Left);
@@ -454,7 +454,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S5_DeleteAVisitOfOneDay()
+		public void DeleteAVisitOfOneDay()
 		{
 			Open("tabPageAgentsScheduleOfVisits", AlfaAlsoWednesday);
 			Choose("Удалить посещение");
@@ -465,7 +465,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S6_DeleteAllVisitsOfAWeekday()
+		public void DeleteAllVisitsOfAWeekday()
 		{
 			Open("tabPageAgentsScheduleOfVisits", AlfaAlsoWednesday);
 			// A right click below the rows shows nothing.
@@ -485,7 +485,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S7_SetTheVisitOrderOfAWeekday()
+		public void SetTheVisitOrderOfAWeekday()
 		{
 			Open("tabPageAgentsClientsBase", AlfaAlsoWednesday);
 			Assert.IsTrue(app.Select("tabPageAgentsScheduleOfVisits"));
@@ -505,7 +505,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S8_EditAVisitTime()
+		public void EditAVisitTime()
 		{
 			// Бета's Wednesday visit has a time of today (Альфа's has none, on 01.01.1900).
 			Open("tabPageAgentsScheduleOfVisits", "UPDATE CRM_Расписания SET Ср_Время = '" + AppFixture.Today.AddHours(12).ToString("yyyy-MM-dd HH:mm:ss") + "' WHERE [Код расписания] = 2;");
@@ -532,7 +532,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S9_ChooseAWeekdayColour()
+		public void ChooseAWeekdayColour()
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			PickColor(Color.Navy);
@@ -542,7 +542,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void S10_LocateAClientOfTheSchedule()
+		public void LocateAClientOfTheSchedule()
 		{
 			Open("tabPageAgentsScheduleOfVisits");
 			ClickDay(DayRow("Альфа"), 1, MouseButtons.Left);

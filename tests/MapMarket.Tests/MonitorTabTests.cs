@@ -137,7 +137,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void G0_G4_G5_TodaysAgentTrackIsListedShownWhenTickedAndDoubleClickShowsIt()
+		public void TodaysAgentTrackIsListedShownWhenTickedAndDoubleClickShowsIt()
 		{
 			OpenGps(0, 0);
 			Assert.That(app.Column("gridGpsDataSources", "Источник"), Is.EqualTo(new[] { "Иванов И.И." }));
@@ -168,7 +168,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void G1_G9_LastPositionsFollowNewPointsEverySecondWithTooltip()
+		public void LastPositionsFollowNewPointsEverySecondWithTooltip()
 		{
 			// Started again (on the map) in «Последнее положение», the tab's first opening draws the positions (their filter).
 			var settings = GaldaTix.MapMarket.Properties.Settings.Default;
@@ -221,7 +221,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void G2_G3_G9_VehicleTracksAfterRefreshWithTheirRouteSheetClients()
+		public void VehicleTracksAfterRefreshWithTheirRouteSheetClients()
 		{
 			// As at a start, the work tab has filled no partners (entering it clears only those).
 			foreach (string map in new[] { "_workDocClientsVisibility", "_workTransClientsVisibility" })
@@ -272,7 +272,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test, Timeout(60000)]
-		public void G6_G7_G8_TrackExportedImportedForAnotherAgentRefusedOverItselfAndDeleted()
+		public void TrackExportedImportedForAnotherAgentRefusedOverItselfAndDeleted()
 		{
 			OpenGps(0, 0);
 			// Files straight in the temporary folder: Mono's file dialogs remember the last folder for later runs.
@@ -423,7 +423,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void C0_C1_C2_PartnerSearchedAndChosenInTheListIsCentredOnTheMap()
+		public void PartnerSearchedAndChosenInTheListIsCentredOnTheMap()
 		{
 			// Coming from the agents' pies, the partners are drawn as crosses again.
 			Assert.That(app.Select("tabPageAgentsClientsBase"));
@@ -475,7 +475,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void C3_C4_MarketFilterAndWorkListRestrictThePartnerListAndTheMap()
+		public void MarketFilterAndWorkListRestrictThePartnerListAndTheMap()
 		{
 			Assert.That(app.Select("tabPageWork"));
 			Assert.That(app.Select("tabPageClients"));
@@ -500,7 +500,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void C5_K2_ClickOnTheMapPlacesTheChosenPartnerAndWarehouseAfterAsking()
+		public void ClickOnTheMapPlacesTheChosenPartnerAndWarehouseAfterAsking()
 		{
 			Assert.That(app.Select("tabPageClients"));
 			Choose("grdClients", "Код партнера", 2);
@@ -557,7 +557,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void K0_K1_K3_WarehouseChosenIsCentredAndTheFilterButtonFiltersListAndMap()
+		public void WarehouseChosenIsCentredAndTheFilterButtonFiltersListAndMap()
 		{
 			Assert.That(app.Select("tabPageWarehouse"));
 			Assert.That(app.VisibleItems(3), Is.EqualTo(new[] { 1, 2 }));

@@ -1,6 +1,6 @@
 // Jobs of the «Настройка» tab run through MainForm's own handlers against the server stand-in:
-// «Общие» (the settings grid), «Карта» (M1-M8: map files, binding, map list and switching),
-// «Транспорт» (T1-T3) and «Агенты» (R1-R2); file and colour dialogs are answered from a timer.
+// «Общие» (the settings grid), «Карта» (map files, binding, map list and switching),
+// «Транспорт» and «Агенты»; file and colour dialogs are answered from a timer.
 using System;
 using System.Drawing;
 using System.Drawing.Imaging;
@@ -175,7 +175,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M1_CreateMapFromImage_LoadsItUnbound()
+		public void CreateMapFromImage_LoadsItUnbound()
 		{
 			Open("tabPageSettingsMap");
 			string dir = Path.GetDirectoryName(app.MapPath), image = Image(Path.Combine(dir, "city.bmp"), 300, 200);
@@ -227,7 +227,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M2_M3_CloseAndOpenMapFile()
+		public void CloseAndOpenMapFile()
 		{
 			Open("tabPageSettingsMap");
 			app.Get<Button>("btnCloseMap").PerformClick();
@@ -252,7 +252,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M4_BindByControlPoints_DegreeEditor_AsksOnLeave()
+		public void BindByControlPoints_DegreeEditor_AsksOnLeave()
 		{
 			Open("tabPageSettingsMap");
 			app.Get<Button>("allowBindingButton").PerformClick();
@@ -347,7 +347,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M5_BindFromOziExplorerFile()
+		public void BindFromOziExplorerFile()
 		{
 			Open("tabPageSettingsMap");
 			string dir = Path.GetDirectoryName(app.MapPath), ozi = Path.Combine(dir, "ozi.map");
@@ -388,7 +388,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M6_MouseShowsPixelAndGeoCoordinates()
+		public void MouseShowsPixelAndGeoCoordinates()
 		{
 			Open("tabPageSettingsMap");
 			Map.TopLeftOffset = Point.Empty;
@@ -398,7 +398,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M7_MapListTogglesSwitchingAndLoadsAMap()
+		public void MapListTogglesSwitchingAndLoadsAMap()
 		{
 			Open("tabPageSettingsMap");
 			SharperMap();
@@ -434,7 +434,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void M8_ScrollingSwitchesToTheSharperMap_ZoomingOutBack()
+		public void ScrollingSwitchesToTheSharperMap_ZoomingOutBack()
 		{
 			Open("tabPageClients");
 			SharperMap();
@@ -468,7 +468,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void T1_ATFlagMakesAVehicleAvailable()
+		public void ATFlagMakesAVehicleAvailable()
 		{
 			// The work tab was opened first: its tree takes the vehicle and keeps its route sheets.
 			Open("tabPageWork");
@@ -486,7 +486,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void T2_T3_VehicleColourChangedAndReset()
+		public void VehicleColourChangedAndReset()
 		{
 			Open("tabPageWork");
 			Assert.That(app.Select("tabPageSettingsTransport"));
@@ -500,7 +500,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void R1_R2_AgentColourChangedAndReset()
+		public void AgentColourChangedAndReset()
 		{
 			Open("tabPageSettingsAgents");
 			WithDialogs(() => ClickCell("gridAgents", 2, "Цвет", true), PickColor(Color.FromArgb(1, 2, 3)));

@@ -1,4 +1,4 @@
-// Jobs of the «Транспорт» tab (W0-W14) and the main-menu selection items, run through MainForm's own
+// Jobs of the «Транспорт» tab and the main-menu selection items, run through MainForm's own
 // handlers against the server stand-in: documents grid, route-sheet tree, drags, pop-ups, sequence mode.
 using System;
 using System.Collections.Generic;
@@ -210,7 +210,7 @@ namespace MapMarket.Tests
 		TransportInfoForm Info { get { return (TransportInfoForm)typeof(MainForm).GetProperty("TransportInfo", Any).GetValue(app.Form); } }
 
 		[Test]
-		public void W0_OpenShowsDocumentsTreeAndColouredMap()
+		public void OpenShowsDocumentsTreeAndColouredMap()
 		{
 			Open();
 			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6", TreeText());
@@ -255,7 +255,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W1_RefreshReadsTheDateRange()
+		public void RefreshReadsTheDateRange()
 		{
 			Open();
 			var range = app.Get<GaldaTix.Controls.RangeDatesInput>("rangeDatesDocuments");
@@ -266,7 +266,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W2_FilterDialogRestrictsTheDocuments()
+		public void FilterDialogRestrictsTheDocuments()
 		{
 			// Бета's postponed Р-8, deleted Р-9 and draft Р-10: the dialog shows «Нет» for these flags while none is stored.
 			string day = "'" + AppFixture.Today.ToString("yyyy-MM-dd HH:mm:ss") + "', 1, 2, ";
@@ -300,7 +300,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W3_InvoicesDroppedOnVehicleGoToTheChosenSheet()
+		public void InvoicesDroppedOnVehicleGoToTheChosenSheet()
 		{
 			var tree = Open();
 			ExpandAll();
@@ -318,7 +318,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W3_NewSheetOnEmptyVehicle_InsertBeforeDocument_EmptySheet_Cancel()
+		public void NewSheetOnEmptyVehicle_InsertBeforeDocument_EmptySheet_Cancel()
 		{
 			// Sheet 7 (number 2) of vehicle 2 has no linked documents at all (MAX(Очередность) is NULL).
 			var tree = Open(Vehicle2, "INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Главный склад], [Код транспорта]) " +
@@ -345,7 +345,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W4_MapSelectionFillsTheCurrentSheetWithPreview()
+		public void MapSelectionFillsTheCurrentSheetWithPreview()
 		{
 			var tree = Open();
 			ExpandAll();
@@ -385,7 +385,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W4_AllocatedClientTakenFromASheetLeavesItReSummed()
+		public void AllocatedClientTakenFromASheetLeavesItReSummed()
 		{
 			var tree = Open(Vehicle2, FreeDelta);
 			ExpandAll();
@@ -414,7 +414,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W5_W6_SheetsMoveToAnotherVehicleAndMerge()
+		public void SheetsMoveToAnotherVehicleAndMerge()
 		{
 			var tree = Open(Vehicle2, FreeDelta);
 			ExpandAll();
@@ -432,7 +432,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W7_DocumentMovesReordersAndStaysOnItsOwnSheet()
+		public void DocumentMovesReordersAndStaysOnItsOwnSheet()
 		{
 			var tree = Open(Vehicle2);
 			ExpandAll();
@@ -449,7 +449,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W8_W9_DeleteKeyNumpadAndDragBack()
+		public void DeleteKeyNumpadAndDragBack()
 		{
 			var tree = Open();
 			ExpandAll();
@@ -486,7 +486,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W10_ClientItemDraggedOntoAllocatedClientJoinsItsSheet()
+		public void ClientItemDraggedOntoAllocatedClientJoinsItsSheet()
 		{
 			Open();
 			ExpandAll();
@@ -503,7 +503,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W11_W12_DeliveryOrderAndOziRoute()
+		public void DeliveryOrderAndOziRoute()
 		{
 			var tree = Open();
 			// Seen after the agents' tab, whose committed-order marks stay among the map's items.
@@ -559,7 +559,7 @@ namespace MapMarket.Tests
 		}
 
 		[Test]
-		public void W13_W14_Menu_InspectTooltipsInfoWindowSelectAllocated()
+		public void Menu_InspectTooltipsInfoWindowSelectAllocated()
 		{
 			var tree = Open();
 			ExpandAll();
