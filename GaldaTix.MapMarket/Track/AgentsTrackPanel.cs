@@ -533,23 +533,23 @@ namespace GaldaTix.MapMarket.Track
       for (int i = 0; i < countDay + missDay; i++)
       {
         DateTime dt = minTime.AddDays(i);
-        DateTime lower = dt.Add(OneDay);
-        int stx = DateTimeToLabelX(dt), ltx = DateTimeToLabelX(lower);
+        DateTime dayEnd = dt.Add(OneDay);
+        int dayStartX = DateTimeToLabelX(dt), dayEndX = DateTimeToLabelX(dayEnd);
         // The date label is drawn only if the day is wide enough for it. The day's start mark is
         // always drawn.
-        if (ltx - stx >= sxDateTimeString)
+        if (dayEndX - dayStartX >= sxDateTimeString)
         {
           // The day containing the current value is highlighted.
-          Color hor = valueTime.Day == dt.Day && valueTime.Month == dt.Month && valueTime.Year == dt.Year
+          Color labelColor = valueTime.Day == dt.Day && valueTime.Month == dt.Month && valueTime.Year == dt.Year
             ? HighligthColor : this.ForeColor;
           // Centers the label within the day's span.
-          int sxl = (int)(stx + (ltx - stx) / 2 - sxDateTimeString / 2);
-          using (SolidBrush foreBrush = new SolidBrush(hor))
-            e.Graphics.DrawString(dt.ToString("dd.MM.yy"), Font, foreBrush, sxl, 5);
+          int labelX = (int)(dayStartX + (dayEndX - dayStartX) / 2 - sxDateTimeString / 2);
+          using (SolidBrush foreBrush = new SolidBrush(labelColor))
+            e.Graphics.DrawString(dt.ToString("dd.MM.yy"), Font, foreBrush, labelX, 5);
         }
         // вертикальные пометки
         using (SolidBrush foreBrush = new SolidBrush(ForeColor))
-          e.Graphics.FillRectangle(foreBrush, new Rectangle(stx, 0, 1, 5));
+          e.Graphics.FillRectangle(foreBrush, new Rectangle(dayStartX, 0, 1, 5));
       }
     }
 
