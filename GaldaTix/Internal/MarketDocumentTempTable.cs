@@ -56,7 +56,6 @@ namespace GaldaTix.Internal
         public void Dispose()
         {
             DisposeCore();
-            GC.SuppressFinalize(this);
         }
 
         /// <summary>
