@@ -23,7 +23,10 @@ Partial Module Главный
 
 #Region "api функции"
 
-    Public Declare Function SetCursorPos Lib "user32" (ByVal x As Long, ByVal y As Long) As Long
+    Private Declare Function SetCursorPosNative Lib "user32" Alias "SetCursorPos" (ByVal x As Integer, ByVal y As Integer) As Integer
+    Public Function SetCursorPos(ByVal x As Long, ByVal y As Long) As Long
+        Return SetCursorPosNative(CInt(x), CInt(y))
+    End Function
     Public Declare Function WindowFromPoint Lib "user32" (ByVal xyPoint As POINTAPI) As Integer
     Public Structure POINTAPI
         Dim x As Integer
