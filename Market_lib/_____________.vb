@@ -16,11 +16,12 @@ Public Class Интервалы_дат
 
     Private Sub Интервалы_дат_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Подгружаем начальную и конечную даты.
+        Dim Исходная_конечная As String = Parent_КонечнаяДата.Text 'Конечная дата до загрузки начальной.
         If Parent_НачальнаяДата.Text <> String.Empty Then НачальнаяДата.SetDate(Parent_НачальнаяДата.Text)
         ' SetDate raises DateChanged, so loading writes both dates back to the caller in this
         ' dialog's format and applies the start-before-end rule. The start is loaded first and
         ' compared with the end calendar's default selection.
-        If Parent_КонечнаяДата.Text <> String.Empty Then КонечнаяДата.SetDate(Parent_КонечнаяДата.Text)
+        If Исходная_конечная <> String.Empty Then КонечнаяДата.SetDate(Исходная_конечная)
         'Делаем фоны группбоксов прозрачными.
         Текущие.BackColor = Color.Transparent
         Предыдущие.BackColor = Color.Transparent
@@ -61,11 +62,11 @@ Public Class Интервалы_дат
         p = Parent_Form.PointToScreen(Parent_НачальнаяДата.Location) 'Левый верхний угол родителя относительно экрана.
         ' Places the dialog just under the caller's start-date field.
         p.Y += Parent_НачальнаяДата.Height
-        Dim r As Rectangle = SystemInformation.WorkingArea 'SystemInformation.WorkingArea возвращает объект Rectangle, соответствующий рабочей зоне экрана.
+        Dim r As Rectangle = Screen.FromPoint(p).WorkingArea 'Screen.FromPoint(p).WorkingArea возвращает объект Rectangle, соответствующий рабочей зоне экрана.
         ' Pulls the dialog left or up when its right or bottom edge would pass the work area's
-        ' width or height.
-        If p.X + Me.Width > r.Width Then p.X = r.Width - Me.Width 'Предотвращаем рисование формы за краем экрана.
-        If p.Y + Me.Height > r.Height Then p.Y = r.Height - Me.Height
+        ' right or bottom edge.
+        If p.X + Me.Width > r.Right Then p.X = r.Right - Me.Width 'Предотвращаем рисование формы за краем экрана.
+        If p.Y + Me.Height > r.Bottom Then p.Y = r.Bottom - Me.Height
         ' Location takes effect because the designer sets StartPosition to Manual.
         Me.Location = p
         ' Puts the mouse pointer 100 pixels into the dialog, inside its 326 by 351 client area,
@@ -95,9 +96,9 @@ Public Class Интервалы_дат
         'Позиционируем форму.
         p = Parent_Page.PointToScreen(Parent_НачальнаяДата.Location) 'Левый верхний угол родителя относительно экрана.
         p.Y += Parent_НачальнаяДата.Height
-        Dim r As Rectangle = SystemInformation.WorkingArea 'SystemInformation.WorkingArea возвращает объект Rectangle, соответствующий рабочей зоне экрана.
-        If p.X + Me.Width > r.Width Then p.X = r.Width - Me.Width 'Предотвращаем рисование формы за краем экрана.
-        If p.Y + Me.Height > r.Height Then p.Y = r.Height - Me.Height
+        Dim r As Rectangle = Screen.FromPoint(p).WorkingArea 'Screen.FromPoint(p).WorkingArea возвращает объект Rectangle, соответствующий рабочей зоне экрана.
+        If p.X + Me.Width > r.Right Then p.X = r.Right - Me.Width 'Предотвращаем рисование формы за краем экрана.
+        If p.Y + Me.Height > r.Bottom Then p.Y = r.Bottom - Me.Height
         Me.Location = p
         p.X += 100
         p.Y += 100

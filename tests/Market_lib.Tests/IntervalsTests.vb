@@ -32,8 +32,12 @@ Public Class IntervalsTests
             host.Controls.Add(start)
             host.Controls.Add(finish)
             host.Show()
+            ' A range that starts after today keeps its end on opening.
+            start.Text = today.AddDays(5).ToShortDateString()
+            finish.Text = today.AddDays(10).ToShortDateString()
             Using dlg As New Market_lib.Интервалы_дат(host)
                 dlg.Show(host)
+                Assert.AreEqual(today.AddDays(10), CDate(finish.Text), "end kept")
                 ' The pointer moving from the dialog onto its calendar keeps it open.
                 For Each p In {dlg.PointToScreen(New Drawing.Point(100, 20)), dlg.Controls.Find("КонечнаяДата", True)(0).PointToScreen(New Drawing.Point(30, 30))}
                     Cursor.Position = p
