@@ -85,9 +85,11 @@ Public Class Работа_с_фильтром
 
     '----------------------------------------------------------------------------------------------------------
     Private Sub Работа_с_фильтром_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-        ' KeyPreview is set, so Delete triggers this even while a text box has focus.
+        ' KeyPreview is set, so Delete reaches this even while a text or date box has focus; there it
+        ' edits the text.
         Select Case e.KeyCode
             Case Keys.Delete
+                If TypeOf ActiveControl Is TextBoxBase Then Exit Sub
                 Delete_filter()
         End Select
     End Sub
@@ -1095,10 +1097,11 @@ Public Class Работа_с_фильтром
 
             strSQL = "Дерево_по_текущему_фильтру " & spid
             Dim dr As SqlClient.SqlDataReader = Nothing
-            ' Any error here is swallowed. The tree is then left with no current-filter branch.
+            ' Any error here is shown. The tree is then left with no current-filter branch.
             Try
                 dr = Главный.Заполнить_Reader(strSQL)
             Catch ex As Exception
+                MessageBox.Show(Me, String.Format("Ошибка" & vbCrLf & "{0}", ex.Message), String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
 
             If dr Is Nothing Then Exit Sub
@@ -1363,6 +1366,7 @@ Public Class Работа_с_фильтром
         Не_обновлять = True
         Dim frm As New Интервалы_дат(Me)
         frm.ShowDialog()
+        frm.Dispose()
         Не_обновлять = False
         If IsDate(НачальнаяДата.Text) AndAlso IsDate(КонечнаяДата.Text) Then Проверка_Дат()
     End Sub
@@ -1526,7 +1530,7 @@ Public Class Работа_с_фильтром
                         cmd.CommandTimeout = 3600
                         cmd.Parameters.AddWithValue("@spid", spid)
                         cmd.Parameters.AddWithValue("@Наименование_формы", myfilter.Наименование_формы)
-                        cmd.Parameters.AddWithValue("@Наименование", Сохраненные_фильтры.SelectedText)
+                        cmd.Parameters.AddWithValue("@Наименование", Сохраненные_фильтры.Text)
                         cmd.Parameters.Add("Return", SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         cmd.Parameters.Add("@Сообщение", SqlDbType.VarChar, 300).Direction = ParameterDirection.Output
                         cmd.ExecuteNonQuery()

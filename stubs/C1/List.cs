@@ -205,9 +205,6 @@ namespace C1.Win.C1List
 
 		public int ListCount { get { return Items.Count; } }
 
-		/// <summary>The shown text of the selected row.</summary>
-		public new string SelectedText { get { return Text; } }
-
 		public override string Text
 		{
 			get { return SelectedIndex < 0 ? "" : DisplayText((ComboRow)Items[SelectedIndex]); }

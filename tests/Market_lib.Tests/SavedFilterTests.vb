@@ -125,6 +125,10 @@ Public Class SavedFilterTests
             value.Text = "1"
             dlg.ValidateChildren()
             Assert.AreEqual("", Partners(db.Spid))
+            ' Delete in the number box edits its text and leaves the condition.
+            dlg.ActiveControl = value
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(dlg, {New KeyEventArgs(Keys.Delete)})
+            Assert.AreEqual("", Partners(db.Spid))
             dlg.Delete_filter()
             Assert.AreEqual("2", Partners(db.Spid))
             ' A text condition: "не содержит" and "равно" are honoured, not taken for "содержит".
@@ -135,6 +139,13 @@ Public Class SavedFilterTests
             Assert.AreEqual("2", Partners(db.Spid))
             text.Text = "Лиговский"
             sign.Text = "равно"
+            Assert.AreEqual("", Partners(db.Spid))
+            ' Saved over "Только Бета" (asked first), the filter brings back the conditions now set.
+            Using Answer(Of Market_lib.Новая_запись)(Sub(f) f.Close())
+                Find(Of Button)(dlg, "Запись_фильтра").PerformClick()
+            End Using
+            saved.Text = "по умолчанию"
+            saved.Text = "Только Бета"
             Assert.AreEqual("", Partners(db.Spid))
             dlg.Close()
             Assert.AreEqual(Scalar("SELECT [Код фильтра в форме] FROM Фильтр_в_формах WHERE [Наименование фильтра] = N'Только Бета'"), dlg.CodFilter)
