@@ -469,6 +469,7 @@ namespace GaldaTix.Controls.MapView
             {
                 if (!mapFileCreator.Create())
                 {
+                    mapFileCreator.Dispose();
                     // Retries the delete for up to one second, because the file may still be
                     // briefly locked after being closed.
                     var totime = DateTime.Now + new TimeSpan(0, 0, 1);

@@ -2157,6 +2157,8 @@ namespace GaldaTix.Controls.MapView
         /// </summary>
         public void ZoomIn()
         {
+            if (Map == null)
+                return;
             ZoomInInternal(CenterMap);
         }
 
@@ -2165,6 +2167,8 @@ namespace GaldaTix.Controls.MapView
         /// </summary>
         public void ZoomOut()
         {
+            if (Map == null)
+                return;
             ZoomOutInternal(CenterMap);
         }
 

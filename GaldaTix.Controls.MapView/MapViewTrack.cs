@@ -91,7 +91,8 @@ namespace GaldaTix.Controls.MapView
         private bool showText = true;
         private bool showTrackPoint = true;
         /// <summary>
-        /// -1 means not computed. Add, Remove and Clear reset it so TrackLength recomputes lazily.
+        /// -1 means not computed. Add, Remove, Clear, DetectInterval and SplitInterval reset it so
+        /// TrackLength recomputes lazily.
         /// </summary>
         private double cachedTrackLength = -1;
 
@@ -286,6 +287,7 @@ namespace GaldaTix.Controls.MapView
                     return;
                 OnPropertyChanging(SplitIntervalProperty);
                 splitInterval = value;
+                cachedTrackLength = -1;
                 // The changed event, and the rebuild it causes, fire only once attached. Before
                 // that, Changing fires without a matching Changed.
                 if (mapView != null)
@@ -308,6 +310,7 @@ namespace GaldaTix.Controls.MapView
                     return;
                 OnPropertyChanging(DetectIntervalProperty);
                 detectInterval = value;
+                cachedTrackLength = -1;
                 OnPropertyChanged(DetectIntervalProperty);
             }
         }
@@ -661,9 +664,9 @@ namespace GaldaTix.Controls.MapView
             MapViewTrackPoint prevPoint = MapViewTrackPoint.Empty;
             foreach (var point in points)
             {
-                // A segment adds length only when DetectInterval is on and the time gap is below
-                // SplitInterval. With DetectInterval off, the length stays 0.
-                if (!prevPoint.IsEmpty && detectInterval && ((point.Time - prevPoint.Time) < splitInterval))
+                // As drawn: a segment is left out only when DetectInterval is on, SplitInterval is
+                // set and the time gap exceeds it.
+                if (!prevPoint.IsEmpty && !(detectInterval && splitInterval != TimeSpan.Zero && (point.Time - prevPoint.Time) > splitInterval))
                     cachedTrackLength += Utils.Distance(prevPoint.GeoPoint.Lat, prevPoint.GeoPoint.Long,
                         point.GeoPoint.Lat, point.GeoPoint.Long);
                 prevPoint = point;
@@ -872,6 +875,7 @@ namespace GaldaTix.Controls.MapView
             points.Clear();
             cachedTrackLength = -1;
             geoRect = new GeoRectangle();
+            UpdateViewablePoints();
         }
 
         public bool Contains(MapViewTrackPoint item)
@@ -900,6 +904,7 @@ namespace GaldaTix.Controls.MapView
             {
                 pointsChanged = true;
                 cachedTrackLength = -1;
+                UpdateViewablePoints();
                 return true;
             }
             else

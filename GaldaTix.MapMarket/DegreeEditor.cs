@@ -547,9 +547,9 @@ namespace GaldaTix.MapMarket {
         /// <returns><c>false</c> - если введенное значение не корректно; иначе <c>true</c></returns>
         private static bool ValidateMinutes(string text) {
             float value;
-            // Minutes must lie in [0, 60); the parse uses the current culture, so the decimal
-            // separator follows regional settings.
-            return float.TryParse(text, out value) && (0 <= value) && (value < 60);
+            // Minutes must lie in [0, 60); blank minutes count as zero, as OnLeave reads them. The
+            // parse uses the current culture, so the decimal separator follows regional settings.
+            return text.Trim().Length == 0 || float.TryParse(text, out value) && (0 <= value) && (value < 60);
         }
 
         /// <summary>

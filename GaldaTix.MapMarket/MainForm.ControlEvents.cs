@@ -737,7 +737,7 @@ namespace GaldaTix.MapMarket
 				{
 					itemAccess = GetWarehouseItemById((int)grdWorkDocuments[hitTestInfo.Row, "Код партнера"]);
 				}
-				if (itemAccess.LongLat.IsEmpty)
+				if (itemAccess != null && itemAccess.LongLat.IsEmpty)
 				{
 					message = "У партнера нет координат!";
 				}

@@ -52,9 +52,9 @@ namespace GaldaTix.MapMarket
 			{
 				if (ValidClientOperations.Contains(row.Операция))
 				{
-					// The item is used without a null check, so every client partner in the
-					// documents must already have a map item.
+					// A partner added after the map items were loaded has no item yet and is skipped.
 					var client = GetClientItemById(row.Код_партнера);
+					if (client == null) continue;
 					client.TransportData.NaklCount++;
 					client.TransportData.AddFreeWeight((float) row.Вес);
 					client.TransportData.AddFreeCapacity((float)row.Объем);
@@ -67,6 +67,7 @@ namespace GaldaTix.MapMarket
 				else if (ValidWarehouseOperations.Contains(row.Операция))
 				{
 					var wh = GetWarehouseItemById(row.Код_партнера);
+					if (wh == null) continue;
 					wh.TransportData.NaklCount++;
 					wh.TransportData.AddFreeWeight((float)row.Вес);
 					wh.TransportData.AddFreeCapacity((float)row.Объем);
@@ -252,9 +253,6 @@ namespace GaldaTix.MapMarket
 				{
 					MListSetTransport(codNakl[i], codTransport);
 				}
-				// After the documents are linked, their own sequence is set back to 0, so the
-				// values written above matter only while the procedure runs.
-				NaklResetSequence(codNakl);
 			}
 			return ret;
 		}

@@ -166,9 +166,10 @@ Public Class Работа_с_таблицей
                         ' This is the baseline for Наименование_Validating; an unchanged name
                         ' skips the duplicate check.
                         oldName = Наименование.Text
-                        ' A hidden checkbox is not read and keeps its current value.
-                        If sharedFilterCheckBox.Visible Then sharedFilterCheckBox.Checked = CBool(Reader("Общедоступный"))
-                        If defaultFilterCheckBox.Visible Then defaultFilterCheckBox.Checked = CBool(Reader("По умолчанию"))
+                        ' The default flag is read only where the caller shows its box; Visible itself reads
+                        ' False while the form is not yet shown (the first row is loaded from Load).
+                        sharedFilterCheckBox.Checked = CBool(Reader("Общедоступный"))
+                        If ShowOptionDefaultFilter Then defaultFilterCheckBox.Checked = CBool(Reader("По умолчанию"))
                     End If
                     Reader.Close()
                 End Using

@@ -391,9 +391,6 @@ namespace GaldaTix.MapMarket.Track
     /// <param name="maxValue">Максимум.</param>
     private void SetRange(DateTime minValue, DateTime maxValue)
     {
-      if (minTime == minValue && maxTime == maxValue)
-        return;
-
       // An inverted range collapses to a single moment at minValue.
       if (minValue > maxValue)
         maxValue = minValue;

@@ -527,6 +527,8 @@ void *MapViewOfFile(void *mapping, unsigned access, unsigned offsetHigh, unsigne
 	void *p;
 	if (!((intptr_t)mapping & MAPPING) || fstat(fd, &st) != 0)
 		FAIL(ERROR_INVALID_HANDLE, NULL);
+	if (offset % 0x10000)
+		FAIL(1132 /* ERROR_MAPPED_ALIGNMENT */, NULL);
 	if (bytes == 0)
 		bytes = (unsigned)(st.st_size - offset);
 	p = mmap(NULL, bytes, (access & FILE_MAP_WRITE) ? PROT_READ | PROT_WRITE : PROT_READ, MAP_SHARED, fd, offset);

@@ -277,6 +277,11 @@ namespace MapMarket.Tests
 				Invoke(typeof(Control), slider, m, new MouseEventArgs(MouseButtons.Left, 1, slider.Width - 20, slider.Height / 2, 0));
 			Assert.That(panel.Value - at, Is.EqualTo(TimeSpan.FromSeconds(1)).Within(TimeSpan.FromMilliseconds(100)));
 			Assert.That(raised, Is.EqualTo(2));
+			// A step of a minute leaves the slider a position a minute.
+			int positions = slider.Maximum;
+			panel.Step = TimeSpan.FromMinutes(1);
+			Assert.That(slider.Maximum, Is.EqualTo(positions / 60));
+			panel.Step = TimeSpan.FromSeconds(1);
 			// A window too short for the panel and its margin keeps the splitter (the negative distance threw).
 			var split = app.Get<SplitContainer>("splitMapViewAndAgentTrackBar");
 			Size size = app.Form.Size;

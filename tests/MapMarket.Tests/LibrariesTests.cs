@@ -72,6 +72,30 @@ namespace MapMarket.Tests
 			view.ZoomFactor = new ScaleFactor(1, 100);
 			Assert.That(view.ZoomFactor, Is.EqualTo(view.MinZoomFactor));
 			Assert.That(view.MinZoomFactor, Is.EqualTo(new ScaleFactor(1, 2)));
+			// Without a map the wheel's zoom does nothing.
+			using (var empty = new MapView())
+			{
+				empty.ZoomIn();
+				empty.ZoomOut();
+			}
+		}
+
+		[Test]
+		public void MemoryMappedFileReadsAndWritesOnFromItsPosition()
+		{
+			string path = Path.Combine(dir, "mapped.bin");
+			File.WriteAllBytes(path, Enumerable.Range(0, 200000).Select(i => (byte)i).ToArray());
+			using (var file = new GaldaTix.Internal.MemoryMappedFile(path))
+			{
+				var buffer = new byte[3];
+				file.Position = 70000;
+				Assert.That(file.Read(buffer, 0, 3), Is.EqualTo(3));
+				Assert.That(buffer, Is.EqualTo(new byte[] { 112, 113, 114 }));
+				file.Write(new byte[] { 1, 2 }, 0, 2);
+				file.Write(new byte[] { 3, 4 }, 0, 2);
+				Assert.That(file.Position, Is.EqualTo(70007));
+			}
+			Assert.That(File.ReadAllBytes(path).Skip(70000).Take(8), Is.EqualTo(new byte[] { 112, 113, 114, 1, 2, 3, 4, 119 }));
 		}
 
 		[Test]

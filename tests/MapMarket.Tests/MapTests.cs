@@ -337,6 +337,19 @@ namespace MapMarket.Tests
 				// The labels are outlined in the inverted colour, readable over any map.
 				Color outline = Color.FromArgb(0, 127, 255);
 				Assert.That(Enumerable.Range(220, 60).Any(x => Enumerable.Range(60, 30).Any(y => shot.GetPixel(x, y) == outline)));
+				// The length counts the segments drawn: all of them, unless gaps longer than SplitInterval split the track.
+				double length = track.TrackLength;
+				Assert.That(length, Is.GreaterThan(0));
+				track.DetectInterval = true;
+				track.SplitInterval = TimeSpan.FromMinutes(5);
+				Assert.That(track.TrackLength, Is.EqualTo(0));
+				track.SplitInterval = TimeSpan.FromMinutes(15);
+				Assert.That(track.TrackLength, Is.EqualTo(length));
+				// Emptied on the map, the track draws nothing more.
+				track.Clear();
+				using (Graphics g = Graphics.FromImage(shot))
+					typeof(MapViewTrack).GetMethod("DrawImplementation", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(track, new object[] { g, null });
+				Assert.That(Shot(view).GetPixel(170, 80), Is.Not.EqualTo(track.Color));
 			}
 			finally
 			{

@@ -285,6 +285,15 @@ namespace MapMarket.Tests
 			Mouse(Map, "Click", MouseButtons.Left, 300, 250);
 			Assert.That(Points[1, 5], Is.EqualTo(300));
 			Assert.That(Points[2, 5], Is.EqualTo(250));
+			// Blank minutes are zero: 30 typed on the cell, Tab to the minutes left blank and Enter write the degrees alone.
+			var minutes = (TextBox)typeof(DegreeEditor).GetField("txtMinutes", Any).GetValue(editor);
+			Points.Select(3, 5);
+			On(Points, "KeyPress", new KeyPressEventArgs('3'));
+			typeof(TextBox).GetMethod("WndProc", Any).Invoke(degrees, new object[] { Message.Create(degrees.Handle, 0x102 /* WM_CHAR */, (IntPtr)'0', IntPtr.Zero) });
+			typeof(DegreeEditor).GetMethod("DegreeEditor_KeyDown", Any).Invoke(editor, new object[] { degrees, new KeyEventArgs(Keys.Tab) });
+			typeof(DegreeEditor).GetMethod("DegreeEditor_KeyDown", Any).Invoke(editor, new object[] { minutes, new KeyEventArgs(Keys.Return) });
+			AppFixture.Pump();
+			Assert.That(!editor.Visible && Convert.ToDouble(Points[3, 5]) == 30, "blank minutes");
 			// 75 minutes are refused: the editor stays and nothing is written.
 			foreach (var cell in new[] { new { Row = 3, Deg = "30", Min = "18" }, new { Row = 4, Deg = "56", Min = "75" }, new { Row = 4, Deg = "59", Min = "45" } })
 			{

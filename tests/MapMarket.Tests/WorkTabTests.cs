@@ -258,6 +258,15 @@ namespace MapMarket.Tests
 		public void RefreshReadsTheDateRange()
 		{
 			Open();
+			// A partner and a warehouse entered after the map was loaded have no map item yet: their documents are listed.
+			string day = "'" + AppFixture.Today.ToString("yyyy-MM-dd") + "'";
+			Scalar("INSERT INTO Партнеры ([Код партнера], [Наименование партнера]) VALUES (5, N'Эпсилон'); INSERT INTO Склады ([Код склада], [Наименование склада]) VALUES (3, N'Склад Западный'); " +
+				"INSERT INTO Документы ([Код документа], [Номер документа], Дата, [Код типа операции], [Код партнера], [Код склада получателя], [Главный склад]) VALUES " +
+				"(11, N'Р-11', " + day + ", 1, 5, NULL, 1), (12, N'М-12', " + day + ", 4, NULL, 3, 1)");
+			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
+			Assert.That(DocNumbers().Split(' '), Has.Member("Р-11").And.Member("М-12"));
+			Rectangle cell = Docs.GetCellRect(DocRow("Р-11"), Docs.Cols.IndexOf("Пункт разгрузки"));
+			Call("grdWorkDocuments_MouseMove", Docs, new MouseEventArgs(MouseButtons.None, 0, cell.X + 3, cell.Y + 3, 0));
 			var range = app.Get<GaldaTix.Controls.RangeDatesInput>("rangeDatesDocuments");
 			range.StartDate = range.EndDate = AppFixture.Today.AddDays(-1);
 			Call("btnWorkDocRefresh_Click", null, EventArgs.Empty);
@@ -305,15 +314,16 @@ namespace MapMarket.Tests
 			var tree = Open();
 			ExpandAll();
 			Choose("МЛ-5");
+			// Added documents take the stops after the sheet's own (Р-6 is its first).
 			Drop(Docs, DocRow("Р-1"), 2, tree, TreeRow("А123ВС"));
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:П-2 2:Р-6", TreeText());
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1 2:П-2", TreeText());
 			Assert.AreEqual("М-4 В-3", DocNumbers());
 			Assert.AreEqual(1, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 2"));
 			Assert.AreEqual(420.0, Convert.ToDouble(Scalar("SELECT Вес FROM Документы WHERE [Код документа] = 5")));
 			// Shift+click on «Всего» extends the selection up to it; a press on М-4 drags М-4 alone.
 			Docs.Select(1, 1, DocRow("М-4"), Docs.Cols.Count - 1, false);
 			Drop(Press(DocRow("М-4")), tree, TreeRow("МЛ-5"));
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:П-2 2:М-4 2:Р-6", TreeText());
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1 2:П-2 2:М-4", TreeText());
 			Assert.AreEqual("В-3", DocNumbers());
 		}
 
@@ -364,7 +374,7 @@ namespace MapMarket.Tests
 			Mouse("Up", MouseButtons.Left, b + new Size(20, 20));
 			ExpandAll();
 			// Бета is partner 2; М-4 goes to warehouse 2 and stays.
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:П-2 2:Р-6", TreeText());
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1 2:П-2", TreeText());
 			Assert.AreEqual("М-4 В-3", DocNumbers());
 			Assert.AreEqual(0, Map.SelectedItems.Count);
 			// Allocated items are not selectable now; freed again, Альфа is.
@@ -425,7 +435,7 @@ namespace MapMarket.Tests
 			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 6"));
 			Assert.AreEqual(80f, Item("Дельта").TransportData.FreeWeight, "Дельта's free Р-7 still counts");
 			Drop(tree, TreeRow(sheet), 1, tree, TreeRow("МЛ-5"));
-			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Assert.AreEqual("0:А123ВС 0:В456ЕК 1:МЛ-5 2:Р-6 2:Р-1", TreeText());
 			Assert.AreEqual(2, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 5"));
 			Drop(tree, TreeRow("МЛ-5"), 1, tree, TreeRow("А123ВС"));
 			Assert.AreEqual(1, Scalar("SELECT [Код транспорта] FROM Документы WHERE [Код документа] = 6"));
@@ -470,7 +480,7 @@ namespace MapMarket.Tests
 			tree.Select(TreeRow("П-2"), 1);
 			Key(Keys.Delete);
 			Assert.AreEqual("Исключить накладную из маршрутного листа", app.Messages.Last());
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1", TreeText());
 			Drop(tree, TreeRow("Р-1"), 1, Docs, 2);
 			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6", TreeText());
 			Assert.AreEqual("М-4 Р-1 П-2 В-3", DocNumbers());
@@ -494,7 +504,7 @@ namespace MapMarket.Tests
 			Call("mapView_DragDrop", Map, new DragEventArgs(new DataObject(Item("Альфа")), 0, to.X, to.Y, DragDropEffects.Move, DragDropEffects.Move));
 			AppFixture.Pump();
 			ExpandAll();
-			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-1 2:Р-6", TreeText());
+			Assert.AreEqual("0:А123ВС 1:МЛ-5 2:Р-6 2:Р-1", TreeText());
 			Assert.AreEqual("М-4 П-2 В-3", DocNumbers());
 			// Бета's П-2 follows; М-4 goes to warehouse 2, not to partner 2, and stays.
 			Call("mapView_DragDrop", Map, new DragEventArgs(new DataObject(Item("Бета")), 0, to.X, to.Y, DragDropEffects.Move, DragDropEffects.Move));
@@ -523,6 +533,10 @@ namespace MapMarket.Tests
 			Assert.IsTrue(form.ClientRectangle.Contains(end.Bounds), "the window shows its buttons whole");
 			Assert.IsFalse(Item("Бета").Visible, "items off the sheet are hidden");
 			Point p = ItemPoint(Item("Альфа"));
+			// Р-1 came to the sheet as its second stop: a click takes the last number back, the next gives it again.
+			Assert.AreEqual(2, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
+			Call("mapView_MouseClick", Map, new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
+			Assert.AreEqual(0, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
 			Call("mapView_MouseClick", Map, new MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0));
 			Assert.AreEqual(2, Scalar("SELECT Очередность FROM Документы WHERE [Код документа] = 1"));
 			end.PerformClick();

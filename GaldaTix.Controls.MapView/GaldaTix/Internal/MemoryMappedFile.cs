@@ -16,7 +16,6 @@ namespace GaldaTix.Internal
             private struct SYSTEM_INFO
         {
             public _PROCESSOR_INFO_UNION uProcessorInfo;
-            public UInt16 wReserved;
             public UInt32 dwPageSize;
             public IntPtr lpMinimumApplicationAddress;
             public IntPtr lpMaximumApplicationAddress;
@@ -40,6 +39,7 @@ namespace GaldaTix.Internal
         }
 
         private const uint PAGE_READWRITE = 0x04;
+        private const uint FILE_MAP_WRITE = 0x02;
 
         private readonly FileStream fileStream;
         private readonly SafeFileHandle memoryMapedHandle;
@@ -102,7 +102,8 @@ namespace GaldaTix.Internal
 
             SYSTEM_INFO si = new SYSTEM_INFO();
             GetSystemInfo(ref si);
-            this.dwPageSize = si.dwPageSize;
+            // A view must start at a multiple of the allocation granularity, not just of a page.
+            this.dwPageSize = si.dwAllocationGranularity;
 
             this.fileStream = fileStream;
             this.leaveOpen = leaveOpen;
@@ -174,8 +175,8 @@ namespace GaldaTix.Internal
             {
                 skipPageBytes = (position % dwPageSize);
                 // The view offset is rounded down to a multiple of dwPageSize, and skipPageBytes
-                // is how far past it the data starts. With 4096-byte pages, position 10000 maps
-                // from 8192, skips 1808 bytes and maps bytesRead + 1808.
+                // is how far past it the data starts. With a 65536-byte granularity, position
+                // 70000 maps from 65536, skips 4464 bytes and maps bytesRead + 4464.
                 position = (position / dwPageSize) * dwPageSize;
 
             }
@@ -227,7 +228,7 @@ namespace GaldaTix.Internal
 
             }
 
-            IntPtr p = MapViewOfFile(memoryMapedHandle, PAGE_READWRITE, (uint)((position >> 32) & 0xFFFFFFFF), (uint)(position & 0xFFFFFFFF), (uint)bytesWrite + (uint)skipPageBytes);
+            IntPtr p = MapViewOfFile(memoryMapedHandle, FILE_MAP_WRITE, (uint)((position >> 32) & 0xFFFFFFFF), (uint)(position & 0xFFFFFFFF), (uint)bytesWrite + (uint)skipPageBytes);
 
             if (p == IntPtr.Zero)
                 throw new Win32Exception(Marshal.GetLastWin32Error());
@@ -235,6 +236,7 @@ namespace GaldaTix.Internal
             Marshal.Copy(buffer, offset, (IntPtr)((long)p + skipPageBytes), bytesWrite);
 
             UnmapViewOfFile(p);
+            fileStream.Position += bytesWrite;
         }
 
         protected override void Dispose(bool disposing)
