@@ -80,13 +80,32 @@ namespace MapMarket.Tests
 			{
 				Form f = Application.OpenForms.Cast<Form>().FirstOrDefault(x => x.Visible && x.GetType().Name == "DialogForm");
 				var d = f == null ? null : (CommonDialog)f.GetType().GetField("owner", Any).GetValue(f);
-				if (d != null && d != last && next < answers.Length)
+				if (d != null && d != last && next < answers.Length && StopThumbnails(d))
 					answers[next++](last = d);
 			};
 			t.Start();
 			try { act(); }
 			finally { t.Dispose(); }
 			Assert.That(next, Is.EqualTo(answers.Length), "dialogs answered");
+		}
+
+		/// <summary>
+		/// Mono's file dialog makes the folder's image thumbnails on a thread that keeps its lock while it
+		/// waits for the window's thread, and changing the folder stops that thread under the same lock: a
+		/// deadlock. Stops it while it waits for nothing; false (try at the next tick) while it waits.
+		/// </summary>
+		static bool StopThumbnails(CommonDialog d)
+		{
+			object view = d is FileDialog ? typeof(FileDialog).GetField("mwfFileView", Any).GetValue(d) : null;
+			object creator = view == null ? null : view.GetType().GetField("thumbCreator", Any).GetValue(view);
+			if (creator == null)
+				return true;
+			object lockObject = creator.GetType().GetField("lockobject", Any).GetValue(creator);
+			if (!System.Threading.Monitor.TryEnter(lockObject))
+				return false;
+			try { creator.GetType().GetField("stopped", Any).SetValue(creator, true); }
+			finally { System.Threading.Monitor.Exit(lockObject); }
+			return true;
 		}
 
 		static Action<CommonDialog> FileName(string path)
